@@ -1,0 +1,505 @@
+Imports GTA
+Imports GTA.Native
+Imports GTA.Math
+
+Partial Public Class CrysisNanosuit
+    Inherits Script
+
+    Partial Private Class ᙅ
+        Public user As Ped
+        Public mode As TNanosuitMode
+        Public bModeChanged As Boolean
+        Public energyAmount As Double
+        Public timerSprinting As Date
+        Private B6AAA As Boolean
+        Public timerRecoverEnergy As Date
+        Private B9AAA, C9AA1 As Double
+        Private fg As THelper.T3DSoundPlayer
+        Private fh As System.Media.SoundPlayer
+        Public bStealthMode As Boolean
+        Public suitVersion As Byte
+        Public v2ArmorEnabled As Boolean
+        Private fx As Short
+        Public inMidAir, bWasJumping As Boolean
+        Public timerMoveFwd As Date
+        Public latestWeaponProp As Prop
+        Private gb As Vector3
+        Private gc As Boolean
+        Private gd As Prop
+        Private ge As Date
+        Private gf, gg As List(Of Ped)
+        Private gh As Date
+        Private gi As Boolean
+        Private gj As Boolean
+        Private gk As Date
+        Private gl As Boolean
+
+        Private Sub ha()
+            If ct.Group = WeaponGroup.Thrown OrElse ct.Group = WeaponGroup.Melee Then
+                If Exists(latestWeaponProp) Then
+                    If ct.Group = WeaponGroup.Thrown Then ' thrown weapons
+                        If latestWeaponProp.IsAttached = False Then
+
+                            ' This raises the speed cap so the repeated push along gb is not
+                            ' clipped.
+                            Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, latestWeaponProp, 1000.0)
+                            latestWeaponProp.ApplyForce(gb * 5)
+                            ' A capsule with equal ends is a sphere of radius 0.5 around the prop,
+                            ' and it ignores the player.
+                            Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, latestWeaponProp.Position, 0.5, IntersectOptions.Everything, Game.Player.Character)
+                            If hit.DitHitEntity Then
+                                ' A hit by a thrown weapon refunds one round to both the clip and
+                                ' the reserve.
+                                ct.AmmoInClip += 1
+                                ct.Ammo += 1
+
+                                THelper.fakeBulletHit(hit.HitEntity, user, False)
+
+                                If isVehicle(hit.HitEntity) Then
+                                    ' The loop runs with up = -0.5, -0.25, 0, 0.25 and 0.5, so it
+                                    ' dents the vehicle at five stacked points 2 units from its
+                                    ' centre toward the prop. Each point is turned into a
+                                    ' vehicle-local offset first.
+                                    Dim testPos As Vector3, up As Double = -0.5
+                                    Do
+                                        testPos = hit.HitEntity.Position + Vector3.Normalize(latestWeaponProp.Position - hit.HitEntity.Position) * 2
+                                        testPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, hit.HitEntity, testPos.X, testPos.Y, testPos.Z + up)
+                                        Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, hit.HitEntity, testPos.X, testPos.Y, testPos.Z, 150.0, 50.0, 1)
+                                        up += 0.25
+                                    Loop While up <= 0.5
+
+                                    ' The push is the raw offset from the prop, so it grows with
+                                    ' distance. A prop 2 m from the vehicle centre gives 2 m/s.
+                                    hit.HitEntity.Velocity = hit.HitEntity.Position - latestWeaponProp.Position
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 2)
+
+                                ElseIf isPed(hit.HitEntity) Then
+                                    playPainSound(hit.HitEntity, TPainType.pain_small_fall)
+                                    setPedToRagdoll(hit.HitEntity, 1000, 1000, 0, True, True, False)
+                                    damagePed(hit.HitEntity, 110, 1)
+
+                                    hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 15
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 15)
+
+                                    ptfx_triggerOnPedBone(hit.HitEntity, 31086, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
+                                Else
+                                    hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 10)
+                                End If
+                                ' Clearing the prop after a thrown hit stops it hitting again and
+                                ' starts a fresh search. Melee keeps its prop, so it can hit on
+                                ' every call while in melee combat.
+                                latestWeaponProp = Nothing
+                            End If
+                        End If
+                    Else ' melee
+                        If ct.Group = WeaponGroup.Melee AndAlso user.IsInMeleeCombat Then
+                            Dim base As Vector3 = latestWeaponProp.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.7F)
+                            Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, latestWeaponProp.Position, 0.35, IntersectOptions.Everything, Game.Player.Character)
+
+                            If hit.DitHitEntity Then
+                                THelper.fakeBulletHit(hit.HitEntity, user, False)
+
+                                If isVehicle(hit.HitEntity) Then
+                                    Dim testPos As Vector3, up As Double = -0.5
+                                    Do
+                                        testPos = hit.HitEntity.Position + Vector3.Normalize(latestWeaponProp.Position - hit.HitEntity.Position) * 2
+                                        testPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, hit.HitEntity, testPos.X, testPos.Y, testPos.Z + up)
+                                        Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, hit.HitEntity, testPos.X, testPos.Y, testPos.Z, 150.0, 150.0, 1)
+                                        up += 0.25
+                                    Loop While up <= 0.5
+
+                                    hit.HitEntity.Velocity = hit.HitEntity.Position - latestWeaponProp.Position + Vector3.WorldDown * 2
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 2)
+
+                                ElseIf isPed(hit.HitEntity) Then
+                                    playPainSound(hit.HitEntity, TPainType.pain_small_fall)
+                                    setPedToRagdoll(hit.HitEntity, 1000, 1000, 0, True, True, False)
+                                    damagePed(hit.HitEntity, 110, 1)
+
+                                    hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 5)
+
+                                    ptfx_triggerOnPedBone(hit.HitEntity, 31086, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
+                                Else
+                                    hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
+                                    hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 10)
+                                End If
+                            End If
+                        End If
+                    End If
+                End If
+
+                ' Thrown weapons accept an unattached prop of the weapon model within 1.5 m,
+                ' meaning one just thrown. Melee needs a prop attached to the player. Try/Catch
+                ' covers props that vanish mid-scan.
+                If Not Exists(latestWeaponProp) Then
+                    Dim props As Prop() = World.GetNearbyProps(Game.Player.Character.Position, 1.5, ct.Model)
+                    Dim i As Integer
+                    For i = 0 To props.Length - 1
+                        Dim thisProp As Prop = props(i)
+                        Try
+                            If Exists(thisProp) AndAlso (thisProp.IsAttachedTo(Game.Player.Character) OrElse ct.Group = WeaponGroup.Thrown) Then
+                                latestWeaponProp = thisProp
+                                ' The aim direction is captured once here and reused for every
+                                ' push on this prop.
+                                gb = GameplayCamera.Direction
+                                Exit For
+                            End If
+                        Catch
+                        End Try
+                    Next
+                End If
+            End If
+        End Sub
+
+        Private Sub hb()
+            Dim ds As Double = 1
+            If suitVersion > 1 Then ds = 0.55
+
+            ' Velocity is treated as 0 while airborne, jumping or while fx is nonzero. Those
+            ' states then fall into the slow idle drain.
+            Dim vel As Double = user.Velocity.Length
+            If inMidAir OrElse bWasJumping OrElse fx > 0 Then vel = 0
+
+            If vel > 6 Then
+                ' Drain per call is 0.3 above 6 m/s and 0.2 above 1 m/s, scaled by ds (0.55 for
+                ' later versions, so 0.165 and 0.11). When standing still the drain is a flat 1
+                ' every 2 s.
+                energyAmount -= 0.3 * ds
+                timerRecoverEnergy = Now
+            ElseIf vel > 1 Then
+                energyAmount -= 0.2 * ds
+                timerRecoverEnergy = Now
+            Else
+                If Now.Subtract(ge).TotalMilliseconds > 2000 Then
+                    ge = Now
+                    energyAmount -= 1
+                    timerRecoverEnergy = Now
+                End If
+            End If
+
+            ' At 10 energy or less, stealth breaks: the mode falls back to armor, hd restores
+            ' visibility and nearby peds, and the stealth flag is cleared.
+            If energyAmount > 10 Then ' ok
+                gc = True
+                user.Alpha = 75
+
+                If BAAAA() Then
+                    Native.Function.Call(CType(15819438297272679657UL, Hash), Game.Player, 0.0)
+                    Native.Function.Call(CType(12880755172382995580UL, Hash), Game.Player, 0.0)
+                    Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 0.0)
+                End If
+
+                If user.Weapons.Current.Hash <> WeaponHash.Unarmed Then
+                    Dim invisWeapon As Boolean = True
+                    ' The held weapon prop is cached in gd. A search is made only when the cached
+                    ' model does not match the current weapon.
+                    If Exists(gd) Then
+                        If gd.Model.Hash = user.Weapons.Current.Hash Then invisWeapon = False
+                    End If
+                    If invisWeapon Then
+                        Dim props As Prop() = World.GetNearbyProps(user.Position, 1.5, user.Weapons.Current.Model)
+                        Dim i As Integer
+                        For i = 0 To props.Length - 1
+                            Dim thisProp As Prop = props(i)
+                            Try
+                                If Exists(thisProp) AndAlso thisProp.IsAttachedTo(user) Then
+                                    gd = thisProp
+                                    Exit For
+                                End If
+                            Catch
+                            End Try
+                        Next
+                    End If
+                End If
+                If Exists(gd) Then gd.Alpha = 75
+
+                ' Ped handling runs only when ah is a multiple of 100. The list refresh is also
+                ' limited to once per 200 ms.
+                If ah Mod 100 = 0 Then
+                    hc(200)
+
+                    For Each t As Ped In gf
+                        Try
+                            ' Peds more than 1 m away lose sight and hearing and drop combat with
+                            ' the user. Walking within 1 m restores their full ranges, so bumping
+                            ' into someone gives the wearer away.
+                            If t.Position.DistanceTo(user.Position) > 1 Then
+                                Native.Function.Call(Hash.SET_PED_SEEING_RANGE, t, 0.0)
+                                Native.Function.Call(Hash.SET_PED_HEARING_RANGE, t, 0.0)
+                                Native.Function.Call(CType(7202820943940500141UL, Hash), user, False)
+
+                                t.BlockPermanentEvents = True
+                                If t.IsInCombatAgainst(user) Then t.Task.ClearAll()
+
+                            Else
+                                Native.Function.Call(Hash.SET_PED_SEEING_RANGE, t, 100.0)
+                                Native.Function.Call(Hash.SET_PED_HEARING_RANGE, t, 100.0)
+                                Native.Function.Call(CType(7202820943940500141UL, Hash), user, True)
+
+                                t.BlockPermanentEvents = False
+                            End If
+                        Catch
+                        End Try
+                    Next
+                End If
+
+            Else ' break
+                ' B6AAA is set by hf above 70 energy and cleared by he. The version 1 armor sound
+                ' therefore plays at most once per recharge.
+                If suitVersion = 1 AndAlso B6AAA AndAlso BAAAA() Then play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
+                mode = TNanosuitMode.armor
+                hd()
+
+                If bStealthMode Then toggleStealth()
+
+                bModeChanged = True
+            End If
+        End Sub
+
+        Private Sub hc(ByVal interval As Short)
+            If Now.Subtract(gh).TotalMilliseconds > interval Then
+                gh = Now
+                gg.Clear()
+                ' gg is rebuilt from living peds within 50 m each time. gf only grows, with no
+                ' duplicate handles, until hd clears it. That way peds who walked out of range are
+                ' still restored.
+                Dim i As Integer, thisPeds As Ped() = World.GetNearbyPeds(user.Position, 50)
+                For i = 0 To thisPeds.Length - 1
+                    Dim thisPed As Ped = thisPeds(i)
+                    Try
+                        If Exists(thisPed) AndAlso thisPed.Handle <> user.Handle AndAlso thisPed.IsAlive Then
+                            gg.Add(thisPed)
+                            If pedListContains(gf, thisPed.Handle) = False Then
+                                gf.Add(thisPed)
+                            End If
+                        End If
+                    Catch
+                    End Try
+                Next
+            End If
+        End Sub
+
+        Private Sub hd()
+            ' gc makes the player and weapon restore run once per stealth session.
+            If gc Then
+                gc = False
+
+                If BAAAA() Then
+                    Native.Function.Call(CType(15819438297272679657UL, Hash), Game.Player, 1.0)
+                    Native.Function.Call(CType(12880755172382995580UL, Hash), Game.Player, 1.0)
+                    Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 1.0)
+                End If
+                If Exists(gd) Then gd.ResetAlpha()
+            End If
+
+            If gf.Count > 0 Then
+                For Each t As Ped In gf
+                    Try
+                        If Exists(t) Then
+                            Native.Function.Call(Hash.SET_PED_SEEING_RANGE, t, 100.0)
+                            Native.Function.Call(Hash.SET_PED_HEARING_RANGE, t, 100.0)
+                            Native.Function.Call(CType(7202820943940500141UL, Hash), user, True)
+
+                            t.BlockPermanentEvents = False
+                        End If
+                    Catch
+                    End Try
+                Next
+                gf.Clear()
+            End If
+        End Sub
+
+        Private Sub he()
+            ' The critical-energy warning plays once for version 1, until hf rearms it above 70
+            ' energy.
+            If suitVersion = 1 AndAlso B6AAA Then
+                B6AAA = False
+                If BAAAA() Then
+                    play3DSound(n & "criticalEnergy.wav", Game.Player.Character, False, 1, 150, False)
+                    B30AA = Now
+                End If
+            End If
+        End Sub
+
+        Private Sub hf()
+            If energyAmount > 70 AndAlso Not B6AAA Then B6AAA = True
+        End Sub
+
+        Private Sub hg()
+            If gi Then
+                gi = False
+                If BAAAA() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "SwitchHUDMichaelOut")
+                anim_stopPedAnim(user, "move_m@generic", "sprint", 2)
+                ' This keeps the direction but limits speed to 7 so the sprint boost does not
+                ' carry over.
+                user.Velocity = Vector3.Normalize(user.Velocity) * Math.Min(7, user.Velocity.Length)
+            End If
+            ' Sounds are stopped even when no sprint was active.
+            hi()
+        End Sub
+
+        Private Sub hh()
+            ' Sprint runs only if sprint and forward input were both seen in the last 200 ms, fx
+            ' is 0, the player is not jumping and there is no vehicle. Any other case falls to the
+            ' stop branch at the bottom.
+            If Now.Subtract(timerSprinting).TotalMilliseconds < 200 AndAlso Now.Subtract(timerMoveFwd).TotalMilliseconds < 200 AndAlso fx = 0 AndAlso Not bWasJumping AndAlso Not Exists(user.CurrentVehicle) Then
+                ' For later versions gj latches after energy runs out. Sprint stays blocked until
+                ' the sprint conditions lapse, which clears gj.
+                If gj Then Exit Sub
+
+                Dim e As Byte = 20
+                If suitVersion > 1 Then e = 0
+
+                If energyAmount > e Then
+                    If user.IsRagdoll = False AndAlso user.IsGettingUp = False AndAlso Not user.IsInAir Then
+                        If gi = False Then
+                            gi = True
+                            If BAAAA() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
+                        End If
+                        Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.5)
+
+                        ' find direction
+                        Dim dir As Vector3 = HeadingToDirection(user.Heading)
+                        Dim result As RaycastResult = World.Raycast(user.Position + dir + Vector3.WorldUp * 2, user.Position + dir + Vector3.WorldDown * 10, IntersectOptions.Map, user)
+                        If result.DitHitAnything Then
+                            ' Tilts the push to follow the ground one unit ahead, as Z = min(1, (1
+                            ' - drop) * 0.5), where drop is the player's height above the hit
+                            ' point. A drop of 1 gives 0, a drop of 3 gives -1 (pushes down a
+                            ' slope), a drop of 0 gives 0.5, and the result is never above 1.
+                            dir.Z = CSng(Math.Min(1, (1 - (user.Position.Z - result.HitCoords.Z)) * 0.5))
+
+                            Dim bUsingSpeed As Boolean = False
+                            Dim speedUsage As Double = 1
+                            If suitVersion > 1 Then speedUsage = 0.6
+                            Dim decr As Double = 1
+                            If suitVersion > 1 Then decr = 0.5
+                            ' Below the cap (20 for version 1, 10 for later versions) each call
+                            ' adds 1.5 along dir. Past the cap, speed is set to 30 * decr (30 or
+                            ' 15). At a speed of 1 or less neither branch runs, so there is no
+                            ' boost, no drain and no sound.
+                            If user.Velocity.Length > 1 AndAlso user.Velocity.Length < 20 * decr Then
+                                user.Velocity += dir * 1.5F
+                                energyAmount -= 0.2 * speedUsage
+                                CA0A1 = Now
+                                bUsingSpeed = True
+
+                            ElseIf user.Velocity.Length > 4 Then
+                                user.Velocity = (dir * 30) * CSng(decr)
+                                energyAmount -= 0.4 * speedUsage
+                                CA0A1 = Now
+                                bUsingSpeed = True
+                            End If
+
+                            If anim_isPlayingPedAnim(user, "move_m@generic", "sprint", 1) = False Then
+                                anim_playPedAnim(user, "move_m@generic", "sprint", 8, animFlags.repeat, False, 1, 0)
+                            Else
+                                anim_setAnimSpeed(user, "move_m@generic", "sprint", 1.25)
+                            End If
+
+                            If bUsingSpeed Then
+                                If BAAAA() Then
+                                    If suitVersion = 1 Then
+                                        ' Each sound is made once and reused while sprinting. hi
+                                        ' stops it and sets it to Nothing. Version 2 picks its
+                                        ' loop by armor state only when the loop starts.
+                                        If fg Is Nothing Then fg = THelper.play3DSound(n & "speedLoop.wav", user, True, 0.5, 150, False)
+                                    Else
+                                        If fh Is Nothing Then
+                                            If v2ArmorEnabled Then
+                                                fh = playWaveFile(n & "v2RunArmor.wav", False)
+                                            Else
+                                                fh = playWaveFile(n & "v2sprintSound.wav", False)
+                                            End If
+                                            fh.PlayLooping()
+                                        End If
+                                    End If
+                                End If
+                                timerRecoverEnergy = Now
+                            End If
+
+                            If BAAAA() Then
+                                user.Heading = directionToHeading(GameplayCamera.Direction)
+                                If ai Then
+                                    If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then
+                                        ' The steer offset ramps by 0.05 per call up to 1, so
+                                        ' holding left reaches the full 25 degrees after 20 calls.
+                                        ' It adds to the camera heading set just above instead of
+                                        ' piling up. Holding a side key also refreshes
+                                        ' timerMoveFwd, so steering alone keeps the sprint
+                                        ' condition true.
+                                        user.Heading += 25 * B9AAA
+                                        B9AAA += 0.05
+                                        If B9AAA > 1 Then B9AAA = 1
+                                        timerMoveFwd = Now
+                                    Else
+                                        ' When the key is released the offset decays by 0.05 per
+                                        ' call, so the turn eases back instead of snapping.
+                                        B9AAA -= 0.05
+                                        If B9AAA < 0 Then
+                                            B9AAA = 0
+                                        Else
+                                            user.Heading += 25 * B9AAA
+                                        End If
+                                    End If
+
+                                    If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then
+                                        user.Heading -= 25 * C9AA1
+                                        C9AA1 += 0.05
+                                        If C9AA1 > 1 Then C9AA1 = 1
+                                        timerMoveFwd = Now
+                                    Else
+                                        C9AA1 -= 0.05
+                                        If C9AA1 < 0 Then
+                                            C9AA1 = 0
+                                        Else
+                                            user.Heading -= 25 * C9AA1
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End If
+                    Else ' break in speed
+                        hg()
+                    End If
+                Else ' break in speed
+                    hg()
+
+                    Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.25)
+                    If suitVersion > 1 Then gj = True
+                End If
+                ' Any call that meets the sprint conditions resets the recovery timer, even with
+                ' no drain.
+                timerRecoverEnergy = Now
+            Else ' break in speed
+                hg()
+
+                ' The move rate is 1.5 while sprinting, 1.25 once energy runs out and 1.1
+                ' otherwise.
+                Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.1)
+                gj = False
+            End If
+        End Sub
+
+        Private Sub hi()
+            If fg IsNot Nothing OrElse fh IsNot Nothing Then
+                If fg IsNot Nothing Then fg.stopPlay(False)
+                If fh IsNot Nothing Then fh.Stop()
+                fg = Nothing
+                fh = Nothing
+
+                If BAAAA() AndAlso suitVersion = 1 Then play3DSound(n & "speedStop.wav", user, False, 0.5, 150, False)
+            End If
+        End Sub
+
+        Public Sub tempToggleStealthMode()
+            ' This does nothing when stealth is already off. Otherwise it stamps gk and sets gl.
+            If bStealthMode Then
+                toggleStealth()
+                gk = Now
+                gl = True
+            End If
+        End Sub
+    End Class
+End Class

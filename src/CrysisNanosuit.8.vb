@@ -1,0 +1,230 @@
+Imports System.Drawing
+Imports System.Math
+Imports GTA
+Imports GTA.Math
+Imports GTA.Native
+
+Partial Public Class CrysisNanosuit
+    Inherits Script
+
+
+    Enum TWeaponCompTtype
+        none
+        sights
+        tactical
+        flash
+        silencer
+    End Enum
+
+    Enum TNanosuitMode
+        none
+        armor
+        speed
+        strength
+        stealth
+    End Enum
+
+    Enum TShootMode
+        normal
+        singleShot
+        burstShot
+        tactical
+    End Enum
+
+
+    Partial Private Class g
+        Public Sub tick(pMousePos As Vector2)
+            Dim txtPos As Vector2
+            ' The spin angle wraps into 0 to 360, so 360.1 becomes 0.1.
+            lc += 0.1
+            If lc > 360 Then
+                lc = lc Mod 360
+            End If
+
+
+            Dim itmSize As New Vector2(lb.X * 2.13, lb.Y * 0.25)
+            Dim sTitleNamImg As String = "weapon_comp"
+            If cw.version > 1 Then
+                sTitleNamImg = "v2\wc"
+
+                ' titulo imagem
+                THelper.drawTextureAux(n + "hud\" & sTitleNamImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(195, 82, 101, 82), 100, bi, 0, 1, txtPos)
+
+                THelper.drawTextureAux(n + "hud\" & sTitleNamImg & sTitleImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+
+                'icone
+                THelper.drawTextureAux(n + "hud\v2\wc_n" & id & ".png", BBAAA + New Vector2(0.154, 0.01 * itens.Count * 0.5), itmSize + New Vector2(0.05399, 0.03), 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+
+                bi += 1
+
+            Else 'ver 1
+                'fundo
+                THelper.drawTextureAux(n & "hud\" & sTitleNamImg & "_backg.png", BBAAA, lb, 0, Color.FromArgb(150, 182, 242, 230), 100, bi, 0, 1, txtPos)
+
+                bi += 1
+
+                'Spin loading
+                THelper.drawTextureAuxSpin(n & "hud\weapon_comp_spin.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), lc, Color.FromArgb(200, 151, 198, 204), 100, bi, 0, 1, txtPos)
+                bi += 1
+
+
+            End If
+
+
+            ' The divisor is clamped to at least 2, so an empty or one-item list cannot divide by
+            ' zero. With lb.Y = 0.4 and 5 items this gives 0.04; with 1 item it gives 0.1.
+            Dim fy As Double = lb.Y / Max(2, itens.Count) * 0.5
+            Dim fHead As Double = 0
+            ' Reset every tick so itemIndex reflects only this frame's hover.
+            itemIndex = -1
+            For iItem As Short = 0 To itens.Count - 1
+                Dim itemPos As Vector2 = BBAAA
+
+                If cw.version = 1 Then
+                    itemPos += New Vector2(0.072, iItem * 0.037 + fy)
+                Else
+                    itemPos += New Vector2(0.072, iItem * 0.03 + fy)
+                End If
+
+                Dim mouseDelta As Vector2 = pMousePos - itemPos
+                ' Strict bounds mean a pointer exactly on a row edge does not count.
+                If mouseDelta.X > 0 AndAlso mouseDelta.X < itmSize.X AndAlso mouseDelta.Y > 0 AndAlso mouseDelta.Y < itmSize.Y Then
+                    ' Restart the white flash only when the hover moves to a different row.
+                    If ld <> iItem Then
+                        ld = iItem
+                        lf = 1
+                    End If
+
+                    itemIndex = iItem
+                    ' A selection needs bh as well as hover. bItemChanged is never cleared here,
+                    ' so whoever reads it must reset it.
+                    If bh Then
+                        If itemIndexSelected <> iItem Then
+                            le = itemIndexSelected
+                            itemIndexSelected = iItem
+                            bItemChanged = True
+                        End If
+                    End If
+                End If
+
+                Dim cA As System.Drawing.Color = Color.FromArgb(100, 99, 130, 133)
+                If itemIndex = iItem Then
+                    cA = Color.FromArgb(100, 145, 141, 116)
+                    If lf > 0 Then
+                        ' The flash fades by 0.045 per tick, so it lasts about 23 ticks. It can
+                        ' end slightly below zero for one frame.
+                        lf -= 0.045
+                        cA = Color.FromArgb(100, cA.R + (255 - cA.R) * lf, cA.G + (255 - cA.G) * lf, cA.B + (255 - cA.B) * lf)
+                    End If
+                End If
+
+                'barra + bg
+
+                If cw.version = 1 Then
+                    THelper.drawTextureAux(n & "hud\weapon_comp_item.png", itemPos, itmSize, 0, cA, 100, bi, 0, 1, txtPos)
+                    bi += 1
+                End If
+
+                If cw.version = 1 Then
+
+                    If itemIndexSelected = iItem Then
+                        ' bg item selecionado
+                        THelper.drawTextureAux(n & "hud\weapon_comp_itemSelBar.png", itemPos, itmSize, 0, Color.FromArgb(150, 252, 254, 144), 100, bi, 0, 1, txtPos)
+                        bi += 1
+
+                        Dim v3 As New Vector3(itemPos.X, itemPos.Y, 0)
+                        Dim v4 As New Vector3(BBAAA.X, BBAAA.Y, 0)
+                        ' Heading from the menu origin to the selected row, offset by 52 and
+                        ' divided by 3. It stays 0 when nothing is selected, and it sets the
+                        ' indicator's rotation.
+                        fHead = (THelper.directionToHeading(Vector3.Normalize(v3 - v4)) + 52) / 3
+
+                    End If
+
+                    'imagem (icone)
+
+                    THelper.drawTextureAux(n + "hud\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 255, 255, 255), 100, bi, 0, 1, txtPos)
+                Else
+
+                    If itemIndexSelected = iItem Then
+                        cA = Color.FromArgb(190, 118, 164, 138)
+                    ElseIf itemIndex = iItem Then
+                        cA = Color.FromArgb(190, 69, 112, 92)
+                    Else
+                        cA = Color.FromArgb(190, 20, 35, 28)
+                    End If
+
+                    THelper.drawTextureAux(n + "hud\v2\wc_item.png", itemPos, itmSize, 0, cA, 100, bi, 0, 1, txtPos)
+                    bi += 1
+                    THelper.drawTextureAux(n + "hud\v2\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+                End If
+
+                ' bi is advanced after every draw, so no two textures in a tick share a value.
+                bi += 1
+            Next
+
+            If cw.version = 1 Then
+                THelper.drawTextureAuxSpin(n & "hud\weapon_comp_indicator.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), fHead, Color.FromArgb(200, 202, 253, 246), 100, bi, 0, 1, txtPos)
+                bi += 1
+                TMenu.drawText(id, BBAAA.X + lb.X * 0.5 - 0.004, BBAAA.Y + lb.Y * 0.5 - 0.02, Color.White, False, True, 0.6, 4)
+            End If
+
+        End Sub
+
+        Private BBAAA, CBAA1, lb As Vector2
+
+
+        Private lc As Double
+
+        Private ld, le As Short
+        Private lf As Double
+
+
+    End Class
+
+
+    Private Class i
+        Public weaponHash As Native.WeaponHash
+        Public totalAmmo As Integer
+        Public bAdded As Boolean = False
+
+        ''' <summary>
+        ''' If B10AA already has an entry for this weapon's hash, only that entry's ammo is
+        ''' refreshed and this object is never added, so bAdded stays False and callers should check
+        ''' it before using this object.
+        ''' </summary>
+        Public Sub New(pWeapon As Weapon)
+            For Each oItem As i In B10AA
+                If oItem.weaponHash = pWeapon.Hash Then
+                    oItem.totalAmmo = pWeapon.Ammo
+                    Exit Sub
+                End If
+            Next
+
+            weaponHash = pWeapon.Hash
+            totalAmmo = pWeapon.Ammo
+            B10AA.Add(Me)
+            bAdded = True
+        End Sub
+
+        ''' <summary>
+        ''' The stored total is always overwritten. Only a strict rise returns True: 30 then 60
+        ''' gives True, then 45 gives False and stores 45.
+        ''' </summary>
+        Public Function ammoIncreased(pAmmo As Integer) As Boolean
+            If totalAmmo < pAmmo Then
+                totalAmmo = pAmmo
+                Return True
+            Else
+                totalAmmo = pAmmo
+                Return False
+            End If
+        End Function
+
+        Public Sub remove()
+            B10AA.Remove(Me)
+        End Sub
+
+    End Class
+
+End Class
