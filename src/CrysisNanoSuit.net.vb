@@ -12,7 +12,7 @@ Partial Public Class CrysisNanosuit
     Private Shared curWeapon As Weapon
 
     Dim VAR_canDoNanoPose As Boolean
-    Dim VAR_curNanoPoseYaw As Double
+    Dim VAR_curNanoPoseYaw As Double = -500
     Dim VAR_doingNanoPose As Boolean
     Dim VAR_curNanoPoseCamMode As Short
     Dim VAR_enterNanoPose_GameplayCam As Camera
@@ -31,13 +31,13 @@ Partial Public Class CrysisNanosuit
     Private Sub updateAimControl()
         ' Aim control applies only to firearms. Unarmed, melee and thrown weapons leave it
         ' untouched.
-        If curWeapon.Hash <> WeaponHash.Unarmed AndAlso curWeapon.Group <> WeaponGroup.Melee AndAlso curWeapon.Group <> WeaponGroup.Thrown Then
+        If ct.Hash <> WeaponHash.Unarmed AndAlso ct.Group <> WeaponGroup.Melee AndAlso ct.Group <> WeaponGroup.Thrown Then
             ' Aim control is enabled only when not grabbing, throwing or airborne. Otherwise it is
             ' disabled, but only if it had been enabled.
-            If playerSuit.grabPedStep = 0 AndAlso playerSuit.throwEntStep = 0 AndAlso Not playerSuit.inMidAir Then
+            If cv.grabPedStep = 0 AndAlso cv.throwEntStep = 0 AndAlso Not cv.inMidAir Then
                 VAR_bTargetingEntity = True
                 enableAimControl()
-                VAR_aimControlWeapon = curWeapon.Hash
+                VAR_aimControlWeapon = ct.Hash
                 VAR_aimControlTarget = Nothing
             ElseIf VAR_bTargetingEntity Then
                 disableAimControl()
@@ -48,12 +48,12 @@ Partial Public Class CrysisNanosuit
     Private Sub startJump()
         VAR_canDoNanoPose = False
         ' A strength of 0.95 or more is kept, and anything lower is reset to 0.5.
-        If playerSuit.jumpStrength < 0.95 Then playerSuit.jumpStrength = 0.5
-        playerSuit.bJump = True
+        If cv.jumpStrength < 0.95 Then cv.jumpStrength = 0.5
+        cv.bJump = True
     End Sub
 
     Private Function isAttackJustPressed() As Boolean
-        If usingGamepad Then
+        If ai Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK, False)
@@ -61,7 +61,7 @@ Partial Public Class CrysisNanosuit
     End Function
 
     Private Function isCoverJustPressed() As Boolean
-        If usingGamepad Then
+        If ai Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_DETONATE, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, False)
@@ -73,7 +73,7 @@ Partial Public Class CrysisNanosuit
     ''' here and as just pressed below.
     ''' </summary>
     Private Function isActionButtonPressed() As Boolean
-        If usingGamepad Then
+        If ai Then
             Return THelper.isButtonPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT)
         Else
             Return THelper.isButtonPressed(THelper.controls.INPUT_REPLAY_TOOLS)
@@ -81,7 +81,7 @@ Partial Public Class CrysisNanosuit
     End Function
 
     Private Function isActionButtonJustPressed() As Boolean
-        If usingGamepad Then
+        If ai Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_REPLAY_TOOLS, False)
@@ -92,7 +92,7 @@ Partial Public Class CrysisNanosuit
         VAR_curNanoPoseCamMode = CShort([Function].Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE))
         ' View mode 4 is first person. While airborne in it, the camera is anchored at the neck
         ' and yaw comes from input instead of the gameplay camera.
-        If playerSuit.inMidAir AndAlso VAR_curNanoPoseCamMode = 4 Then
+        If cv.inMidAir AndAlso VAR_curNanoPoseCamMode = 4 Then
             If VAR_curNanoPoseYaw = -500 Then VAR_curNanoPoseYaw = Game.Player.Character.Heading
             THelper.camDistCoef = 0
             THelper.camRightOff = 0
@@ -103,10 +103,10 @@ Partial Public Class CrysisNanosuit
             ' yaw.
             dir.Z = GameplayCamera.Direction.Z
             THelper.camForcedDir = dir
-            VAR_curNanoPoseYaw += THelper.getMouseChange_X(usingGamepad) * -0.3
+            VAR_curNanoPoseYaw += THelper.getMouseChange_X(ai) * -0.3
             Game.Player.Character.Heading = CSng(VAR_curNanoPoseYaw)
             ' jumpDir is cleared on every frame this camera is active.
-            playerSuit.jumpDir = Vector3.Zero
+            cv.jumpDir = Vector3.Zero
             VAR_doingNanoPose = True
         ElseIf VAR_doingNanoPose Then
             VAR_doingNanoPose = False
@@ -119,10 +119,10 @@ Partial Public Class CrysisNanosuit
 
     Private Sub updateBinoculars()
         Dim fovReduction As Double
-        If VAR_enterNanoPose_GameplayCam Is Nothing Then
+        If di Is Nothing Then
             ' The first call only creates the camera and records the starting yaw and pitch. Input
             ' handling and rendering through it begin on the next call.
-            VAR_enterNanoPose_GameplayCam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, 50)
+            di = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, 50)
             VAR_enterNanoPose_CamYaw = THelper.directionToHeading(GameplayCamera.Direction)
             VAR_enterNanoPose_CamPitch = GameplayCamera.Rotation.X
         Else
@@ -134,9 +134,9 @@ Partial Public Class CrysisNanosuit
             End If
             ' Base sensitivity is 4, 2 at mode 4 and 0.5 at mode 6, times 0.8 on a gamepad.
             ' Example: a mouse change of 10 at mode 2 turns the yaw by -0.4.
-            If usingGamepad Then sensitivity *= 0.8
-            VAR_enterNanoPose_CamYaw += THelper.getMouseChange_X(usingGamepad) * -0.01 * sensitivity
-            VAR_enterNanoPose_CamPitch += THelper.getMouseChange_Y(usingGamepad) * -0.01 * sensitivity
+            If ai Then sensitivity *= 0.8
+            VAR_enterNanoPose_CamYaw += THelper.getMouseChange_X(ai) * -0.01 * sensitivity
+            VAR_enterNanoPose_CamPitch += THelper.getMouseChange_Y(ai) * -0.01 * sensitivity
             ' The character is turned to face the view only on foot, so a vehicle's heading is
             ' never changed.
             If Not THelper.Exists(Game.Player.Character.CurrentVehicle) Then Game.Player.Character.Heading = CSng(VAR_enterNanoPose_CamYaw)
@@ -152,7 +152,7 @@ Partial Public Class CrysisNanosuit
             End If
             ' Mode 2 gives a field of view of 15 and mode 4 gives 5. Any other mode leaves the
             ' reduction at 0 and the view at 40.
-            VAR_enterNanoPose_GameplayCam.FieldOfView = CSng(40 - fovReduction)
+            di.FieldOfView = CSng(40 - fovReduction)
             ' Weapon switching, attacks and aim are disabled so the wheel and aim buttons only
             ' drive the zoom.
             THelper.toggleControl(THelper.controls.INPUT_NEXT_WEAPON, False)
@@ -170,7 +170,7 @@ Partial Public Class CrysisNanosuit
             THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_HEAVY, False)
             THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
             THelper.toggleControl(THelper.controls.INPUT_AIM, False)
-            Dim isV1 As Boolean = playerSuitData.version = 1
+            Dim isV1 As Boolean = cw.version = 1
             If Not isV1 Then
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_AIM, False) Then
                     VAR_enterNanoPose_GameplayCam_Mode = 4
@@ -182,13 +182,13 @@ Partial Public Class CrysisNanosuit
             ' is held between 2 and 6, and a sound plays only when it actually changes. On a
             ' gamepad, aim cycles 2, 4, 6 and back to 2.
             If isV1 AndAlso Now.Subtract(VAR_nanopose_timerEnterExit).TotalMilliseconds > 200 Then
-                If Not usingGamepad Then
+                If Not ai Then
                     If THelper.isButtonJustPressed(THelper.controls.INPUT_WEAPON_WHEEL_PREV, False) Then
                         VAR_enterNanoPose_GameplayCam_Mode += 2
                         If VAR_enterNanoPose_GameplayCam_Mode > 6 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 6
                         Else
-                            THelper.playWaveFile(soundsPath & "binocular_zoom_in.wav", False)
+                            THelper.playWaveFile(n & "binocular_zoom_in.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_WEAPON_WHEEL_NEXT, False) Then
@@ -196,7 +196,7 @@ Partial Public Class CrysisNanosuit
                         If VAR_enterNanoPose_GameplayCam_Mode < 2 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 2
                         Else
-                            THelper.playWaveFile(soundsPath & "binocular_zoom_out.wav", False)
+                            THelper.playWaveFile(n & "binocular_zoom_out.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     End If
@@ -205,36 +205,36 @@ Partial Public Class CrysisNanosuit
                         VAR_enterNanoPose_GameplayCam_Mode += 2
                         If VAR_enterNanoPose_GameplayCam_Mode > 6 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 2
-                            THelper.playWaveFile(soundsPath & "binocular_zoom_out.wav", False)
+                            THelper.playWaveFile(n & "binocular_zoom_out.wav", False)
                         Else
-                            THelper.playWaveFile(soundsPath & "binocular_zoom_in.wav", False)
+                            THelper.playWaveFile(n & "binocular_zoom_in.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     End If
                 End If
             End If
-            VAR_enterNanoPose_GameplayCam.Direction = camDir
+            di.Direction = camDir
             ' The camera sits 0.4 above a point 0.4 up and 0.5 along the gameplay camera direction
             ' from the ped. That point is converted to ped-local coordinates so the attachment
             ' follows the ped.
-            VAR_enterNanoPose_GameplayCam.AttachTo(Game.Player.Character, Vector3.RelativeTop * 0.4F + Game.Player.Character.GetOffsetFromWorldCoords(Game.Player.Character.Position + Vector3.WorldUp * 0.4F + GameplayCamera.Direction * 0.5F))
-            World.RenderingCamera = VAR_enterNanoPose_GameplayCam
+            di.AttachTo(Game.Player.Character, Vector3.RelativeTop * 0.4F + Game.Player.Character.GetOffsetFromWorldCoords(Game.Player.Character.Position + Vector3.WorldUp * 0.4F + GameplayCamera.Direction * 0.5F))
+            World.RenderingCamera = di
         End If
     End Sub
 
     Private Sub playModeSound()
         ' A mode sound plays only when at least 2000 ms have passed since timerLastModeSound.
         If Now.Subtract(timerLastModeSound).TotalMilliseconds < 2000 Then
-        ElseIf playerSuit.mode = TNanosuitMode.armor Then
+        ElseIf cv.mode = TNanosuitMode.armor Then
             ' The previous armor sound is stopped first, so repeated armor switches do not stack.
             If VAR_playerAimTarget IsNot Nothing Then VAR_playerAimTarget.stopPlay(False)
-            VAR_playerAimTarget = THelper.play3DSound(soundsPath & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf playerSuit.mode = TNanosuitMode.speed Then
-            THelper.play3DSound(soundsPath & "maxiSpeed.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf playerSuit.mode = TNanosuitMode.stealth Then
-            THelper.play3DSound(soundsPath & "cloakEngaged.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf playerSuit.mode = TNanosuitMode.strength Then
-            THelper.play3DSound(soundsPath & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
+            VAR_playerAimTarget = THelper.play3DSound(n & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf cv.mode = TNanosuitMode.speed Then
+            THelper.play3DSound(n & "maxiSpeed.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf cv.mode = TNanosuitMode.stealth Then
+            THelper.play3DSound(n & "cloakEngaged.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf cv.mode = TNanosuitMode.strength Then
+            THelper.play3DSound(n & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
         End If
     End Sub
 
@@ -248,7 +248,7 @@ Partial Public Class CrysisNanosuit
         Public Sub New(pSuit As TSuitClass.TSuit, pVersion As Short)
             suit = pSuit
             version = pVersion
-            pList.Add(Me)
+            mNanosuits.Add(Me)
         End Sub
         Public suit As TSuitClass.TSuit
         Public version As Short = 1
@@ -276,7 +276,6 @@ Partial Public Class CrysisNanosuit
         Public suitVersion As Byte = 1
         Private timerExplosion As Date
         Private auxStep As Short = 0
-        Private airStompStep As Short = 0
         Private timerAirStomp As Date
         Private targetEnt As Entity = Nothing
         Private targetStep As Short = 0
@@ -324,7 +323,7 @@ Partial Public Class CrysisNanosuit
         Public grabPedEntAux As Vehicle = Nothing
         Public throwEntStep As Short = 0
         Private thrownEnt As Entity = Nothing
-        Private Shared effectList As New List(Of TEffect)
+        Private Shared effectList As New List(Of ᙃ)
 
         ''' <summary>
         ''' Starting armor is at least 100, and maxArmor takes that value. Example: a ped with 150
@@ -339,8 +338,9 @@ Partial Public Class CrysisNanosuit
             maxArmor = CInt(armorAmount)
             energyAmount = 100
             THelper.setPedMovementClipset(user, "move_action@generic@core", 1)
-            suitList.Add(Me)
+            NanoBeams.Add(Me)
             user.FreezePosition = False
+            wearSuit(pSuitData.suit)
         End Sub
 
         ''' <summary>
@@ -349,14 +349,15 @@ Partial Public Class CrysisNanosuit
         ''' </summary>
         Public Sub remove()
             If THelper.Exists(user) Then THelper.resetPedMovementClipset(user, 1)
-            If bCrouching Then
+            If crouchEnabled Then
                 toggleCrouch()
                 THelper.anim_stopPedAnim(user, "move_crouch_proto", "idle", 2)
                 THelper.anim_stopPedAnim(user, "move_crouch_proto", "run", 2)
                 THelper.anim_stopPedAnim(user, "move_crouch_proto", "sprint", 2)
             End If
             resetEffects()
-            suitList.Remove(Me)
+            If suit IsNot Nothing Then suit.removeSuitParts()
+            NanoBeams.Remove(Me)
         End Sub
 
         ''' <summary>
@@ -365,7 +366,7 @@ Partial Public Class CrysisNanosuit
         ''' </summary>
         Private Sub resetEffects()
             Try
-                If Not bStealthMode Then stopStealthFx()
+                If Not bStealthMode Then hd()
                 [Function].Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.25)
                 user.ResetAlpha()
                 THelper.setEntityProofs(user, False, False, False, False, False, False, False, False)
@@ -387,9 +388,9 @@ Partial Public Class CrysisNanosuit
                 Else
                     If isPlayer() Then
                         If Not bStealthMode Then
-                            THelper.play3DSound(soundsPath & "v2CloakOff.wav", Game.Player.Character, False, 1, 150, False)
+                            THelper.play3DSound(n & "v2CloakOff.wav", Game.Player.Character, False, 1, 150, False)
                         Else
-                            THelper.play3DSound(soundsPath & "v2CloakOn.wav", Game.Player.Character, False, 1, 150, False)
+                            THelper.play3DSound(n & "v2CloakOn.wav", Game.Player.Character, False, 1, 150, False)
                             If isPlayer() Then
                                 [Function].Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                             End If
@@ -420,7 +421,7 @@ Partial Public Class CrysisNanosuit
             Dim isV2 As Boolean
             Dim i As Integer
             Dim curPed As Ped
-            Dim attacker As TAttacker
+            Dim attacker As a
             Dim recoverDelay As Short
             [Function].Call(CType(1028689870813569457UL, Hash), user, 200.0)
             ' Walks backwards so an effect can take itself out of effectList during its own tick
@@ -449,8 +450,8 @@ Partial Public Class CrysisNanosuit
             End If
             updateControls()
             updateCrouch()
-            updateGrab()
-            updateThrow()
+            doGrab()
+            doThrowEntity()
             updateMelee()
             updateFallDamage()
             ' A pending stealth request waits 1000 ms from timerPendingStealth before toggling,
@@ -484,13 +485,13 @@ Partial Public Class CrysisNanosuit
             If [Function].Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, boneArg) Then
                 hitBone = CType(boneArg.GetResult(Of Integer)(), Bone)
                 wasHit = True
-                refreshNearbyPeds(500)
+                hc(500)
                 For Each curPed In nearbyPeds
                     Try
                         ' Each ped is checked inside its own Try, so a ped that vanishes during
                         ' the loop does not end the scan.
                         If THelper.Exists(curPed) AndAlso curPed.Handle <> user.Handle AndAlso [Function].Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY, user, curPed, 1) Then
-                            attacker = New TAttacker(curPed)
+                            attacker = New a(curPed)
                         End If
                     Catch ex As Exception
                     End Try
@@ -563,7 +564,7 @@ Partial Public Class CrysisNanosuit
             If v2ArmorEnabled Then
                 ' Version 2 armor drains 2 energy on each tick where tickCount is a multiple of
                 ' 500. At zero it switches itself off.
-                If tickCount Mod 500 = 0 Then
+                If ah Mod 500 = 0 Then
                     energyAmount -= 2
                     If energyAmount < 0 Then
                         energyAmount = 0
@@ -573,13 +574,13 @@ Partial Public Class CrysisNanosuit
                 End If
             End If
             If mode = TNanosuitMode.speed OrElse isV2 Then
-                tickSpeedMode()
+                hh()
             End If
             If mode = TNanosuitMode.strength Then
-                tickStrengthMode()
+                ha()
             End If
             If mode = TNanosuitMode.stealth OrElse bStealthMode Then
-                tickStealthMode()
+                hb()
             End If
             user.Armor = CInt(armorAmount)
             ' Empty energy forces the suit out of stealth and back to armor mode, and sets
@@ -594,14 +595,14 @@ Partial Public Class CrysisNanosuit
                         toggleStealth()
                     End If
                     If suitVersion = 1 AndAlso bModeSounds AndAlso isPlayer() Then
-                        THelper.play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
+                        THelper.play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
                     End If
                     bModeChanged = True
                 End If
             ElseIf energyAmount <= 20 Then
-                startLowEnergyEffect()
+                he()
             Else
-                stopLowEnergyEffect()
+                hf()
             End If
             ' Energy recovers 0.45 per tick, or 0.7 on version 2, never while stealthed, and only
             ' after 1000 ms (2000 ms on version 2) since timerRecoverEnergy. Example: version 2
@@ -627,12 +628,12 @@ Partial Public Class CrysisNanosuit
                 If energyAmount <= 0 Then
                     If bEnergyAvailable Then
                         bEnergyAvailable = False
-                        THelper.play3DSound(soundsPath & "v2EnergyGone.wav", user, False, 0.5, 150, False)
+                        THelper.play3DSound(n & "v2EnergyGone.wav", user, False, 0.5, 150, False)
                     End If
                 ElseIf energyAmount > 10 Then
                     If Not bEnergyAvailable Then
                         bEnergyAvailable = True
-                        THelper.play3DSound(soundsPath & "v2EnergyBack.wav", user, False, 0.5, 150, False)
+                        THelper.play3DSound(n & "v2EnergyBack.wav", user, False, 0.5, 150, False)
                     End If
                 End If
             End If
@@ -656,12 +657,12 @@ Partial Public Class CrysisNanosuit
         ''' </summary>
         Public Function canAirStomp() As Object
             Dim ray As RaycastResult = World.Raycast(user.Position + Vector3.WorldUp, user.Position + Vector3.WorldDown * 10.0F, IntersectOptions.Everything, user)
-            Return suitVersion > 1 AndAlso airStompStep = 0 AndAlso inMidAir AndAlso (user.Velocity.Z > 0 OrElse Not ray.DitHitAnything)
+            Return suitVersion > 1 AndAlso airStompPhase = 0 AndAlso inMidAir AndAlso (user.Velocity.Z > 0 OrElse Not ray.DitHitAnything)
         End Function
 
         Public Sub airStomp()
             If canAirStomp() Then
-                airStompStep = 1
+                airStompPhase = 1
                 ' Tasks are cleared at once so the stomp is not blended with a running jump or
                 ' animation.
                 user.Task.ClearAllImmediately()

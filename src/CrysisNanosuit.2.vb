@@ -8,19 +8,19 @@ Partial Public Class CrysisNanosuit
     Inherits Script
 
 #Region "Variables"
-    Private am As List(Of Ped)
+    Private am As New List(Of Ped)
     Private an As DateTime
     Private ao As Ped
-    Private ap As Boolean
+    Private ap As Boolean = True
     Private aq As Double
     Private ar As Boolean
     Private at As Boolean
-    Private BFAAA As List(Of CrysisNanosuit.d)
+    Private BFAAA As New List(Of CrysisNanosuit.d)
     Private au As Boolean
     Private av As DateTime
     Private aw As Boolean
     Private ax As Integer
-    Private bl As List(Of WeaponHash)
+    Private bl As New List(Of WeaponHash)
     Private cl As Boolean
     Private Shared ct As Weapon
     Private di As Camera
@@ -28,8 +28,8 @@ Partial Public Class CrysisNanosuit
     Private dl As Double
     Private Shared n As String
     Private Shared ai As Boolean
-    Private Shared cv As CrysisNanosuit.ᙅ
-    Private Shared cw As CrysisNanosuit.ᙄ
+    Private Shared cv As TNanosuit
+    Private Shared cw As TSuitData
 #End Region
 
     Private Sub dy()
@@ -86,7 +86,7 @@ Partial Public Class CrysisNanosuit
                 Game.Player.Character.IsVisible = True
                 Game.Player.Character.ResetAlpha()
                 If Not THelper.Exists(Game.Player.Character.CurrentVehicle) Then GameplayCamera.RelativeHeading = 0
-                GameplayCamera.RelativePitch = CSng(dl)
+                GameplayCamera.RelativePitch = CSng(VAR_enterNanoPose_CamPitch)
                 ' Rendering is switched back to the gameplay camera before di is destroyed.
                 If di IsNot Nothing Then
                     World.RenderingCamera = Nothing
@@ -123,7 +123,7 @@ Partial Public Class CrysisNanosuit
             aq += 0.05
             If aq > 1 Then aq = 1
         End If
-        fc()
+        updateBinoculars()
 
         shade = -80
         ' shade = -80 gives RGB (152, 175, 151) at alpha 120.
@@ -139,7 +139,7 @@ Partial Public Class CrysisNanosuit
         hudColor = Color.FromArgb(200, 232, 255, 231)
         ' The texture name is built from dj, so dj = 2 loads "bin_zoom02x.png". Only single-digit
         ' values fit the "0" prefix.
-        THelper.drawTextureAux(n & "HUD\bin_zoom0" & CStr(CInt(dj)) & "x.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
+        THelper.drawTextureAux(n & "HUD\bin_zoom0" & CStr(CInt(VAR_enterNanoPose_GameplayCam_Mode)) & "x.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
         THelper.drawTextureAux(n & "HUD\bin_VIS.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
         THelper.drawTextureAux(n & "HUD\bin_zoomAndMode.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
 
@@ -150,7 +150,7 @@ Partial Public Class CrysisNanosuit
         ' 10 bar at 0.481 + 0.0244 - 0.1 = 0.4055. Bars are drawn only inside 0.5 ± 0.22*aq, so
         ' they appear as the visor opens.
         For barAngle As Double = -270 To 270 Step 2
-            pitchOffset = (dl * 0.5 - barAngle) * 0.01
+            pitchOffset = (VAR_enterNanoPose_CamPitch * 0.5 - barAngle) * 0.01
             angleOffset = barAngle / 90 * 0.22
             barY = 0.481 + angleOffset + pitchOffset
             If barY > 0.5 - 0.22 * aq AndAlso barY < 0.5 + 0.22 * aq Then
@@ -165,7 +165,7 @@ Partial Public Class CrysisNanosuit
         ' Labels every 10 degrees use a 45-degree scale and a narrower window (±0.2*aq) than the
         ' bars.
         For labelAngle As Double = -270 To 270 Step 10
-            pitchOffset = (dl * 0.5 - labelAngle) * 0.01
+            pitchOffset = (VAR_enterNanoPose_CamPitch * 0.5 - labelAngle) * 0.01
             angleOffset = labelAngle / 45 * 0.22
             barY = 0.481 + angleOffset + pitchOffset
             If barY > 0.5 - 0.2 * aq AndAlso barY < 0.5 + 0.2 * aq Then
@@ -251,7 +251,7 @@ Partial Public Class CrysisNanosuit
         ' The gameplay camera is pinned, the player is turned toward di's direction and the player
         ' is hidden every frame while the visor is open.
         GameplayCamera.RelativeHeading = 0
-        GameplayCamera.RelativePitch = CSng(dl)
+        GameplayCamera.RelativePitch = CSng(VAR_enterNanoPose_CamPitch)
         If di IsNot Nothing Then Game.Player.Character.Heading = CSng(THelper.directionToHeading(di.Direction))
         Game.Player.Character.IsVisible = False
         Game.Player.Character.Alpha = 0
@@ -281,16 +281,16 @@ Partial Public Class CrysisNanosuit
                 THelper.drawTextureAux(n & "HUD\v2\bin_bg.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
                 ' Only dj values 2 and 4 have a label and an arrow position. Any other value draws
                 ' neither.
-                If dj = 2 Then
+                If VAR_enterNanoPose_GameplayCam_Mode = 2 Then
                     TMenu.drawText("1x", 0.33, 0.553, hudColor, False, True, 0.3, 0)
                     THelper.drawTextureAux(n & "HUD\v2\bin_arrow.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
-                ElseIf dj = 4 Then
+                ElseIf VAR_enterNanoPose_GameplayCam_Mode = 4 Then
                     TMenu.drawText("3x", 0.33, 0.48, hudColor, False, True, 0.3, 0)
                     THelper.drawTextureAux(n & "HUD\v2\bin_arrow.png", New Vector2(0, -0.073F), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
                 End If
                 hudColor = Color.FromArgb(180, hudColor.R, hudColor.G, hudColor.B)
                 THelper.drawTextureAux(n & "HUD\v2\bin_sides.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
-                fc()
+                updateBinoculars()
             End If
         End If
     End Sub
@@ -329,7 +329,7 @@ Partial Public Class CrysisNanosuit
             THelper.drawTextureAux(n & "HUD\bin_topTrans.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\bin_sideBars.png", New Vector2(0, CSng(0.5 - 0.5 * aq)), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\bin_top.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
-            THelper.drawTextureAux(n & "HUD\bin_zoom0" & CStr(CInt(dj)) & "x.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
+            THelper.drawTextureAux(n & "HUD\bin_zoom0" & CStr(CInt(VAR_enterNanoPose_GameplayCam_Mode)) & "x.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\bin_VIS.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\bin_zoomAndMode.png", New Vector2(0, 0), New Vector2(0.001F, 0.001F), 0, hudColor, 100, 0, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\hud_backg_melee.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
@@ -410,9 +410,9 @@ Partial Public Class CrysisNanosuit
                     If Now.Subtract(av).TotalMilliseconds > 10000 Then
                         av = Now
                         aw = True
-                        If Not [Function].Call(Of Boolean)(CType(3955096325251305710UL, Hash), ax) Then
-                            [Function].Call(CType(6071771004139350467UL, Hash), ax, 31, 0)
-                            [Function].Call(CType(6071771004139350467UL, Hash), ax, 31, 1)
+                        If Not [Function].Call(Of Boolean)(CType(3955096325251305710UL, Hash), stunGunHash) Then
+                            [Function].Call(CType(6071771004139350467UL, Hash), stunGunHash, 31, 0)
+                            [Function].Call(CType(6071771004139350467UL, Hash), stunGunHash, 31, 1)
                         End If
                         target = GameplayCamera.Position + GameplayCamera.Direction * 100.0F
                         ' The capsule starts one unit in front of the camera and leaves out the
@@ -421,7 +421,7 @@ Partial Public Class CrysisNanosuit
                         If hit.DitHitAnything Then target = hit.HitCoords
                         ' The bullet travels only from just before the target to two units past
                         ' it, so it lands where the capsule hit.
-                        THelper.fireSingleBullet(target - GameplayCamera.Direction, target + GameplayCamera.Direction * 2.0F, Nothing, 100, 100, ax, True, True, True, True)
+                        THelper.fireSingleBullet(target - GameplayCamera.Direction, target + GameplayCamera.Direction * 2.0F, Nothing, 100, 100, stunGunHash, True, True, True, True)
                         THelper.playWaveFile(n & "tacticalShoot.wav", False)
                     End If
                 End If

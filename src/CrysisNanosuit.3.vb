@@ -11,7 +11,7 @@ Partial Public Class CrysisNanosuit
     Private af As List(Of Double)
     Private ag As List(Of Double)
     Private bb As Vector2
-    Private bj As List(Of v2Item)
+    Private bj As New List(Of g)
     Private bm As Boolean
     Private CHAA1 As Integer
     Private bo As Integer
@@ -36,8 +36,8 @@ Partial Public Class CrysisNanosuit
     Private dh As Short
     Private Shared ah As Short
     Private Shared cc As Vector2
-    Private Shared cs As List(Of v2MenuElement)
-    Private Shared B10AA As List(Of counterFire)
+    Private Shared cs As New List(Of a)
+    Private Shared B10AA As New List(Of i)
 #End Region
 
     Private Function toString(value As Double, precision As Short) As String
@@ -61,7 +61,7 @@ Partial Public Class CrysisNanosuit
             currentItem.itemIndexSelected = 0
             currentItem.itemIndex = 0
             If (currentItem.iType = TWeaponCompTtype.silencer) Then
-                For Each itemTypeComp In ae
+                For Each itemTypeComp In gyros
                     ' Hashes are stored as Double and go through CUInt, so each must fit the
                     ' UInteger range or the conversion throws.
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
@@ -71,7 +71,7 @@ Partial Public Class CrysisNanosuit
                     End If
                 Next
             ElseIf (currentItem.iType = TWeaponCompTtype.flash) Then
-                For Each itemTypeComp In af
+                For Each itemTypeComp In gyrosAux
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
                         currentItem.itemIndexSelected = 1
                         currentItem.itemIndex = 1
@@ -84,7 +84,7 @@ Partial Public Class CrysisNanosuit
                     currentItem.itemIndex = 1
                 End If
             ElseIf (currentItem.iType = TWeaponCompTtype.sights) Then
-                For Each itemTypeComp In ag
+                For Each itemTypeComp In gyrosAux2
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
                         currentItem.itemIndexSelected = 1
                         currentItem.itemIndex = 1
@@ -121,18 +121,18 @@ Partial Public Class CrysisNanosuit
     Private Function v2PressedCover() As Boolean
         If (cw.version = 1) Then
             If (ai) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
-            Return THelper.isButtonJustPressed(CType(CHAA1, THelper.controls), True)
+            Return THelper.isButtonJustPressed(CType(hkActivateSuitPowers, THelper.controls), True)
         End If
         If (ai) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
-        Return THelper.isButtonJustPressed(CType(bo, THelper.controls), True)
+        Return THelper.isButtonJustPressed(CType(hkActivateSuitPowersSuitV2, THelper.controls), True)
     End Function
     Private Function v2HoldingCover() As Boolean
         If (cw.version = 1) Then
             If (ai) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
-            Return THelper.isButtonPressed(CType(CHAA1, THelper.controls))
+            Return THelper.isButtonPressed(CType(hkActivateSuitPowers, THelper.controls))
         End If
         If (ai) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
-        Return THelper.isButtonPressed(CType(bo, THelper.controls))
+        Return THelper.isButtonPressed(CType(hkActivateSuitPowersSuitV2, THelper.controls))
     End Function
     Private Function v2PressedContext() As Boolean
         ' With ai set, INPUT_TALK replaces INPUT_CONTEXT.
@@ -164,7 +164,7 @@ Partial Public Class CrysisNanosuit
 
         ' The crosshair is drawn only while ap is set and dh is 4, and it is hidden while zoomed
         ' in under the tracked-weapon case.
-        If ((ap) AndAlso (dh = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso cq))) Then
+        If ((ap) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso cq))) Then
             ' This takes effect for the current frame only, so it has to run every frame the
             ' custom crosshair is shown.
             Native.Function.Call(Hash.HIDE_HUD_COMPONENT_THIS_FRAME, New InputArgument() {14})
@@ -483,8 +483,8 @@ Partial Public Class CrysisNanosuit
                 Dim currentCode As UInteger = currentWeapon
                 Dim tempWeapon As Weapon = Game.Player.Character.Weapons(currentWeapon)
                 If (tempWeapon IsNot Nothing) AndAlso (tempWeapon.Ammo > 0) Then
-                    Dim nCounter As counterFire
-                    nCounter = New counterFire(Game.Player.Character.Weapons(currentWeapon))
+                    Dim nCounter As i
+                    nCounter = New i(Game.Player.Character.Weapons(currentWeapon))
                     If ((Not C10A1) AndAlso (nCounter.bAdded)) Then
                         v2AmmoReloaded()
                     End If

@@ -6,20 +6,14 @@ Imports GTA.Native
 Public Partial Class CrysisNanosuit
     Inherits Script
 
-    Partial Private Class TSuitUser
+    Partial Private Class TNanosuit
 
-        Public user As Ped  'script user, note that there may be more users that have a suit, don't assume he is the player.
-        Public mode As TNanosuitMode 'current suit mode
 
-        Public bModeChanged As Boolean 'is mode changed in the last cycle?
 
         Private curMode As TNanosuitMode 'internal use
 
-        Public energyAmount As Double 'variable quantity, up to 0 <= x <= 100
-        Public timerRecoverEnergy As DateTime 'last time energy usage has ended
 
         Private runSpeedHowl As Media.SoundPlayer
-        Public suitVersion As Byte 'should be 1 or 2
 
 
         'V2 Airborn stomp vars:
@@ -29,14 +23,11 @@ Public Partial Class CrysisNanosuit
         Private airStompGrabValue As Int16 'melee attack phase; 0 = not attacking
         Private airStompPowerCharge As Double
         Private airStompVictimInToss As Boolean
-        Private airStompHittedObjets As List(Of Entity)
-        Public v2ArmorEnabled As Boolean 'is body armor enabled
+        Private airStompHittedObjets As New List(Of Entity)
         Private footStepRight As Boolean
         Private footStepLeft As Boolean
         Private footStepsMuted As Boolean
 
-        Public attackDir As Vector3 'in-game set which direction user is attacking/firing at
-        Public grabbedEnt As Entity
 
 
 
@@ -79,7 +70,7 @@ Public Partial Class CrysisNanosuit
                         THelper.anim_setAnimTime(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 0.19)
 
 
-                        THelper.play3DSound(SRelRoot & "v2AirStompStart.wav", Me.user, False, 1.0, 150.0, False)
+                        THelper.play3DSound(n & "v2AirStompStart.wav", Me.user, False, 1.0, 150.0, False)
 
                         'start the timer
                         Me.airStompTime = Now
@@ -158,7 +149,7 @@ Public Partial Class CrysisNanosuit
                         THelper.anim_setAnimTime(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 0.31)
                         THelper.anim_setAnimSpeed(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 2.0)
 
-                        THelper.play3DSound(SRelRoot & "v2AirStompHit.wav", Me.user, False, 1.0, 150.0, False)
+                        THelper.play3DSound(n & "v2AirStompHit.wav", Me.user, False, 1.0, 150.0, False)
 
                         ' Pauses this whole script for about 25 ms between the hit sound and the
                         ' explosion, so nothing else in it runs during that time.
@@ -182,7 +173,7 @@ Public Partial Class CrysisNanosuit
                                     ' Falloff with distance, floored at 0.2. At 3 m powerF is 1 -
                                     ' 3/15 = 0.8; at 12 m or more it stays 0.2. It scales both the
                                     ' vehicle damage and the throw speed.
-                                    Dim powerF = 1.0 - Math.Min(0.8, vehX.Position.DistanceTo(Me.user.Position) / 15.0F)
+                                    Dim powerF = 1.0 - System.Math.Min(0.8, vehX.Position.DistanceTo(Me.user.Position) / 15.0F)
 
 
                                     THelper.fakeBulletHit(vehX, Me.user, False)
@@ -190,7 +181,7 @@ Public Partial Class CrysisNanosuit
                                     If THelper.isPed(vehX) Then
                                         THelper.setPedToRagdoll(vehX, 1000, 1000, 0, True, True, False)
                                         ' Deals between 100 and 200 damage.
-                                        THelper.damagePed(vehX, 100 + (100 * _RND.NextDouble()), 1)
+                                        THelper.damagePed(vehX, 100 + (100 * rnd.NextDouble()), 1)
                                     ElseIf THelper.isVehicle(vehX) Then
 
                                         Dim r As RaycastResult = World.Raycast(Me.user.Position, vehX.Position, IntersectOptions.Everything, Me.user)
@@ -282,7 +273,7 @@ Public Partial Class CrysisNanosuit
         ''' </summary>
         Private Sub createRoundDecals(Optional ByVal basicMult As Double = 1)
             Dim decals As New List(Of THelper.TDecalTypes)
-            Dim mult As Double = _RND.NextDouble()
+            Dim mult As Double = rnd.NextDouble()
 
 
             ' About the foot level, so the decals land on the ground under the user.
@@ -296,9 +287,9 @@ Public Partial Class CrysisNanosuit
             For i As Int16 = 1 To 5
 
                 'main decals
-                THelper.addDecal(pos.Around(basicMult * _RND.NextDouble * 0.5), decals(_RND.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
-                THelper.addDecal(pos.Around(basicMult * _RND.NextDouble * 0.5) + Vector3.WorldDown * 0.1, decals(_RND.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
-                THelper.addDecal(pos.Around(basicMult * _RND.NextDouble * 0.5) + Vector3.WorldUp * 0.1, decals(_RND.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
+                THelper.addDecal(pos.Around(basicMult * rnd.NextDouble * 0.5), decals(rnd.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
+                THelper.addDecal(pos.Around(basicMult * rnd.NextDouble * 0.5) + Vector3.WorldDown * 0.1, decals(rnd.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
+                THelper.addDecal(pos.Around(basicMult * rnd.NextDouble * 0.5) + Vector3.WorldUp * 0.1, decals(rnd.Next(0, decals.Count)), basicMult + mult, basicMult + mult, 20.0, 1.0, 0.1, 0.1, 0.1)
             Next
 
         End Sub
@@ -338,7 +329,7 @@ Public Partial Class CrysisNanosuit
                         ' A weak press is raised to 0.5, and any press of 1.0 or more jumps to the
                         ' full 2.0. Values in between stay as they are. A full charge with less
                         ' than 10 energy falls back to 0.5 below.
-                        Me.airStompPowerCharge = Math.Max(0.5, pPower)
+                        Me.airStompPowerCharge = System.Math.Max(0.5, pPower)
 
 
                         If Me.airStompPowerCharge >= 1.0 Then
@@ -443,7 +434,7 @@ Public Partial Class CrysisNanosuit
                         Me.airStompGrabValue = 3
 
                         If Me.airStompPowerCharge < 1.0 Then
-                            THelper.play3DSound(SRelRoot & "v2Melee" & _RND.Next(1, 4) & ".wav", Me.user, False, 0.45, 150.0, False)
+                            THelper.play3DSound(n & "v2Melee" & rnd.Next(1, 4) & ".wav", Me.user, False, 0.45, 150.0, False)
                         Else
                             ' A charged punch (charge 2.0) is scaled by the remaining energy and
                             ' then spends all of it. With 60 energy the charge becomes 1.2; with
@@ -452,7 +443,7 @@ Public Partial Class CrysisNanosuit
                             Me.energyAmount = 0.0
 
                             Me.timerRecoverEnergy = Now
-                            CrysisNanosuit.energyRecoverTimer = Now
+                            CrysisNanosuit.CA0A1 = Now
                         End If
 
                         ' Capsule from below the body to the right hand. If it misses, a wider and
@@ -475,7 +466,7 @@ Public Partial Class CrysisNanosuit
                                 THelper.setPedToRagdoll(r.HitEntity, 1000, 1000, 0, True, True, False)
                                 THelper.playPainSound(r.HitEntity, THelper.TPainType.pain_punch_1)
                                 ' Deals 75 to 300 damage; the charge counts as at least 0.5 here.
-                                THelper.damagePed(r.HitEntity, 150 * Math.Max(0.5, Me.airStompPowerCharge), 1)
+                                THelper.damagePed(r.HitEntity, 150 * System.Math.Max(0.5, Me.airStompPowerCharge), 1)
                                 THelper.playSoundFromEntity(-1, "Architect_Fall", r.HitEntity, "FBI_HEIST_SOUNDSET")
 
 
@@ -491,7 +482,7 @@ Public Partial Class CrysisNanosuit
                                         CType(newPos.Z + plusZ, InputArgument))
 
                                     Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
-                                            CType(200 * Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(200 * Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(1, InputArgument))
+                                            CType(200 * System.Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(200 * System.Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(1, InputArgument))
 
                                 Next
 
@@ -502,7 +493,7 @@ Public Partial Class CrysisNanosuit
                                     Dim veh As Vehicle = r.HitEntity
                                     For door As Int16 = 0 To 7 'On GTA V they are 8
                                         ' Each of the 8 doors has a 35% chance to break.
-                                        If _RND.NextDouble < 0.35 Then veh.BreakDoor(door)
+                                        If rnd.NextDouble < 0.35 Then veh.BreakDoor(door)
                                     Next
                                 End If
 
@@ -579,14 +570,14 @@ Public Partial Class CrysisNanosuit
                 Me.runSpeedHowl = Nothing
 
                 If Me.v2ArmorEnabled Then
-                    THelper.play3DSound(SRelRoot & "V2ArmorOn.wav", Me.user, False, 0.75, 150.0, False)
+                    THelper.play3DSound(n & "V2ArmorOn.wav", Me.user, False, 0.75, 150.0, False)
 
                     If IsPlayer() Then
                         Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 300, False)
                     End If
                 Else
 
-                    THelper.play3DSound(SRelRoot & "V2ArmorOff.wav", Me.user, False, 0.75, 150.0, False)
+                    THelper.play3DSound(n & "V2ArmorOff.wav", Me.user, False, 0.75, 150.0, False)
                 End If
 
 
@@ -629,7 +620,7 @@ Public Partial Class CrysisNanosuit
                     ' the ground, so a planted foot does not repeat the sound.
                     If Me.footStepLeft Then
                         Me.footStepLeft = False
-                        THelper.play3DSound(SRelRoot & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
+                        THelper.play3DSound(n & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
                     End If
                 Else
                     Me.footStepLeft = True
@@ -641,7 +632,7 @@ Public Partial Class CrysisNanosuit
                 If r.DitHitAnything Then
                     If Me.footStepRight Then
                         Me.footStepRight = False
-                        THelper.play3DSound(SRelRoot & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
+                        THelper.play3DSound(n & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
                     End If
                 Else
                     Me.footStepRight = True

@@ -309,13 +309,13 @@ Partial Public Class CrysisNanosuit
 
                     If suitVersion > 1 Then
                         If jumpStrength > 0.5 Then
-                            play3DSound(n & "v2BigJump" & r.Next(1, 4) & ".wav", user, False, 0.75, 150, False)
+                            play3DSound(n & "v2BigJump" & rnd.Next(1, 4) & ".wav", user, False, 0.75, 150, False)
 
-                            If userIsPlayer() Then
+                            If isPlayer() Then
                                 Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                             End If
                         Else
-                            play3DSound(n & "v2JumpStart" & r.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
+                            play3DSound(n & "v2JumpStart" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
                         End If
                     End If
 
@@ -440,7 +440,7 @@ Partial Public Class CrysisNanosuit
                             timerArmorDamage = Now
                             If armorAmount <= 0 Then
                                 armorAmount = 0
-                                armorDepleted()
+                                onArmorDepleted()
                             End If
                         End If
                     End If
@@ -496,7 +496,7 @@ Partial Public Class CrysisNanosuit
                             If dmgMultiplier > 0.75 Then
                                 ' Each of doors 0 to 7 breaks with a 50% chance.
                                 For i = 0 To 7
-                                    If r.NextDouble < 0.5 Then
+                                    If rnd.NextDouble < 0.5 Then
                                         vehicle.BreakDoor(CType(i, VehicleDoor))
                                     End If
                                 Next
@@ -544,7 +544,7 @@ Partial Public Class CrysisNanosuit
                     End If
 
                     If specialMoveStep = 0 Then
-                        If suitVersion > 1 Then play3DSound(n & "v2JumpEnd" & r.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
+                        If suitVersion > 1 Then play3DSound(n & "v2JumpEnd" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
                         ptfx_triggerOnEntity(user, "ent_dst_rocks", "core", Vector3.RelativeBottom * 0.75, Vector3.Zero, 1.2 * dmgMultiplier, 1)
                     End If
 

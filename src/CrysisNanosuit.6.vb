@@ -5,29 +5,17 @@ Imports GTA.Math
 Partial Public Class CrysisNanosuit
     Inherits Script
 
-    Partial Private Class ᙅ
-        Public user As Ped
-        Public mode As TNanosuitMode
-        Public bModeChanged As Boolean
-        Public energyAmount As Double
-        Public timerSprinting As Date
+    Partial Private Class TNanosuit
         Private B6AAA As Boolean
-        Public timerRecoverEnergy As Date
         Private B9AAA, C9AA1 As Double
         Private fg As THelper.T3DSoundPlayer
         Private fh As System.Media.SoundPlayer
-        Public bStealthMode As Boolean
-        Public suitVersion As Byte
-        Public v2ArmorEnabled As Boolean
         Private fx As Short
-        Public inMidAir, bWasJumping As Boolean
-        Public timerMoveFwd As Date
-        Public latestWeaponProp As Prop
         Private gb As Vector3
         Private gc As Boolean
         Private gd As Prop
         Private ge As Date
-        Private gf, gg As List(Of Ped)
+        Private gf As New List(Of Ped), gg As List(Of Ped)
         Private gh As Date
         Private gi As Boolean
         Private gj As Boolean
@@ -185,7 +173,7 @@ Partial Public Class CrysisNanosuit
                 gc = True
                 user.Alpha = 75
 
-                If BAAAA() Then
+                If isPlayer() Then
                     Native.Function.Call(CType(15819438297272679657UL, Hash), Game.Player, 0.0)
                     Native.Function.Call(CType(12880755172382995580UL, Hash), Game.Player, 0.0)
                     Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 0.0)
@@ -248,7 +236,7 @@ Partial Public Class CrysisNanosuit
             Else ' break
                 ' B6AAA is set by hf above 70 energy and cleared by he. The version 1 armor sound
                 ' therefore plays at most once per recharge.
-                If suitVersion = 1 AndAlso B6AAA AndAlso BAAAA() Then play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
+                If suitVersion = 1 AndAlso B6AAA AndAlso isPlayer() Then play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
                 mode = TNanosuitMode.armor
                 hd()
 
@@ -259,9 +247,9 @@ Partial Public Class CrysisNanosuit
         End Sub
 
         Private Sub hc(ByVal interval As Short)
-            If Now.Subtract(gh).TotalMilliseconds > interval Then
-                gh = Now
-                gg.Clear()
+            If Now.Subtract(timerNearbyPeds).TotalMilliseconds > interval Then
+                timerNearbyPeds = Now
+                nearbyPeds.Clear()
                 ' gg is rebuilt from living peds within 50 m each time. gf only grows, with no
                 ' duplicate handles, until hd clears it. That way peds who walked out of range are
                 ' still restored.
@@ -270,7 +258,7 @@ Partial Public Class CrysisNanosuit
                     Dim thisPed As Ped = thisPeds(i)
                     Try
                         If Exists(thisPed) AndAlso thisPed.Handle <> user.Handle AndAlso thisPed.IsAlive Then
-                            gg.Add(thisPed)
+                            nearbyPeds.Add(thisPed)
                             If pedListContains(gf, thisPed.Handle) = False Then
                                 gf.Add(thisPed)
                             End If
@@ -286,7 +274,7 @@ Partial Public Class CrysisNanosuit
             If gc Then
                 gc = False
 
-                If BAAAA() Then
+                If isPlayer() Then
                     Native.Function.Call(CType(15819438297272679657UL, Hash), Game.Player, 1.0)
                     Native.Function.Call(CType(12880755172382995580UL, Hash), Game.Player, 1.0)
                     Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 1.0)
@@ -316,7 +304,7 @@ Partial Public Class CrysisNanosuit
             ' energy.
             If suitVersion = 1 AndAlso B6AAA Then
                 B6AAA = False
-                If BAAAA() Then
+                If isPlayer() Then
                     play3DSound(n & "criticalEnergy.wav", Game.Player.Character, False, 1, 150, False)
                     B30AA = Now
                 End If
@@ -330,11 +318,11 @@ Partial Public Class CrysisNanosuit
         Private Sub hg()
             If gi Then
                 gi = False
-                If BAAAA() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "SwitchHUDMichaelOut")
+                If isPlayer() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "SwitchHUDMichaelOut")
                 anim_stopPedAnim(user, "move_m@generic", "sprint", 2)
                 ' This keeps the direction but limits speed to 7 so the sprint boost does not
                 ' carry over.
-                user.Velocity = Vector3.Normalize(user.Velocity) * Math.Min(7, user.Velocity.Length)
+                user.Velocity = Vector3.Normalize(user.Velocity) * System.Math.Min(7, user.Velocity.Length)
             End If
             ' Sounds are stopped even when no sprint was active.
             hi()
@@ -356,7 +344,7 @@ Partial Public Class CrysisNanosuit
                     If user.IsRagdoll = False AndAlso user.IsGettingUp = False AndAlso Not user.IsInAir Then
                         If gi = False Then
                             gi = True
-                            If BAAAA() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
+                            If isPlayer() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                         End If
                         Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.5)
 
@@ -368,7 +356,7 @@ Partial Public Class CrysisNanosuit
                             ' - drop) * 0.5), where drop is the player's height above the hit
                             ' point. A drop of 1 gives 0, a drop of 3 gives -1 (pushes down a
                             ' slope), a drop of 0 gives 0.5, and the result is never above 1.
-                            dir.Z = CSng(Math.Min(1, (1 - (user.Position.Z - result.HitCoords.Z)) * 0.5))
+                            dir.Z = CSng(System.Math.Min(1, (1 - (user.Position.Z - result.HitCoords.Z)) * 0.5))
 
                             Dim bUsingSpeed As Boolean = False
                             Dim speedUsage As Double = 1
@@ -399,7 +387,7 @@ Partial Public Class CrysisNanosuit
                             End If
 
                             If bUsingSpeed Then
-                                If BAAAA() Then
+                                If isPlayer() Then
                                     If suitVersion = 1 Then
                                         ' Each sound is made once and reused while sprinting. hi
                                         ' stops it and sets it to Nothing. Version 2 picks its
@@ -419,7 +407,7 @@ Partial Public Class CrysisNanosuit
                                 timerRecoverEnergy = Now
                             End If
 
-                            If BAAAA() Then
+                            If isPlayer() Then
                                 user.Heading = directionToHeading(GameplayCamera.Direction)
                                 If ai Then
                                     If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then
@@ -489,7 +477,7 @@ Partial Public Class CrysisNanosuit
                 fg = Nothing
                 fh = Nothing
 
-                If BAAAA() AndAlso suitVersion = 1 Then play3DSound(n & "speedStop.wav", user, False, 0.5, 150, False)
+                If isPlayer() AndAlso suitVersion = 1 Then play3DSound(n & "speedStop.wav", user, False, 0.5, 150, False)
             End If
         End Sub
 

@@ -24,7 +24,7 @@ Partial Public Class CrysisNanosuit
         ''' <summary>
         ''' Random starting angle from 0 to 360 inclusive.
         ''' </summary>
-        Private spinMode As Double = r.Next(0, 361)
+        Private spinMode As Double = rnd.Next(0, 361)
         Public id As Short = 1
         Private changeSpinDir As Short = -1
         Private rotoItemIndex As Short = -1
@@ -40,10 +40,7 @@ Partial Public Class CrysisNanosuit
         End Sub
     End Class
 
-    Partial Private Class ᙅ
-        Public attackDir As Vector3
-        Public grabbedEnt As Entity
-        Public entToGrab As Entity
+    Partial Private Class TNanosuit
 
         Public Sub attack()
             If Exists(user.CurrentVehicle) Then Exit Sub
@@ -58,7 +55,7 @@ Partial Public Class CrysisNanosuit
                     energyAmount = 0
                     timerRecoverEnergy = Now
                     If B6AAA Then
-                        If BAAAA() AndAlso suitVersion = 1 Then
+                        If isPlayer() AndAlso suitVersion = 1 Then
                             play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
                         End If
                         he()
@@ -79,7 +76,7 @@ Partial Public Class CrysisNanosuit
             End If
             ' Any switch from stealth mode to armour made here is flagged through bModeChanged.
             If (bStealthMode = False AndAlso mode = TNanosuitMode.stealth) Then
-                If B6AAA AndAlso BAAAA() AndAlso suitVersion = 1 Then
+                If B6AAA AndAlso isPlayer() AndAlso suitVersion = 1 Then
                     play3DSound(CrysisNanosuit.n & "armorOn.wav", user, False, 1, 150, False)
                 End If
                 mode = TNanosuitMode.armor
@@ -102,8 +99,6 @@ Partial Public Class CrysisNanosuit
             End If
         End Sub
 
-        Public grabPedEntAux As Vehicle
-        Public grabPedStep As Short
         Private gm As Weapon
         Private Sub doGrab()
             ' The hidden anchor vehicle is only kept while it is attached to the user. A detached
@@ -135,7 +130,7 @@ Partial Public Class CrysisNanosuit
                 ' The target point is one metre ahead of the user, or one unit along the camera
                 ' direction when BAAAA() is true.
                 Dim p As Vector3 = user.GetOffsetInWorldCoords(Vector3.RelativeFront)
-                If BAAAA() Then p = user.Position + GameplayCamera.Direction
+                If isPlayer() Then p = user.Position + GameplayCamera.Direction
                 ' A capsule of radius 0.5 is swept from half a metre in front of the user to p.
                 ' Only a ped hit becomes the grab candidate.
                 Dim r = World.RaycastCapsule(user.GetOffsetInWorldCoords(Vector3.RelativeFront * 0.5F), p, 0.5F, CType(-1, IntersectOptions), user)
@@ -293,7 +288,6 @@ Partial Public Class CrysisNanosuit
 
 
 #Region "Throw"
-        Public throwEntStep As Short
         Private gn As Entity
         Public Sub throwEnt()
             ' A throw only starts from idle, and it first ends the grab's animations and step. gn
@@ -409,12 +403,12 @@ Partial Public Class CrysisNanosuit
             Public Sub New(ByVal pId As Short)
                 iId = pId
                 ' Peak alpha is 100 to 200, because the random factor is floored at 0.5.
-                rotOscPtt = 200 * System.Math.Max(0.5, r.NextDouble())
+                rotOscPtt = 200 * System.Math.Max(0.5, rnd.NextDouble())
                 lastTimeDisplayed = Now
                 ' Stays fully visible for 3750 to 5000 ms, because the random factor is floored at
                 ' 0.75.
-                timerDisp = CShort(5000 * System.Math.Max(0.75, r.NextDouble()))
-                ᙅ.fk.Add(Me)
+                timerDisp = CShort(5000 * System.Math.Max(0.75, rnd.NextDouble()))
+                effectList.Add(Me)
             End Sub
             Public Sub tick()
                 If Now.Subtract(lastTimeDisplayed).TotalMilliseconds > timerDisp Then
@@ -424,7 +418,7 @@ Partial Public Class CrysisNanosuit
                         opacity -= 0.05
                         If (opacity < 0) Then
                             opacity = 0
-                            ᙅ.fk.Remove(Me)
+                            effectList.Remove(Me)
                             Exit Sub
                         End If
                     End If
@@ -458,8 +452,8 @@ Partial Public Class CrysisNanosuit
             tickCreated = Now
             ' life picks one of the armorFX_dam1 to 3 images. rotOscPtt, from 0.5 to 1, scales
             ' that image's alpha.
-            life = CShort(r.Next(1, 4))
-            rotOscPtt = System.Math.Max(0.5, r.NextDouble())
+            life = CShort(rnd.Next(1, 4))
+            rotOscPtt = System.Math.Max(0.5, rnd.NextDouble())
 
             cs.Add(Me)
         End Sub

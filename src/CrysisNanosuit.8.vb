@@ -100,7 +100,7 @@ Partial Public Class CrysisNanosuit
                     ' so whoever reads it must reset it.
                     If bh Then
                         If itemIndexSelected <> iItem Then
-                            le = itemIndexSelected
+                            rotoItemIndex = itemIndexSelected
                             itemIndexSelected = iItem
                             bItemChanged = True
                         End If

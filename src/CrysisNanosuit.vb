@@ -117,10 +117,10 @@ Partial Public Class CrysisNanosuit
 
     Private Shared scriptHelperFolder As String = ".\Scripts\Crysis files\"
     Shared bEnabled As Boolean = True
-    Shared mNanosuits As New List(Of TNanosuit)
+    Shared mNanosuits As New List(Of TSuitData)
     Shared auxTimePassed As Short = 0
     Shared usingController As Boolean = False
-    Shared NanoBeams As New List(Of TNanosuitPed)
+    Shared NanoBeams As New List(Of TNanosuit)
     Shared stpos As Double = 0
     Shared stop_ As Double = 0
     Shared DULockx As Double = 0.256
@@ -133,7 +133,7 @@ Partial Public Class CrysisNanosuit
     Shared sparklesFx As List(Of TFxFromSuit) = New List(Of TFxFromSuit)
     Shared DoHookedToPed_charges As New List(Of THookedPed)
     Shared lastWeaponObj As Weapon = Nothing
-    Shared mCurrSuit As TNanosuitPed = Nothing
+    Shared mCurrSuit As TNanosuit = Nothing
     Shared mCurrSuitR As TNanosuit = Nothing
     Shared suitSound As SoundPlayer = Nothing
 
@@ -214,7 +214,7 @@ Partial Public Class CrysisNanosuit
             mSuits.loadsuits(scriptHelperFolder + "Suits\", "suit_*.ini")
             For Each suit As TSuitClass.TSuit In mSuits.suitList
                 Dim suitIni As CustomIniFile = New CustomIniFile(suit.fileName)
-                Dim nanosuit As TNanosuit = New TNanosuit(suit, CShort(suitIni.settingsGetInt32("version", "general", 1, True)))
+                Dim nanosuit As TSuitData = New TSuitData(suit, CShort(suitIni.settingsGetInt32("version", "general", 1, True)))
             Next
 
             mMenu = New TMenu(scriptFullName + scriptVersion)
@@ -306,6 +306,7 @@ Partial Public Class CrysisNanosuit
         ' not select an item.
         If (mMenu.keyDown(key) = TMenu.menuResult.selectItem) Then
             If mMenu.selectedItem().name = "close" Then
+                mMenu.closeMenu()
                 Return
             End If
 
@@ -317,7 +318,7 @@ Partial Public Class CrysisNanosuit
             ' Removal is only attempted when a suit is equipped; otherwise the player just gets a
             ' notice.
             If mMenu.selectedItem().name.StartsWith("noSuit") Then
-                If (Not mCurrSuit Is Nothing) Then
+                If (Not cv Is Nothing) Then
                     changeSuit(Nothing, False)
                 Else
                     GTA.UI.ShowSubtitle("No suit equipped", 3000)
@@ -391,6 +392,9 @@ Partial Public Class CrysisNanosuit
         If Not bEnabled Then
             Return
         End If
+
+        Dim hotkeySuit As TSuitClass.TSuit = mSuits.getSuitForHotkey(key)
+        If hotkeySuit IsNot Nothing Then changeSuit(hotkeySuit, False)
     End Sub
 
     ''' <summary>
@@ -418,9 +422,9 @@ Partial Public Class CrysisNanosuit
             ' Switching straight from one suit to another first puts back the original model,
             ' clothes and weapons. The equip branch below then saves the unsuited state instead of
             ' the previous suit's.
-            If (Not mCurrSuit Is Nothing) AndAlso ((Not newSuit Is Nothing) OrElse forceRemove) Then
-                mCurrSuit.remove()
-                mCurrSuit = Nothing
+            If (Not cv Is Nothing) AndAlso ((Not newSuit Is Nothing) OrElse forceRemove) Then
+                cv.remove()
+                cv = Nothing
 
                 ' The model is only changed when it differs. The restores after the wait are keyed
                 ' by the hash of the model the player has at that point.
@@ -430,26 +434,26 @@ Partial Public Class CrysisNanosuit
                 THelper.restoreUserClothes((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
             End If
 
-            If (mCurrSuit Is Nothing) Then
+            If (cv Is Nothing) Then
                 GTA.UI.ShowSubtitle("", 100)
 
                 If (Not newSuit Is Nothing) Then
-                    mCurrSuitR = Nothing
+                    cw = Nothing
                     ' The match is by object reference, not by name, so only the TSuit instances
                     ' loaded by this script can match.
-                    For Each crNt As TNanosuit In mNanosuits
+                    For Each crNt As TSuitData In mNanosuits
                         If (crNt.suit Is newSuit) Then
-                            mCurrSuitR = crNt
+                            cw = crNt
                             Exit For
                         End If
                     Next
 
-                    If (mCurrSuitR Is Nothing) Then
+                    If (cw Is Nothing) Then
                         GTA.UI.ShowSubtitle("Error locating the suit config :(", 5000)
                         Return
                     End If
                 Else
-                    mCurrSuitR = New TNanosuit(Nothing, 1)
+                    cw = New TSuitData(Nothing, 1)
                 End If
 
 
@@ -466,15 +470,15 @@ Partial Public Class CrysisNanosuit
                     GTA.Game.Player.ChangeModel(newSuit.mModel)
                 End If
 
-                mCurrSuit = New TNanosuitPed(GTA.Game.Player.Character, mCurrSuitR)
+                cv = New TNanosuit(GTA.Game.Player.Character, cw)
                 Wait(500)
 
                 ' Weapons are looked up under the pre-suit model's hash, so the suited model gets
                 ' the player's own loadout.
                 THelper.restorePedWeapons((GTA.Game.Player.Character), myMultiPlayerModel.Hash)
             Else
-                mCurrSuit.remove()
-                mCurrSuit = Nothing
+                cv.remove()
+                cv = Nothing
 
 
                 If (GTA.Game.Player.Character).Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
@@ -635,8 +639,8 @@ Partial Public Class CrysisNanosuit
         tickPrepare()
         handleMenu()
 
-        usingController = THelper.usingController()
-        If usingController Then
+        ai = THelper.usingController()
+        If ai Then
             If THelper.control_showMenuPressed() Then
                 closeAllMenus()
             Else
@@ -655,8 +659,8 @@ Partial Public Class CrysisNanosuit
 
         ' Counts nominal milliseconds by adding the tick interval, not real elapsed time. With 5
         ' ms it passes 1000 after 201 ticks, reaching 1005, and resets to 0.
-        auxTimePassed = auxTimePassed + iInterval
-        If auxTimePassed > 1000 Then auxTimePassed = 0 'reset once a sec
+        ah = ah + iInterval
+        If ah > 1000 Then ah = 0 'reset once a sec
 
 
         ' Walks backwards so that RemoveAt never shifts an entry that has not been ticked yet. A
@@ -678,7 +682,7 @@ Partial Public Class CrysisNanosuit
         ' through the plain removal path, which restores the saved model, weapons and clothes.
         ' hasPlayerDied is only updated afterwards so this edge is seen once.
         If hasPlayerDied AndAlso Not (GTA.Game.Player.Character).IsDead Then
-            If Not mCurrSuit Is Nothing Then
+            If Not cv Is Nothing Then
                 changeSuit(Nothing, False)
 
                 THelper.toggleCameraControls(True)

@@ -7,7 +7,7 @@ Partial Public Class TSuitClass
     ''' <summary>
     ''' loadsuits appends to this list and never clears it, so it must exist before loading.
     ''' </summary>
-    Public suitList As List(Of TSuit)
+    Public suitList As New List(Of TSuit)
 
     ''' <summary>
     ''' With duplicate hotkeys the earliest loaded suit wins. Nothing is returned when no suit
@@ -141,16 +141,29 @@ Partial Public Class TSuitClass
         Public fakeHash As Integer
         Public displayName As String
         Public bResetCompVariation As Boolean
-        Public compVarList As List(Of TComponentVariation)
+        Public compVarList As New List(Of TComponentVariation)
         Public user As Ped
         Public bDisableFirstPerson As Boolean
         Public hotkey As Keys
         Public bSetDefaultComponentVariation As Boolean
         Public suitClass As TSuitClass
-        Public suitParts As List(Of TSuitPart)
+        Public suitParts As New List(Of TSuitPart)
         Public bHidePlayerChar As Boolean
         Public id As Integer
         Public fileName As String
+
+        ''' <summary>
+        ''' An empty model keeps the player's own. The first suit made also records the player's
+        ''' model at load time, which removeSuitParts switches back to.
+        ''' </summary>
+        Public Sub New(pModel As String, pDisplayName As String, pId As Integer)
+            sModel = pModel
+            If sModel <> "" Then mModel = New Model(sModel)
+            displayName = pDisplayName
+            id = pId
+            hotkey = Keys.None
+            If defaultPlayerModel.Hash = 0 Then defaultPlayerModel = Game.Player.Character.Model
+        End Sub
 
         ''' <summary>
         ''' An empty list skips everything, including the default reset. Invalid variations are
