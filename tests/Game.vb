@@ -1,0 +1,120 @@
+Imports System.IO
+Imports System.Reflection
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The start program's host with the built script installed, in an application domain of its own so
+''' that each test starts the script fresh. Commands are the start program's; Peek and Poke reach the
+''' script's fields by a dotted path from the script class or a module.
+''' </summary>
+Public Class Game
+    Implements IDisposable
+
+    Private ReadOnly domain As AppDomain
+    Private ReadOnly runner As Runner
+    Public ReadOnly Dir As String
+
+    Public Sub New(ParamArray suitFiles As String())
+        Dir = Path.Combine(Path.GetTempPath(), "nanosuit-test-" & Guid.NewGuid().ToString("N"))
+        Dim suits = Path.Combine(Dir, "Scripts", "Crysis files", "Suits")
+        Directory.CreateDirectory(suits)
+        For i = 0 To suitFiles.Length - 1
+            File.WriteAllText(Path.Combine(suits, "suit_" & i & ".ini"), suitFiles(i))
+        Next
+        domain = AppDomain.CreateDomain("game", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
+        runner = CType(domain.CreateInstanceAndUnwrap(GetType(Runner).Assembly.FullName, GetType(Runner).FullName), Runner)
+        runner.Start(Dir, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.dll"))
+    End Sub
+
+    ''' <summary>Runs the commands in order and returns what they and the script printed.</summary>
+    Public Function Run(ParamArray commands As String()) As String
+        Return runner.Run(commands)
+    End Function
+
+    Public Function Peek(path As String) As Object
+        Return runner.Peek(path)
+    End Function
+
+    Public Sub Poke(path As String, value As Object)
+        runner.Poke(path, value)
+    End Sub
+
+    ''' <summary>Files of the 3D sounds playing now.</summary>
+    Public Function Sounds() As String
+        Return runner.Sounds()
+    End Function
+
+    Public Function Text(relativePath As String) As String
+        Dim p = Path.Combine(Dir, relativePath)
+        Return If(File.Exists(p), File.ReadAllText(p), "")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        AppDomain.Unload(domain)
+        Try
+            Directory.Delete(Dir, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+Public Class Runner
+    Inherits MarshalByRefObject
+
+    Private host As Host
+
+    Public Sub Start(gameDir As String, scriptDll As String)
+        host = New Host(gameDir)
+        host.Install(scriptDll)
+        host.LoadScripts()
+        host.Execute("wait 300")
+    End Sub
+
+    Public Function Run(commands As String()) As String
+        Dim before = GTA.Recorder.Events.Count
+        Dim output As New List(Of String)
+        For Each c In commands
+            Dim printed = host.Execute(c)
+            If printed <> "" Then output.Add(printed)
+        Next
+        output.InsertRange(0, GTA.Recorder.Events.Skip(before))
+        Return String.Join(vbLf, output)
+    End Function
+
+    Private Function Resolve(path As String, ByRef owner As Object, ByRef field As FieldInfo) As Object
+        Const all = BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance Or BindingFlags.IgnoreCase
+        Dim parts = path.Split("."c)
+        Dim script = host.Scripts(0)
+        Dim t = script.GetType()
+        owner = script
+        If t.GetField(parts(0), all) Is Nothing Then
+            t = t.Assembly.GetType(parts(0))
+            owner = Nothing
+            parts = parts.Skip(1).ToArray()
+        End If
+        Dim value As Object = owner
+        For Each name In parts
+            field = t.GetField(name, all)
+            owner = value
+            value = field.GetValue(If(field.IsStatic, Nothing, owner))
+            If value IsNot Nothing Then t = value.GetType()
+        Next
+        Return value
+    End Function
+
+    Public Function Peek(path As String) As Object
+        Return Resolve(path, Nothing, Nothing)
+    End Function
+
+    Public Sub Poke(path As String, value As Object)
+        Dim owner As Object = Nothing, field As FieldInfo = Nothing
+        Resolve(path, owner, field)
+        field.SetValue(If(field.IsStatic, Nothing, owner), Convert.ChangeType(value, field.FieldType))
+    End Sub
+
+    Public Function Sounds() As String
+        Return ""
+    End Function
+End Class
