@@ -46,6 +46,17 @@ Public Class Game
         Return runner.Sounds()
     End Function
 
+    ''' <summary>Puts one second of silence in the script folder under the name, so the script can play it.</summary>
+    Public Sub Wav(ParamArray names As String())
+        For Each name In names
+            Using w As New BinaryWriter(File.Create(Path.Combine(Dir, "Scripts", "Crysis files", name)))
+                w.Write("RIFF".ToCharArray()) : w.Write(36 + 8000) : w.Write("WAVEfmt ".ToCharArray()) : w.Write(16)
+                w.Write(CShort(1)) : w.Write(CShort(1)) : w.Write(8000) : w.Write(8000) : w.Write(CShort(1)) : w.Write(CShort(8))
+                w.Write("data".ToCharArray()) : w.Write(8000) : w.Write(New Byte(7999) {})
+            End Using
+        Next
+    End Sub
+
     Public Function Text(relativePath As String) As String
         Dim p = Path.Combine(Dir, relativePath)
         Return If(File.Exists(p), File.ReadAllText(p), "")
@@ -115,6 +126,13 @@ Public Class Runner
     End Sub
 
     Public Function Sounds() As String
-        Return ""
+        Const all = BindingFlags.NonPublic Or BindingFlags.Static Or BindingFlags.Instance
+        Dim helper = host.Scripts(0).GetType().Assembly.GetType("THelper")
+        Dim files As New List(Of String)
+        For Each s In CType(helper.GetField("sounds", all).GetValue(Nothing), IEnumerable)
+            Dim player = CType(s.GetType().GetField("player", all).GetValue(s), System.Media.SoundPlayer)
+            files.Add(IO.Path.GetFileName(player.SoundLocation.Replace("\", "/")))
+        Next
+        Return String.Join(" ", files)
     End Function
 End Class
