@@ -53,10 +53,30 @@ Partial Public Class CrysisNanosuit
 
     ''' <summary>
     ''' Each item starts at 0 and becomes 1 when a matching attachment is active. Tactical checks
-    ''' the weapon hash against bl instead of components, and other item types stay at 0.
+    ''' the weapon hash against bl instead of components, and other item types stay at 0. The
+    ''' component lists are filled once, on the first call, before any is read or toggled.
     ''' </summary>
     Private Sub initializeItemsValues()
         Dim actorToCheck As Weapon = ct
+        If gyros.Count = 0 Then
+            gyros.Add(3271853210)
+            gyros.Add(1709866683)
+            gyros.Add(2205435306)
+            gyros.Add(2805810788)
+            gyros.Add(3859329886)
+            gyrosAux.Add(2076495324)
+            gyrosAux.Add(899381934)
+            gyrosAux.Add(3719772431)
+            gyrosAux.Add(3315797997)
+            gyrosAux2.Add(3527687644)
+            gyrosAux2.Add(471997210)
+            gyrosAux2.Add(2637152041)
+            gyrosAux2.Add(1019656791)
+            gyrosAux2.Add(3159677559)
+            gyrosAux2.Add(2698550338)
+            gyrosAux2.Add(2855028148)
+            gyrosAux2.Add(1006677997)
+        End If
         For Each currentItem In bj
             currentItem.itemIndexSelected = 0
             currentItem.itemIndex = 0

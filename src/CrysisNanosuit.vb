@@ -505,30 +505,9 @@ Partial Public Class CrysisNanosuit
     ''' <summary>
     ''' Flips the components in the list one by one and stops at the first whose state really
     ''' changed. It returns False only if none changed, meaning the current weapon has none of them.
-    ''' The lists are filled once, on the first call.
     ''' </summary>
     Private Function toggleWeaponComponent(compList As List(Of Double)) As Boolean
         Dim p As Ped = GTA.Game.Player.Character
-
-        If gyros.Count = 0 Then
-            gyros.Add(3271853210)
-            gyros.Add(1709866683)
-            gyros.Add(2205435306)
-            gyros.Add(2805810788)
-            gyros.Add(3859329886)
-            gyrosAux.Add(2076495324)
-            gyrosAux.Add(899381934)
-            gyrosAux.Add(3719772431)
-            gyrosAux.Add(3315797997)
-            gyrosAux2.Add(3527687644)
-            gyrosAux2.Add(471997210)
-            gyrosAux2.Add(2637152041)
-            gyrosAux2.Add(1019656791)
-            gyrosAux2.Add(3159677559)
-            gyrosAux2.Add(2698550338)
-            gyrosAux2.Add(2855028148)
-            gyrosAux2.Add(1006677997)
-        End If
 
         Dim s As Boolean = False
         For Each crp As Double In compList
