@@ -174,13 +174,18 @@ Partial Public Class CrysisNanosuit
         End If
     End Sub
 
+    ''' <summary>
+    ''' The tactical shot; while the attachment menu is open, attack picks its rows instead.
+    ''' </summary>
     Private Sub ep()
-        C3AA1()
+        If Not bm Then C3AA1()
     End Sub
 
+    ''' <summary>
+    ''' A disable lasts one frame, so aim and attack come back by themselves. Enabling them here
+    ''' would undo the visor's, the attachment menu's and the tactical shot's disables.
+    ''' </summary>
     Private Sub enableAimControl()
-        THelper.toggleControl(THelper.controls.INPUT_AIM, True)
-        THelper.toggleControl(THelper.controls.INPUT_ATTACK, True)
     End Sub
 
     Private Sub disableAimControl()
