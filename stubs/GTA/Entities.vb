@@ -366,7 +366,17 @@ Namespace GTA
         Public Property Sprite As BlipSprite
         Public Property Color As BlipColor
         Public Property Scale As Single = 1
+        Private mName As String
+
         Public Property Name As String
+            Get
+                Return mName
+            End Get
+            Set(value As String)
+                mName = value
+                Recorder.Print("blip """ & value & """ on " & Owner.Handle)
+            End Set
+        End Property
 
         Public Function Exists() As Boolean
             Return Not mRemoved AndAlso Owner.Exists()

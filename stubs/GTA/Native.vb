@@ -347,6 +347,7 @@ Namespace GTA.Native
                 Case Hash._STOP_SCREEN_EFFECT : Recorder.Print("effect off " & r.S(0))
                 Case Hash.PLAY_SOUND_FROM_ENTITY, Hash.PLAY_SOUND_FRONTEND : Recorder.Print("sound " & r.S(1))
                 Case Hash.PLAY_PAIN : Recorder.Print("sound pain " & r.I(1))
+                Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS : Recorder.Print("bullet " & r.V(0).ToString() & " to " & r.V(3).ToString() & " weapon " & r.I(8))
 
                 ' drawing
                 Case Hash.SET_TEXT_FONT : textFont = r.I(0)

@@ -215,7 +215,8 @@ Public Class Host
                     Dim wp = player.Weapons.Give(hash, Integer.Parse(w(2), Inv), True, True)
                     If w.Length > 3 Then
                         For Each c In w(3).Split(","c)
-                            If c <> "" Then wp.Supported.Add(ParseHash(c))
+                            If c <> "" Then wp.Supported.Add(ParseHash(c.TrimStart("+"c)))
+                            If c.StartsWith("+") Then wp.SetComponent(CType(ParseHash(c.TrimStart("+"c)), WeaponComponent), True)
                         Next
                     End If
                     player.Weapons.Select(hash)
@@ -231,7 +232,7 @@ Public Class Host
                 Case "explode"
                     Engine.AddExplosion(New Vector3(Num(w(1)), Num(w(2)), Num(w(3))), 0)
                 Case "kill"
-                    player.Health = 0
+                    If w.Length > 1 Then Engine.ByHandle(Integer.Parse(w(1), Inv)).Health = 0 Else player.Health = 0
                 Case "revive"
                     player.Health = player.MaxHealth
                 Case "aim"
@@ -288,8 +289,9 @@ Public Class Host
     Private Function State() As String
         Dim sb As New StringBuilder()
         Dim p = Game.Player.Character
-        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10}",
-                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir)
+        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10} disabled={11}",
+                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir,
+                        String.Join(",", Engine.Disabled.OrderBy(Function(id) id)))
         For Each e In Engine.Entities
             If e Is p Then Continue For
             sb.AppendLine()
