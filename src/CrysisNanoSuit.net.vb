@@ -16,7 +16,7 @@ Partial Public Class CrysisNanosuit
     Dim VAR_doingNanoPose As Boolean
     Dim VAR_curNanoPoseCamMode As Short
     Dim VAR_enterNanoPose_GameplayCam As Camera
-    Dim VAR_enterNanoPose_GameplayCam_Mode As Short
+    Dim VAR_enterNanoPose_GameplayCam_Mode As Short = 2
     Dim VAR_enterNanoPose_CamYaw As Double
     Dim VAR_enterNanoPose_CamPitch As Double
     Dim VAR_nanopose_timerEnterExit As Date
