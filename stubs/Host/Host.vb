@@ -235,6 +235,8 @@ Public Class Host
                     If w.Length > 1 Then Engine.ByHandle(Integer.Parse(w(1), Inv)).Health = 0 Else player.Health = 0
                 Case "revive"
                     player.Health = player.MaxHealth
+                Case "pos"
+                    player.Position = New Vector3(Num(w(1)), Num(w(2)), Num(w(3)))
                 Case "aim"
                     Engine.AimPoint = New Vector3(Num(w(1)), Num(w(2)), Num(w(3)))
                 Case "menu"
