@@ -10,10 +10,14 @@ Partial Public Class CrysisNanosuit
 #Region "Local classes"
 
     Partial Private Class g
+        Private coordOfs As Vector2
+        Private sro As Vector2
+        Private sph As Vector2
         Public Sub New(ByVal pPos As Vector2, ByVal pSize As Vector2, ByVal pSpinOffset As Vector2)
             BBAAA = pPos
             lb = pSize
             CBAA1 = pSpinOffset
+            lc = spinMode
         End Sub
         Public itens As New List(Of String)
         Public itemIndex As Short = 0
@@ -21,7 +25,7 @@ Partial Public Class CrysisNanosuit
         ''' <summary>
         ''' Random starting angle from 0 to 360 inclusive.
         ''' </summary>
-        Private lc As Double = rnd.Next(0, 361)
+        Private spinMode As Double = rnd.Next(0, 361)
         Public id As Short = 1
         Private changeSpinDir As Short = -1
         Private rotoItemIndex As Short = -1

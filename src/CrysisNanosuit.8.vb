@@ -174,6 +174,8 @@ Partial Public Class CrysisNanosuit
         Private BBAAA, CBAA1, lb As Vector2
 
 
+        Private lc As Double
+
         Private ld, le As Short
         Private lf As Double
 
