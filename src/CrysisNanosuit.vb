@@ -214,7 +214,11 @@ Partial Public Class CrysisNanosuit
             mSuits.loadsuits(scriptHelperFolder + "Suits\", "suit_*.ini")
             For Each suit As TSuitClass.TSuit In mSuits.suitList
                 Dim suitIni As CustomIniFile = New CustomIniFile(suit.fileName)
-                Dim nanosuit As TSuitData = New TSuitData(suit, CShort(suitIni.settingsGetInt32("version", "general", 1, True)))
+                Try
+                    Dim nanosuit As TSuitData = New TSuitData(suit, CShort(suitIni.settingsGetInt32("version", "general", 1, True)))
+                Catch ex As Exception
+                    UI.Notify("Error loading suits: " & ex.Message)
+                End Try
             Next
 
             mMenu = New TMenu(scriptFullName + scriptVersion)
@@ -450,7 +454,7 @@ Partial Public Class CrysisNanosuit
 
                     If (cw Is Nothing) Then
                         GTA.UI.ShowSubtitle("Error locating the suit config :(", 5000)
-                        Return
+                        Exit Try
                     End If
                 Else
                     cw = New TSuitData(Nothing, 1)

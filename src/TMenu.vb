@@ -97,8 +97,7 @@ Public Class TMenu
 
     ''' <summary>
     ''' A closed menu ignores every key. Up/Down (NumPad8/NumPad2) move the selection, wrapping
-    ''' around at both ends; Enter reports the selected item; Backspace closes the menu. The caller
-    ''' handles Backspace itself first where it must do something else.
+    ''' around at both ends; Enter reports the selected item.
     ''' </summary>
     Public Function keyDown(key As System.Windows.Forms.Keys) As menuResult
         If Not menuOn OrElse items.Count = 0 Then
@@ -115,8 +114,6 @@ Public Class TMenu
             Case System.Windows.Forms.Keys.Enter
                 If selIndex >= items.Count Then selIndex = 0
                 Return menuResult.selectItem
-            Case System.Windows.Forms.Keys.Back
-                closeMenu()
         End Select
 
         Return menuResult.none
