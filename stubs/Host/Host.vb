@@ -290,6 +290,7 @@ Public Class Host
         Dim p = Game.Player.Character
         sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10}",
                         p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir)
+        sb.Append(" clothes=" & String.Join(",", Enumerable.Range(0, 12).Select(Function(c) [Function].Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, c))))
         For Each e In Engine.Entities
             If e Is p Then Continue For
             sb.AppendLine()
