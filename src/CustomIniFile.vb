@@ -95,12 +95,16 @@ Public Class CustomIniFile
 #End Region
 
 #Region "writers"
-    ''' <summary>
-    ''' Numbers passed here are turned into text by the caller's conversion before the call.
-    ''' </summary>
     Public Sub WriteINI(key As String, section As String, value As String)
         If value Is Nothing Then value = ""
         writeValue(key, section, value)
+    End Sub
+
+    ''' <summary>
+    ''' Numbers are written with a dot as the decimal separator, as the getters read them.
+    ''' </summary>
+    Public Sub WriteINI(key As String, section As String, value As Single)
+        writeValue(key, section, value.ToString(Globalization.CultureInfo.InvariantCulture))
     End Sub
 
     ''' <summary>
