@@ -92,6 +92,8 @@ Namespace GTA
                 If p.Z <= 0 Then
                     p.Z = 0
                     v = Vector3.Zero
+                    ' the player on the ground walks forward while the forward move is held, runs with sprint
+                    If e Is ThePlayer.Character AndAlso Held.Contains(32) Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 1.5F)
                 End If
                 e.Position = p
                 e.Velocity = v

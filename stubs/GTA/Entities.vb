@@ -201,6 +201,8 @@ Namespace GTA
         Friend LastDamageBone As Integer?
         Friend LastAttacker As Entity
         Friend RagdollUntil As DateTime
+        Friend SeeingRange As Single = 100
+        Friend HearingRange As Single = 100
         Friend ReadOnly Drawable(11) As Integer
         Friend ReadOnly Texture(11) As Integer
         Friend ReadOnly Palette(11) As Integer

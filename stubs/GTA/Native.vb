@@ -347,6 +347,9 @@ Namespace GTA.Native
                 Case Hash._STOP_SCREEN_EFFECT : Recorder.Print("effect off " & r.S(0))
                 Case Hash.PLAY_SOUND_FROM_ENTITY, Hash.PLAY_SOUND_FRONTEND : Recorder.Print("sound " & r.S(1))
                 Case Hash.PLAY_PAIN : Recorder.Print("sound pain " & r.I(1))
+                Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE : Recorder.Print("particles " & r.S(0))
+                Case Hash.SET_PED_SEEING_RANGE : If r.P(0) IsNot Nothing Then r.P(0).SeeingRange = r.F(1)
+                Case Hash.SET_PED_HEARING_RANGE : If r.P(0) IsNot Nothing Then r.P(0).HearingRange = r.F(1)
 
                 ' drawing
                 Case Hash.SET_TEXT_FONT : textFont = r.I(0)

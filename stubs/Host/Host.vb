@@ -295,6 +295,7 @@ Public Class Host
             sb.AppendLine()
             sb.AppendFormat(Inv, "{0} handle={1} model={2} pos={3} attached={4} exists={5}",
                             e.Kind, e.Handle, e.Model.Hash, e.Position, If(e.AttachedTo Is Nothing, "-", e.AttachedTo.Handle.ToString(Inv)), e.Exists())
+            If TypeOf e Is Ped Then sb.AppendFormat(Inv, " health={0} sight={1} hearing={2}", e.Health, DirectCast(e, Ped).SeeingRange, DirectCast(e, Ped).HearingRange)
         Next
         Return sb.ToString()
     End Function
