@@ -501,6 +501,7 @@ Partial Public Class CrysisNanosuit
             End If
             If wasHit Then
                 timerLastDamage = Now
+                If isPlayer() Then Dim hitFx As New ᙃ(CShort(rnd.Next(1, 4)))
             End If
             ' Outside armor mode, or once energy is gone, each hit on version 1 costs 10 armor.
             If suitVersion = 1 AndAlso (mode <> TNanosuitMode.armor OrElse energyAmount <= 0) Then

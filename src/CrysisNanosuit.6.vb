@@ -280,6 +280,7 @@ Partial Public Class CrysisNanosuit
                     Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 1.0)
                 End If
                 If Exists(gd) Then gd.ResetAlpha()
+                user.ResetAlpha()
             End If
 
             If gf.Count > 0 Then

@@ -189,14 +189,13 @@ Partial Public Class CrysisNanosuit
         Public bAdded As Boolean = False
 
         ''' <summary>
-        ''' If B10AA already has an entry for this weapon's hash, only that entry's ammo is
-        ''' refreshed and this object is never added, so bAdded stays False and callers should check
-        ''' it before using this object.
+        ''' If B10AA already has an entry for this weapon's hash, this object is never added and
+        ''' that entry keeps its ammo for ammoIncreased to compare, so bAdded stays False and callers
+        ''' should check it before using this object.
         ''' </summary>
         Public Sub New(pWeapon As Weapon)
             For Each oItem As i In B10AA
                 If oItem.weaponHash = pWeapon.Hash Then
-                    oItem.totalAmmo = pWeapon.Ammo
                     Exit Sub
                 End If
             Next
