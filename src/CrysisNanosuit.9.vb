@@ -62,7 +62,7 @@ Partial Public Class CrysisNanosuit
                 End If
             End If
         End If
-        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) OrElse cv.jumpStrength >= 0.95 Then startJump()
+        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) OrElse (cv.jumpStrength >= 0.95 AndAlso THelper.isButtonPressed(THelper.controls.INPUT_JUMP)) Then startJump()
     End Sub
 
     Private Sub powers_setAllOfNone()
