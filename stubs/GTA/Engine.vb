@@ -89,11 +89,14 @@ Namespace GTA
                 Dim p = e.Position + e.Velocity * dt
                 Dim v = e.Velocity
                 If p.Z > 0.05F OrElse v.Z > 0 Then v.Z -= 9.81F * dt
+                ' the player on the ground walks forward while the forward move is held (runs with sprint),
+                ' kept on the ground unless it rises at 2 m/s or more
+                Dim walking = e Is ThePlayer.Character AndAlso Held.Contains(32) AndAlso e.Position.Z <= 0
+                If walking AndAlso v.Z < 2 Then p.Z = 0
                 If p.Z <= 0 Then
                     p.Z = 0
                     v = Vector3.Zero
-                    ' the player on the ground walks forward while the forward move is held, runs with sprint
-                    If e Is ThePlayer.Character AndAlso Held.Contains(32) Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 1.5F)
+                    If walking Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 1.5F)
                 End If
                 e.Position = p
                 e.Velocity = v
