@@ -19,8 +19,6 @@ Partial Public Class CrysisNanosuit
         Private gh As Date
         Private gi As Boolean
         Private gj As Boolean
-        Private gk As Date
-        Private gl As Boolean
 
         Private Sub ha()
             If ct.Group = WeaponGroup.Thrown OrElse ct.Group = WeaponGroup.Melee Then
@@ -483,11 +481,12 @@ Partial Public Class CrysisNanosuit
         End Sub
 
         Public Sub tempToggleStealthMode()
-            ' This does nothing when stealth is already off. Otherwise it stamps gk and sets gl.
+            ' This does nothing when stealth is already off. Otherwise it stamps timerPendingStealth
+            ' and sets bPendingStealth, so stealth comes back 1000 ms later.
             If bStealthMode Then
                 toggleStealth()
-                gk = Now
-                gl = True
+                timerPendingStealth = Now
+                bPendingStealth = True
             End If
         End Sub
     End Class
