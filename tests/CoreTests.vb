@@ -1,0 +1,175 @@
+Imports Xunit
+
+''' <summary>The suit core through a version 1 suit: energy and armor, hits, explosions, power
+''' selection, the four modes, low energy and the HUD.</summary>
+Public Class CoreTests
+    Private Const V1Suit As String = "[general]" & vbLf & "name=V1" & vbLf & "model=player" & vbLf & "hotkey=F5"
+
+    ''' <summary>A game with the version 1 suit on (its hotkey) and a ped 3 m away to hit the player.</summary>
+    Private Shared Function Suited(ParamArray wavs As String()) As Game
+        Dim g As New Game(V1Suit)
+        g.Wav(wavs)
+        g.Run("key F5", "spawn ped a_m_y_business_01 3 0 0", "wait 100")
+        Return g
+    End Function
+
+    Private Shared Function Num(g As Game, path As String) As Double
+        Return Convert.ToDouble(g.Peek(path))
+    End Function
+
+    ''' <summary>Holds the power control, moves toward the mode and releases the control.</summary>
+    Private Shared Function SelectMode(g As Game, move As String, Optional control As String = "CONTEXT") As String
+        Return g.Run("hold " & control, "wait 30", "hold " & move, "wait 30", "release " & move, "release " & control, "wait 60", "hud")
+    End Function
+
+    <Fact>
+    Public Sub HitCostsArmorAndEnergyByModeWithEffectsAndBothComeBack()
+        Using g = Suited()
+            Dim out = g.Run("hit SKEL_Head", "wait 30", "state", "hud")
+            Assert.Equal(98, Num(g, "cv.armorAmount"), 0)
+            Assert.InRange(Num(g, "cv.energyAmount"), 89.9, 90.1)
+            Assert.Contains("armor=98 ", out)
+            Assert.Contains("particles cs_trev1_lighter_sparks", out)
+            Assert.Matches("particles ent_(dst|brk)_concrete", out)
+            Assert.Matches("hud\\b[123]\.png", out)
+            Assert.Contains("text ""Energy 90""", out)
+            Assert.Contains("text ""Armor 98""", out)
+            Assert.Contains("text ""Armor"" at (0.9, 0.82)", out)
+            ' energy waits 1 s, armor 2 s; the hit overlay fades within about 5 s
+            g.Run("wait 700")
+            Assert.InRange(Num(g, "cv.energyAmount"), 89.9, 90.1)
+            g.Run("wait 1000")
+            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
+            Assert.Equal(98, Num(g, "cv.armorAmount"), 0)
+            out = g.Run("wait 3800", "state", "hud")
+            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.DoesNotMatch("hud\\b[123]\.png", out)
+
+            ' outside armor mode a hit costs 10 armor and no energy, without sparks
+            SelectMode(g, "MOVE_RIGHT_ONLY")
+            out = g.Run("hit SKEL_Head", "wait 30")
+            Assert.Equal(90, Num(g, "cv.armorAmount"), 0)
+            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
+            Assert.DoesNotContain("particles", out)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExplosionNearbyCostsArmorOutsideArmorModeThenHealth()
+        Using g = Suited()
+            g.Run("explode 3 0 0", "wait 1100")
+            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            SelectMode(g, "MOVE_RIGHT_ONLY")
+            g.Poke("cv.timerExplosion", Date.MinValue)
+            g.Run("explode 30 0 0", "wait 30")
+            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            g.Run("explode 3 0 0", "wait 20")
+            Assert.InRange(Num(g, "cv.armorAmount"), 90, 92)
+            ' with armor gone (the player's Armor following) the player takes the damage
+            g.Run("wait 1000")
+            g.Poke("cv.armorAmount", 0)
+            g.Poke("cv.timerLastDamage", Date.Now)
+            Assert.Contains("armor=0 ", g.Run("wait 20", "state"))
+            g.Poke("cv.timerExplosion", Date.MinValue)
+            Dim out = g.Run("explode 3 0 0", "wait 20", "state")
+            Assert.Contains("health=180/200", out)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PowerSelectorSwitchesModeShowsItPlaysItsSoundOnceAndLights()
+        Using g = Suited("maxiSpeed.wav", "cloakEngaged.wav")
+            Dim out = g.Run("hold CONTEXT", "wait 30", "hold MOVE_RIGHT_ONLY", "wait 30", "hud")
+            Assert.Contains("text ""Speed"" at (0.6, 0.5) scale 0.6 alpha 255", out)
+            Assert.Contains("text ""Cloak"" at (0.4, 0.5) scale 0.5 alpha 150", out)
+            Assert.DoesNotContain("light at", out)
+            out = g.Run("release MOVE_RIGHT_ONLY", "release CONTEXT", "wait 100", "hud")
+            Assert.Equal(2, Convert.ToInt32(g.Peek("cv.mode")))
+            Assert.Contains("text ""Speed"" at (0.9, 0.82)", out)
+            Assert.Contains("light at", out)
+            Assert.Equal("maxiSpeed.wav", g.Sounds())
+            ' with a gamepad the cover control selects
+            g.Run("gamepad on", "wait 30")
+            out = SelectMode(g, "MOVE_LEFT_ONLY", "COVER")
+            Assert.Equal(4, Convert.ToInt32(g.Peek("cv.mode")))
+            Assert.Contains("text ""Cloak"" at (0.9, 0.82)", out)
+            Assert.Contains("cloakEngaged.wav", g.Sounds())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpeedModeBoostsSprintDrainsEnergyAndStopsAt20()
+        Using g = Suited()
+            SelectMode(g, "MOVE_RIGHT_ONLY")
+            Dim out = g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
+            Assert.Contains("vel=(0, 1.5, 0)", out)
+            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
+            out = g.Run("hold SPRINT", "wait 300", "state")
+            Assert.Contains("vel=(0, 8.5,", out)
+            Assert.InRange(Num(g, "cv.energyAmount"), 21, 99)
+            g.Poke("cv.energyAmount", 21)
+            out = g.Run("wait 300", "state")
+            Assert.Contains("vel=(0, 7, 0)", out)
+            Assert.InRange(Num(g, "cv.energyAmount"), 19.5, 20.1)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StrengthModeGivesThePowerJumpAndHarderThrownWeapons()
+        Using g = Suited()
+            ' outside strength mode: no power jump, and a grenade landing by a ped is left alone
+            Dim out = g.Run("tap JUMP", "weapon WEAPON_GRENADE 5", "spawn ped a_m_y_business_01 0 -2 0", "spawn prop WEAPON_GRENADE 0 -1 0.5", "wait 300", "state")
+            Assert.Contains("inair=False", out)
+            Assert.Contains("ped handle=3 model=-912318012 pos=(0, -2, 0) attached=- exists=True health=200 ", out)
+            out = SelectMode(g, "MOVE_DOWN_ONLY") & g.Run("state")
+            Assert.Contains("sound pain", out)
+            Assert.Matches("ped handle=3 .* health=(90|0) ", out)
+            out = g.Run("tap JUMP", "wait 300", "state")
+            Assert.Contains("inair=True", out)
+            Assert.InRange(Num(g, "cv.energyAmount"), 65, 66)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CloakHidesThePlayerBlindsPedsDrainsAndBreaksAt10()
+        Using g = Suited()
+            Dim out = SelectMode(g, "MOVE_LEFT_ONLY") & g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
+            Assert.Contains("alpha=75 ", out)
+            Assert.Contains("sight=0 hearing=0", out)
+            Dim e = Num(g, "cv.energyAmount")
+            Assert.InRange(e, 50, 99)
+            g.Run("release MOVE_UP_ONLY", "wait 1300")
+            Assert.InRange(Num(g, "cv.energyAmount"), e - 1.1, e)
+            g.Poke("cv.energyAmount", 11)
+            out = g.Run("hold MOVE_UP_ONLY", "wait 100", "state", "hud")
+            Assert.Equal(1, Convert.ToInt32(g.Peek("cv.mode")))
+            Assert.Contains("alpha=255 ", out)
+            Assert.Contains("sight=100 hearing=100", out)
+            Assert.Contains("text ""Armor"" at (0.9, 0.82)", out)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LowEnergyWarnsOnceUntilAbove70AndEnergyGoneAndBackSounds()
+        Using g = Suited("criticalEnergy.wav", "v2EnergyGone.wav", "v2EnergyBack.wav")
+            g.Poke("cv.energyAmount", 20)
+            g.Run("wait 30")
+            Assert.Equal("criticalEnergy.wav", g.Sounds())
+            g.Poke("cv.energyAmount", 15)
+            g.Run("wait 30")
+            Assert.Equal("criticalEnergy.wav", g.Sounds())
+            ' energy comes back by itself from 0, past 10 and then past 70, which rearms the warning
+            g.Poke("cv.energyAmount", 0)
+            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            g.Run("wait 30")
+            Assert.Contains("v2EnergyGone.wav", g.Sounds())
+            g.Run("wait 1300")
+            Assert.Contains("v2EnergyBack.wav", g.Sounds())
+            g.Run("wait 1000")
+            Assert.InRange(Num(g, "cv.energyAmount"), 71, 100)
+            g.Poke("cv.energyAmount", 20)
+            g.Run("wait 30")
+            Assert.Equal("criticalEnergy.wav", g.Sounds())
+        End Using
+    End Sub
+End Class
