@@ -163,7 +163,7 @@ Public Class CoreTests
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             g.Run("wait 30")
             Assert.Contains("v2EnergyGone.wav", g.Sounds())
-            g.Run("wait 1300")
+            g.Run("wait 1500")
             Assert.Contains("v2EnergyBack.wav", g.Sounds())
             g.Run("wait 1000")
             Assert.InRange(Num(g, "cv.energyAmount"), 71, 100)

@@ -1,0 +1,154 @@
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>Version 2 suits: the armor and cloak toggles, their HUD, damage markers and the ammo notice.</summary>
+Public Class V2Tests
+    Private Const V2Suit As String = "[general]" & vbLf & "name=V2" & vbLf & "model=player" & vbLf & "version=2" & vbLf & "hotkey=F5"
+
+    ''' <summary>A game with the version 2 suit on (its hotkey) and a ped 3 m away.</summary>
+    Private Shared Function Suited(ParamArray wavs As String()) As Game
+        Dim g As New Game(V2Suit)
+        g.Wav(wavs)
+        g.Run("key F5", "spawn ped a_m_y_business_01 3 0 0", "wait 100")
+        Return g
+    End Function
+
+    Private Shared Function Num(g As Game, path As String) As Double
+        Return Convert.ToDouble(g.Peek(path))
+    End Function
+
+    Private Shared Function Count(hud As String, pattern As String) As Integer
+        Return Regex.Matches(hud, pattern).Count
+    End Function
+
+    ''' <summary>The HUD's digits of one size drawn in full (leading zeros are dimmed).</summary>
+    Private Shared Function Digits(hud As String, scale As String) As String
+        Return String.Concat(Regex.Matches(hud, "text ""(\d)"" at \([^)]*\) scale " & scale & " alpha 255 ").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    <Fact>
+    Public Sub ArmorToggleNeedsEnergyAbsorbsHitsDrainsAndGoesOffAtZero()
+        Using g = Suited("V2ArmorOn.wav", "V2ArmorOff.wav")
+            g.Poke("cv.energyAmount", 9)
+            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            g.Run("tap 186", "wait 30")
+            Assert.False(CBool(g.Peek("cv.v2ArmorEnabled")))
+            Assert.Equal("", g.Sounds())
+            g.Poke("cv.energyAmount", 100)
+            Dim out = g.Run("tap 186", "wait 30", "hud")
+            Assert.True(CBool(g.Peek("cv.v2ArmorEnabled")))
+            Assert.Equal("V2ArmorOn.wav", g.Sounds())
+            Assert.Contains("armor.png at (0, 0) size (1280, 720) rotation 0 alpha 255", out)
+            Assert.Contains("light at", out)
+            ' a hit costs 3 energy and no armor; the armor drains 2 a time and energy does not come back
+            Dim e = Num(g, "cv.energyAmount")
+            out = g.Run("hit SKEL_Head", "wait 20", "hud")
+            Assert.InRange(Num(g, "cv.energyAmount"), e - 5.1, e - 3)
+            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.Contains("armorFX_dam", out)
+            e = Num(g, "cv.energyAmount")
+            g.Run("wait 2500")
+            Assert.InRange(Num(g, "cv.energyAmount"), e - 20, e - 4)
+            g.Poke("cv.energyAmount", 1)
+            g.Run("wait 1200")
+            Assert.False(CBool(g.Peek("cv.v2ArmorEnabled")))
+            Assert.Contains("V2ArmorOff.wav", g.Sounds())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CloakToggleNeedsEnergyHidesDrainsAndLeavesOnAttackOrAtZero()
+        Using g = Suited()
+            g.Poke("cv.energyAmount", 15)
+            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            Dim out = g.Run("tap CONTEXT", "wait 30", "state")
+            Assert.Contains("alpha=255 ", out)
+            g.Poke("cv.energyAmount", 100)
+            out = g.Run("tap CONTEXT", "wait 150", "state", "hud")
+            Assert.Contains("alpha=75 ", out)
+            Assert.Contains("sight=0 hearing=0", out)
+            Assert.Contains("stealth.png at (0, 0) size (1280, 720) rotation 0 alpha 225", out)
+            Dim e = Num(g, "cv.energyAmount")
+            g.Run("wait 2100")
+            Assert.InRange(Num(g, "cv.energyAmount"), e - 2, e - 0.5)
+            ' attacking leaves cloak, which comes back a second later
+            out = g.Run("tap ATTACK", "wait 30", "state")
+            Assert.Contains("alpha=255 ", out)
+            Assert.Contains("sight=100 hearing=100", out)
+            Assert.Contains("alpha=75 ", g.Run("wait 1100", "state"))
+            g.Poke("cv.energyAmount", 0)
+            out = g.Run("wait 30", "state")
+            Assert.False(CBool(g.Peek("cv.bStealthMode")))
+            Assert.Contains("alpha=255 ", out)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HudShowsEnergySegmentsIconsAmmoWarningsAndCrosshair()
+        Using g = Suited()
+            g.Poke("cv.energyAmount", 47)
+            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            Dim out = g.Run("weapon WEAPON_PISTOL 57", "wait 30", "hud")
+            Assert.Equal(9, Count(out, "eb1\.png .* alpha 255"))
+            Assert.Equal(11, Count(out, "eb1\.png .* alpha 50"))
+            Assert.Equal("47", Digits(out, "0.4"))
+            Assert.Equal("57", Digits(out, "0.6"))
+            Assert.Contains("power.png at (0, 0) size (1280, 720) rotation 0 alpha 75", out)
+            Assert.DoesNotContain("healthCritical.png", out)
+            Assert.DoesNotContain("lowEnergy.png", out)
+            Assert.DoesNotContain("crosshair.png", out)
+            ' low energy and low health warnings
+            g.Run("hit SKEL_Head 160", "wait 20")
+            g.Poke("cv.energyAmount", 20)
+            g.Poke("cv.armorAmount", 0)
+            g.Poke("cv.timerLastDamage", Date.Now)
+            out = g.Run("wait 200", "hud")
+            Assert.Contains("lowEnergy.png", out)
+            Assert.Contains("healthCritical.png", out)
+            Assert.Equal(4, Count(out, "eb1\.png .* alpha 100"))
+            Assert.Equal(16, Count(out, "eb1\.png .* alpha 50"))
+            ' first person: the crosshair, spreading while walking
+            out = g.Run("view 4", "wait 30", "hud")
+            Dim still = Regex.Matches(out, "crosshair\.png at \(([^)]*)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+            Assert.Equal(3, still.Length)
+            out = g.Run("hold MOVE_UP_ONLY", "wait 300", "hud")
+            Dim moving = Regex.Matches(out, "crosshair\.png at \(([^)]*)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
+            Assert.Equal(3, moving.Length)
+            Assert.NotEqual(still(0), moving(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DamageMarkerPointsToEachAttackerAndFades()
+        Using g = Suited()
+            Dim rot = Regex.Match(g.Run("hit SKEL_Head", "wait 30", "hud"), "damageIndicator\.png .* rotation (\S+) alpha 225").Groups(1).Value
+            Assert.NotEqual("", rot)
+            Assert.DoesNotContain("damageIndicator", g.Run("wait 600", "hud"))
+            g.Run("spawn ped a_m_y_business_01 -2 0 0")
+            Dim other = Regex.Match(g.Run("hit SKEL_Head", "wait 30", "hud"), "damageIndicator\.png .* rotation (\S+) alpha 225").Groups(1).Value
+            Assert.NotEqual("", other)
+            Assert.NotEqual(rot, other)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AmmoNoticeForNewWeaponAndAmmoRiseSlidesBlinksAndFades()
+        Using g = Suited()
+            g.Run("weapon WEAPON_PISTOL 10", "wait 250")
+            Dim shown = 0, hidden = 0
+            For k = 1 To 12
+                If g.Run("wait 80", "hud").Contains("ammoPicked.png at (0, 23.4)") Then shown += 1 Else hidden += 1
+            Next
+            Assert.True(shown > 3 AndAlso hidden > 1, shown & " shown, " & hidden & " hidden")
+            ' then it fades out and goes
+            Dim alphas As New List(Of String)
+            Do
+                alphas.Add(Regex.Match(g.Run("wait 60", "hud"), "ammoPicked\.png .* alpha (\d+)").Groups(1).Value)
+            Loop Until alphas.Last() = "" OrElse alphas.Count > 80
+            Assert.Equal("", alphas.Last())
+            Assert.Contains(alphas, Function(a) a <> "" AndAlso CInt(a) < 150)
+            ' the same weapon with more ammo
+            Assert.Contains("ammoPicked", g.Run("weapon WEAPON_PISTOL 10", "wait 300", "hud"))
+        End Using
+    End Sub
+End Class
