@@ -53,6 +53,13 @@ Public Class V2Tests
             g.Run("wait 1200")
             Assert.False(CBool(g.Peek("cv.v2ArmorEnabled")))
             Assert.Contains("V2ArmorOff.wav", g.Sounds())
+            ' version 2 energy comes back after 2 s
+            g.Poke("cv.energyAmount", 50)
+            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            g.Run("wait 1500")
+            Assert.Equal(50, Num(g, "cv.energyAmount"), 0)
+            g.Run("wait 1000")
+            Assert.InRange(Num(g, "cv.energyAmount"), 51, 100)
         End Using
     End Sub
 
