@@ -19,6 +19,8 @@ Partial Public Class CrysisNanosuit
         Private gh As Date
         Private gi As Boolean
         Private gj As Boolean
+        Private gk As Date
+        Private gl As Boolean
 
         Private Sub ha()
             If ct.Group = WeaponGroup.Thrown OrElse ct.Group = WeaponGroup.Melee Then
