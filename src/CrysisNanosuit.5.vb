@@ -16,7 +16,6 @@ Partial Public Class CrysisNanosuit
 
         Public user As Ped
 
-        Private timerArmorDamage As Date
         Public timerRecoverEnergy As Date
 
         Private specialMoveStep As Short
@@ -437,7 +436,7 @@ Partial Public Class CrysisNanosuit
                         If dmgMultiplier > 0.75 Then
                             ' Armour loss runs from 7.5 to 10 over the range where it applies.
                             armorAmount -= 10 * dmgMultiplier
-                            timerArmorDamage = Now
+                            timerLastDamage = Now
                             If armorAmount <= 0 Then
                                 armorAmount = 0
                                 onArmorDepleted()

@@ -62,7 +62,7 @@ Partial Public Class CrysisNanosuit
                 End If
             End If
         End If
-        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) OrElse cv.jumpStrength >= 0.95 Then startJump()
+        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) Then startJump()
     End Sub
 
     Private Sub powers_setAllOfNone()
@@ -227,7 +227,10 @@ Partial Public Class CrysisNanosuit
 
             If isButtonPressed(controls.INPUT_JUMP) Then
                 timerJumping = Now
-                If jumpStep = 0 AndAlso Not inMidAir AndAlso Not bWasJumping Then jumpStrength = System.Math.Min(1, jumpStrength + 0.05)
+                If jumpStep = 0 AndAlso Not inMidAir AndAlso Not bWasJumping Then
+                    jumpStrength = System.Math.Min(1, jumpStrength + 0.05)
+                    If jumpStrength >= 0.95 Then bJump = True
+                End If
             End If
 
             If isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT) Then

@@ -293,8 +293,12 @@ Public Class Host
         For Each e In Engine.Entities
             If e Is p Then Continue For
             sb.AppendLine()
-            sb.AppendFormat(Inv, "{0} handle={1} model={2} pos={3} attached={4} exists={5}",
-                            e.Kind, e.Handle, e.Model.Hash, e.Position, If(e.AttachedTo Is Nothing, "-", e.AttachedTo.Handle.ToString(Inv)), e.Exists())
+            sb.AppendFormat(Inv, "{0} handle={1} model={2} pos={3} attached={4} exists={5} vel={6} health={7}",
+                            e.Kind, e.Handle, e.Model.Hash, e.Position, If(e.AttachedTo Is Nothing, "-", e.AttachedTo.Handle.ToString(Inv)), e.Exists(), e.Velocity, e.Health)
+            Dim v = TryCast(e, Vehicle)
+            If v IsNot Nothing Then sb.AppendFormat(Inv, " doors={0} windows={1}", v.BrokenDoors.Count, v.SmashedWindows.Count)
+            Dim pd = TryCast(e, Ped)
+            If pd IsNot Nothing Then sb.AppendFormat(Inv, " ragdoll={0}", pd.IsRagdoll)
         Next
         Return sb.ToString()
     End Function
