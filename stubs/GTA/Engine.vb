@@ -93,6 +93,8 @@ Namespace GTA
                     p.Z = 0
                     v = Vector3.Zero
                 End If
+                ' the player walks forward at 3 m/s on the ground while the move-up control is held
+                If e Is ThePlayer.Character AndAlso p.Z <= 0 AndAlso Held.Contains(32) AndAlso v.Length() < 3 Then v = e.GetOffsetInWorldCoords(New Vector3(0, 3, 0)) - e.Position
                 e.Position = p
                 e.Velocity = v
             Next

@@ -77,7 +77,8 @@ Namespace GTA
                         t = (-b - System.Math.Sqrt(disc)) / dd
                         If t < 0 OrElse t > 1 Then Continue For
                     End If
-                    If t < best Then
+                    ' an entity the cast starts in wins over the ground met at the same point
+                    If t < best OrElse (t = best AndAlso bestEntity Is Nothing) Then
                         best = t
                         bestEntity = e
                     End If

@@ -290,6 +290,9 @@ Public Class Host
         Dim p = Game.Player.Character
         sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10}",
                         p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir)
+        For Each a In p.Anims.Values
+            sb.AppendFormat(Inv, " anim={0}/{1}@{2:0.###}x{3:0.###}", a.Dict, a.Name, a.Time, a.Speed)
+        Next
         For Each e In Engine.Entities
             If e Is p Then Continue For
             sb.AppendLine()
