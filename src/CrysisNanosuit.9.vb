@@ -184,7 +184,6 @@ Partial Public Class CrysisNanosuit
     End Sub
 
     Private Sub disableAimControl()
-        VAR_bTargetingEntity = False
         THelper.toggleControl(THelper.controls.INPUT_AIM, False)
         THelper.toggleControl(THelper.controls.INPUT_ATTACK, False)
     End Sub

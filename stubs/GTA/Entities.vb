@@ -257,9 +257,10 @@ Namespace GTA
                 Return False
             End Get
         End Property
+        ''' <summary>The player while the attack control is held.</summary>
         Public ReadOnly Property IsInMeleeCombat As Boolean
             Get
-                Return False
+                Return Me Is Engine.ThePlayer.Character AndAlso Engine.Held.Contains(24)
             End Get
         End Property
 

@@ -62,6 +62,8 @@ Namespace GTA
                 Dim dd As Double = d.X * d.X + d.Y * d.Y + d.Z * d.Z
                 For Each e In Alive()
                     If ignoreEntity IsNot Nothing AndAlso (e Is ignoreEntity OrElse e.IsAttachedTo(ignoreEntity)) Then Continue For
+                    ' a cast from an entity's own position does not hit that entity
+                    If e.Position = source Then Continue For
                     Dim r As Double = 1 + radius
                     Dim m = source - e.Position
                     Dim c As Double = m.X * m.X + m.Y * m.Y + m.Z * m.Z - r * r

@@ -231,7 +231,9 @@ Public Class Host
                 Case "explode"
                     Engine.AddExplosion(New Vector3(Num(w(1)), Num(w(2)), Num(w(3))), 0)
                 Case "kill"
-                    player.Health = 0
+                    If w.Length > 1 Then Engine.ByHandle(Integer.Parse(w(1), Inv)).Health = 0 Else player.Health = 0
+                Case "attach"
+                    Engine.ByHandle(Integer.Parse(w(1), Inv)).AttachTo(player, 0, New Vector3(0.3F, 0, 0.1F), Vector3.Zero)
                 Case "revive"
                     player.Health = player.MaxHealth
                 Case "aim"
@@ -288,8 +290,9 @@ Public Class Host
     Private Function State() As String
         Dim sb As New StringBuilder()
         Dim p = Game.Player.Character
-        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10}",
-                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir)
+        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10} weapon={11}",
+                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir, CUInt(p.Weapons.Current.Hash))
+        If Engine.Disabled.Count > 0 Then sb.Append(" disabled=" & String.Join(",", Engine.Disabled.OrderBy(Function(id) id)))
         For Each a In p.Anims.Values
             sb.AppendFormat(Inv, " anim={0}/{1}@{2:0.###}x{3:0.###}", a.Dict, a.Name, a.Time, a.Speed)
         Next
