@@ -62,7 +62,7 @@ Partial Public Class CrysisNanosuit
                 End If
             End If
         End If
-        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) OrElse (cv.jumpStrength >= 0.95 AndAlso THelper.isButtonPressed(THelper.controls.INPUT_JUMP)) Then startJump()
+        If THelper.isButtonJustPressed(THelper.controls.INPUT_JUMP, True) Then startJump()
     End Sub
 
     Private Sub powers_setAllOfNone()
@@ -189,7 +189,6 @@ Partial Public Class CrysisNanosuit
     End Sub
 
     Private Sub disableAimControl()
-        VAR_bTargetingEntity = False
         THelper.toggleControl(THelper.controls.INPUT_AIM, False)
         THelper.toggleControl(THelper.controls.INPUT_ATTACK, False)
     End Sub
@@ -232,7 +231,10 @@ Partial Public Class CrysisNanosuit
 
             If isButtonPressed(controls.INPUT_JUMP) Then
                 timerJumping = Now
-                If jumpStep = 0 AndAlso Not inMidAir AndAlso Not bWasJumping Then jumpStrength = System.Math.Min(1, jumpStrength + 0.05)
+                If jumpStep = 0 AndAlso Not inMidAir AndAlso Not bWasJumping Then
+                    jumpStrength = System.Math.Min(1, jumpStrength + 0.05)
+                    If jumpStrength >= 0.95 Then bJump = True
+                End If
             End If
 
             If isButtonPressed(controls.INPUT_MELEE_ATTACK_LIGHT) Then

@@ -120,7 +120,7 @@ Public Class CoreTests
             ' outside strength mode: no power jump, and a grenade landing by a ped is left alone
             Dim out = g.Run("tap JUMP", "weapon WEAPON_GRENADE 5", "spawn ped a_m_y_business_01 0 -2 0", "spawn prop WEAPON_GRENADE 0 -1 0.5", "wait 300", "state")
             Assert.Contains("inair=False", out)
-            Assert.Contains("ped handle=3 model=-912318012 pos=(0, -2, 0) attached=- exists=True health=200 ", out)
+            Assert.Matches("ped handle=3 model=-912318012 pos=\(0, -2, 0\) .* health=200 ", out)
             out = SelectMode(g, "MOVE_DOWN_ONLY") & g.Run("state")
             Assert.Contains("sound pain", out)
             Assert.Matches("ped handle=3 .* health=(90|0) ", out)

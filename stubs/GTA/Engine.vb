@@ -98,6 +98,8 @@ Namespace GTA
                     v = Vector3.Zero
                     If walking Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 1.5F)
                 End If
+                ' the player walks forward at 3 m/s on the ground while the move-up control is held
+                If e Is ThePlayer.Character AndAlso p.Z <= 0 AndAlso Held.Contains(32) AndAlso v.Length() < 3 Then v = e.GetOffsetInWorldCoords(New Vector3(0, 3, 0)) - e.Position
                 e.Position = p
                 e.Velocity = v
             Next

@@ -233,6 +233,8 @@ Public Class Host
                     Engine.AddExplosion(New Vector3(Num(w(1)), Num(w(2)), Num(w(3))), 0)
                 Case "kill"
                     If w.Length > 1 Then Engine.ByHandle(Integer.Parse(w(1), Inv)).Health = 0 Else player.Health = 0
+                Case "attach"
+                    Engine.ByHandle(Integer.Parse(w(1), Inv)).AttachTo(player, 0, New Vector3(0.3F, 0, 0.1F), Vector3.Zero)
                 Case "revive"
                     player.Health = player.MaxHealth
                 Case "pos"
@@ -291,16 +293,22 @@ Public Class Host
     Private Function State() As String
         Dim sb As New StringBuilder()
         Dim p = Game.Player.Character
-        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10}",
-                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir)
+        sb.AppendFormat(Inv, "player handle={0} model={1} pos={2} vel={3} heading={4:0.###} health={5}/{6} armor={7} alpha={8} visible={9} inair={10} weapon={11}",
+                        p.Handle, p.Model.Hash, p.Position, p.Velocity, p.Heading, p.Health, p.MaxHealth, p.Armor, p.Alpha, p.IsVisible, p.IsInAir, CUInt(p.Weapons.Current.Hash))
         sb.Append(" clothes=" & String.Join(",", Enumerable.Range(0, 12).Select(Function(c) [Function].Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, c))))
+        For Each a In p.Anims.Values
+            sb.AppendFormat(Inv, " anim={0}/{1}@{2:0.###}x{3:0.###}", a.Dict, a.Name, a.Time, a.Speed)
+        Next
         sb.Append(" disabled=" & String.Join(",", Engine.Disabled.OrderBy(Function(id) id)))
         For Each e In Engine.Entities
             If e Is p Then Continue For
             sb.AppendLine()
-            sb.AppendFormat(Inv, "{0} handle={1} model={2} pos={3} attached={4} exists={5}",
-                            e.Kind, e.Handle, e.Model.Hash, e.Position, If(e.AttachedTo Is Nothing, "-", e.AttachedTo.Handle.ToString(Inv)), e.Exists())
-            If TypeOf e Is Ped Then sb.AppendFormat(Inv, " health={0} sight={1} hearing={2}", e.Health, DirectCast(e, Ped).SeeingRange, DirectCast(e, Ped).HearingRange)
+            sb.AppendFormat(Inv, "{0} handle={1} model={2} pos={3} attached={4} exists={5} vel={6} health={7}",
+                            e.Kind, e.Handle, e.Model.Hash, e.Position, If(e.AttachedTo Is Nothing, "-", e.AttachedTo.Handle.ToString(Inv)), e.Exists(), e.Velocity, e.Health)
+            Dim v = TryCast(e, Vehicle)
+            If v IsNot Nothing Then sb.AppendFormat(Inv, " doors={0} windows={1}", v.BrokenDoors.Count, v.SmashedWindows.Count)
+            Dim pd = TryCast(e, Ped)
+            If pd IsNot Nothing Then sb.AppendFormat(Inv, " ragdoll={0} sight={1} hearing={2}", pd.IsRagdoll, pd.SeeingRange, pd.HearingRange)
         Next
         Return sb.ToString()
     End Function
