@@ -102,7 +102,7 @@ Public Class CoreTests
         Using g = Suited()
             SelectMode(g, "MOVE_RIGHT_ONLY")
             Dim out = g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
-            Assert.Contains("vel=(0, 1.5, 0)", out)
+            Assert.Contains("vel=(0, 3, 0)", out)
             Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
             out = g.Run("hold SPRINT", "wait 300", "state")
             Assert.Contains("vel=(0, 8.5,", out)

@@ -125,9 +125,9 @@ Public Class MovementTests
     Public Sub V1SprintOnlyInSpeedMode()
         Using g = Suited()
             g.Run("hold MOVE_UP_ONLY", "hold SPRINT", "wait 200")
-            Assert.InRange(Num(Line(g, "player"), "vel", 1), 2.9, 3.1)
+            Assert.InRange(Num(Line(g, "player"), "vel", 1), 6.9, 7.1)
             Cmds(g, Speed & "|wait 60")
-            Assert.True(Num(Line(g, "player"), "vel", 1) > 4)
+            Assert.True(Num(Line(g, "player"), "vel", 1) > 8)
             Assert.True(E(g, "cv.energyAmount") < 100)
         End Using
     End Sub

@@ -89,17 +89,15 @@ Namespace GTA
                 Dim p = e.Position + e.Velocity * dt
                 Dim v = e.Velocity
                 If p.Z > 0.05F OrElse v.Z > 0 Then v.Z -= 9.81F * dt
-                ' the player on the ground walks forward while the forward move is held (runs with sprint),
-                ' kept on the ground unless it rises at 2 m/s or more
+                ' the player on the ground walks forward at 3 m/s while the forward move is held (runs at
+                ' 7 m/s with sprint), kept on the ground unless it rises at 2 m/s or more
                 Dim walking = e Is ThePlayer.Character AndAlso Held.Contains(32) AndAlso e.Position.Z <= 0
                 If walking AndAlso v.Z < 2 Then p.Z = 0
                 If p.Z <= 0 Then
                     p.Z = 0
                     v = Vector3.Zero
-                    If walking Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 1.5F)
+                    If walking Then v = (e.GetOffsetInWorldCoords(Vector3.RelativeFront) - e.Position) * If(Held.Contains(21), 7.0F, 3.0F)
                 End If
-                ' the player walks forward at 3 m/s on the ground while the move-up control is held
-                If e Is ThePlayer.Character AndAlso p.Z <= 0 AndAlso Held.Contains(32) AndAlso v.Length() < 3 Then v = e.GetOffsetInWorldCoords(New Vector3(0, 3, 0)) - e.Position
                 e.Position = p
                 e.Velocity = v
             Next
