@@ -182,13 +182,16 @@ Partial Public Class CrysisNanosuit
     End Sub
 
     ''' <summary>
-    ''' A disable lasts one frame, so aim and attack come back by themselves. Enabling them here
-    ''' would undo the visor's, the attachment menu's and the tactical shot's disables.
+    ''' Aim control is the player's lock-on with the firearm. Aim and attack are not enabled here:
+    ''' a disable lasts one frame, so they come back by themselves, and enabling them would undo
+    ''' the visor's, the attachment menu's and the tactical shot's disables.
     ''' </summary>
     Private Sub enableAimControl()
+        [Function].Call(Hash.SET_PLAYER_LOCKON, Game.Player, True)
     End Sub
 
     Private Sub disableAimControl()
+        [Function].Call(Hash.SET_PLAYER_LOCKON, Game.Player, False)
         THelper.toggleControl(THelper.controls.INPUT_AIM, False)
         THelper.toggleControl(THelper.controls.INPUT_ATTACK, False)
     End Sub

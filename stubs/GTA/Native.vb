@@ -97,6 +97,7 @@ Namespace GTA.Native
         ADD_DECAL = 87
         SET_PED_MOVEMENT_CLIPSET = 88
         RESET_PED_MOVEMENT_CLIPSET = 89
+        SET_PLAYER_LOCKON = 90
     End Enum
 
     Public Class InputArgument
