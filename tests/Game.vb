@@ -15,6 +15,8 @@ Public Class Game
     Private ReadOnly domain As AppDomain
     Private ReadOnly runner As Runner
     Public ReadOnly Dir As String
+    ''' <summary>What was printed while the script started.</summary>
+    Public ReadOnly Started As String
 
     Public Sub New(ParamArray suitFiles As String())
         Dir = Path.Combine(Path.GetTempPath(), "nanosuit-test-" & Guid.NewGuid().ToString("N"))
@@ -25,7 +27,7 @@ Public Class Game
         Next
         domain = AppDomain.CreateDomain("game", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory})
         runner = CType(domain.CreateInstanceAndUnwrap(GetType(Runner).Assembly.FullName, GetType(Runner).FullName), Runner)
-        runner.Start(Dir, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.dll"))
+        Started = runner.Start(Dir, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App.dll"))
     End Sub
 
     ''' <summary>Runs the commands in order and returns what they and the script printed.</summary>
@@ -40,6 +42,12 @@ Public Class Game
     Public Sub Poke(path As String, value As Object)
         runner.Poke(path, value)
     End Sub
+
+    ''' <summary>Runs f in the game's own domain, where the script's objects are; f leaves its answer under "out".</summary>
+    Public Function InGame(f As CrossAppDomainDelegate) As String
+        domain.DoCallBack(f)
+        Return CStr(domain.GetData("out"))
+    End Function
 
     ''' <summary>Files of the 3D sounds playing now.</summary>
     Public Function Sounds() As String
@@ -76,12 +84,13 @@ Public Class Runner
 
     Private host As Host
 
-    Public Sub Start(gameDir As String, scriptDll As String)
+    Public Function Start(gameDir As String, scriptDll As String) As String
         host = New Host(gameDir)
         host.Install(scriptDll)
         host.LoadScripts()
         host.Execute("wait 300")
-    End Sub
+        Return String.Join(vbLf, GTA.Recorder.Events)
+    End Function
 
     Public Function Run(commands As String()) As String
         Dim before = GTA.Recorder.Events.Count
@@ -122,7 +131,8 @@ Public Class Runner
     Public Sub Poke(path As String, value As Object)
         Dim owner As Object = Nothing, field As FieldInfo = Nothing
         Resolve(path, owner, field)
-        field.SetValue(If(field.IsStatic, Nothing, owner), Convert.ChangeType(value, field.FieldType))
+        If field.FieldType.IsEnum Then value = [Enum].ToObject(field.FieldType, value) Else value = Convert.ChangeType(value, field.FieldType)
+        field.SetValue(If(field.IsStatic, Nothing, owner), value)
     End Sub
 
     Public Function Sounds() As String
