@@ -276,6 +276,7 @@ Partial Public Class CrysisNanosuit
         Public suitVersion As Byte = 1
         Private timerExplosion As Date
         Private auxStep As Short = 0
+        Private airStompStep As Short = 0
         Private timerAirStomp As Date
         Private targetEnt As Entity = Nothing
         Private targetStep As Short = 0
