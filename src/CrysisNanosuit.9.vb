@@ -219,8 +219,8 @@ Partial Public Class CrysisNanosuit
 
         ''' <summary>
         ''' Only the player's input drives a suit. Holding jump charges the jump and holding melee
-        ''' charges the punch, which lands on release at whatever is 2 m ahead. Crouch in mid-air
-        ''' is the air stomp.
+        ''' charges the punch, which lands on release at whatever is 2 m ahead when actions are
+        ''' possible. Crouch in mid-air is the air stomp.
         ''' </summary>
         Private Sub updateControls()
             If Not isPlayer() Then Return
@@ -248,7 +248,7 @@ Partial Public Class CrysisNanosuit
                 Dim r As RaycastResult = World.RaycastCapsule(user.Position, user.GetOffsetInWorldCoords(Vector3.RelativeFront * 2), 0.5, IntersectOptions.Everything, user)
                 targetEnt = Nothing
                 If r.DitHitEntity Then targetEnt = r.HitEntity
-                meleeAttack(targetEnt, chargeAmount)
+                If canDoActions() Then meleeAttack(targetEnt, chargeAmount)
                 chargeAmount = 0
             End If
 
