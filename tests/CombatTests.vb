@@ -8,15 +8,15 @@ Public Class CombatTests
     Public Sub PunchHurtsThePedAheadAndAChargedPunchSpendsTheEnergyLeftAndScalesWithIt()
         Using g = M.Suited(M.V2)
             g.Run("spawn ped a_m_y_business_01 0 1.5 0", "tap MELEE_ATTACK_LIGHT", "wait 500")
-            Dim ped = M.Line(g, "ped")
+            Dim ped = g.Line("ped")
             Assert.Equal(125, M.Num(ped, "health"))
             Assert.Contains("ragdoll=True", ped)
             g.Poke("cv.energyAmount", 30)
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             g.Run("hold MELEE_ATTACK_LIGHT", "wait 150", "release MELEE_ATTACK_LIGHT", "wait 500")
             ' a full charge (2) times the 30 % energy left: 150 * 0.6 = 90
-            Assert.Equal(35, M.Num(M.Line(g, "ped"), "health"))
-            Assert.Equal(0.0, M.E(g, "cv.energyAmount"))
+            Assert.Equal(35, M.Num(g.Line("ped"), "health"))
+            Assert.Equal(0.0, g.Num("cv.energyAmount"))
         End Using
     End Sub
 
@@ -24,8 +24,8 @@ Public Class CombatTests
     Public Sub PunchedVehicleIsThrownAndPassesTheBlowOnWhileItFliesFast()
         Using g = M.Suited(M.V2)
             g.Run("spawn vehicle adder 0 2 0", "spawn ped a_m_y_business_01 0.6 3.2 0", "hold MELEE_ATTACK_LIGHT", "wait 150", "release MELEE_ATTACK_LIGHT", "wait 500")
-            Assert.True(M.Num(M.Line(g, "vehicle"), "pos", 1) > 8)
-            Assert.True(M.Num(M.Line(g, "ped"), "pos", 1) > 5)
+            Assert.True(M.Num(g.Line("vehicle"), "pos", 1) > 8)
+            Assert.True(M.Num(g.Line("ped"), "pos", 1) > 5)
         End Using
     End Sub
 
@@ -36,12 +36,12 @@ Public Class CombatTests
             Dim s = g.Run("state")
             Assert.Contains("attached=3", s)
             Assert.Contains("vehicle handle=3 model=1131912276 pos=(0.325, 0, 0.075) attached=1", s)
-            Assert.Contains("weapon=2725352035", M.Line(g, "player"))
+            Assert.Contains("weapon=2725352035", g.Line("player"))
             g.Run("tap ATTACK", "wait 800")
-            Dim ped = M.Line(g, "ped")
+            Dim ped = g.Line("ped")
             Assert.Equal(165, M.Num(ped, "health"))
             Assert.True(M.Num(ped, "pos", 1) > 5)
-            Assert.Contains("weapon=" & Pistol, M.Line(g, "player"))
+            Assert.Contains("weapon=" & Pistol, g.Line("player"))
         End Using
     End Sub
 
@@ -49,15 +49,15 @@ Public Class CombatTests
     Public Sub StrengthThrowDeals110AndADeadHeldPedEndsTheGrab()
         Using g = M.Suited()
             M.Cmds(g, M.Strength & "|spawn ped a_m_y_business_01 0 1.5 0|wait 50|tap 309|wait 800|tap ATTACK|wait 900")
-            Dim ped = M.Line(g, "ped")
+            Dim ped = g.Line("ped")
             Assert.Equal(90, M.Num(ped, "health"))
             Assert.InRange(M.Num(ped, "vel", 1), 59, 61)
             g.Run("spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap 309", "wait 800")
-            Assert.Contains("attached=3", M.Line(g, "ped handle=4"))
+            Assert.Contains("attached=3", g.Line("ped handle=4"))
             g.Run("kill 4", "wait 50")
             Assert.Equal(0, CInt(g.Peek("cv.grabPedStep")))
-            Assert.Contains("attached=-", M.Line(g, "ped handle=4"))
-            Assert.Contains("exists=False", M.Line(g, "vehicle handle=3"))
+            Assert.Contains("attached=-", g.Line("ped handle=4"))
+            Assert.Contains("exists=False", g.Line("vehicle handle=3"))
         End Using
     End Sub
 
@@ -65,7 +65,7 @@ Public Class CombatTests
     Public Sub GamepadLightMeleeGrabs()
         Using g = M.Suited(M.V2)
             g.Run("gamepad on", "spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap MELEE_ATTACK_LIGHT", "wait 800")
-            Assert.Contains("attached=3", M.Line(g, "ped"))
+            Assert.Contains("attached=3", g.Line("ped"))
         End Using
     End Sub
 
@@ -73,14 +73,14 @@ Public Class CombatTests
     Public Sub StrengthPushesAThrownWeaponIntoPedsAndAMeleeWeaponHitsInMeleeCombat()
         Using g = M.Suited()
             g.Run("weapon WEAPON_GRENADE 5", "spawn ped a_m_y_business_01 0 6 0", "spawn prop WEAPON_GRENADE 0 1 1", "wait 300")
-            Assert.Equal(200, M.Num(M.Line(g, "ped"), "health"))
+            Assert.Equal(200, M.Num(g.Line("ped"), "health"))
             M.Cmds(g, M.Strength & "|wait 1200")
-            Assert.Equal(90, M.Num(M.Line(g, "ped"), "health"))
+            Assert.Equal(90, M.Num(g.Line("ped"), "health"))
             Assert.Equal(6, CInt(g.Peek("ct._Ammo")))
             g.Run("weapon WEAPON_BAT 1", "spawn prop WEAPON_BAT 0 0 0", "attach 4", "spawn ped a_m_y_business_01 0.5 1 0", "wait 50")
-            Assert.Equal(200, M.Num(M.Line(g, "ped handle=5"), "health"))
+            Assert.Equal(200, M.Num(g.Line("ped handle=5"), "health"))
             g.Run("tap ATTACK", "wait 20")
-            Assert.True(M.Num(M.Line(g, "ped handle=5"), "health") < 200)
+            Assert.True(M.Num(g.Line("ped handle=5"), "health") < 200)
         End Using
     End Sub
 
@@ -88,13 +88,13 @@ Public Class CombatTests
     Public Sub AimControlIsOffForAFirearmInTheAirAndOnAgainAfterLanding()
         Using g = M.Suited(M.V2)
             g.Run("hold JUMP", "wait 100", "release JUMP", "wait 100")
-            Assert.DoesNotContain("disabled=24,25", M.Line(g, "player"))
+            Assert.DoesNotContain("disabled=24,25", g.Line("player"))
             g.Run("wait 1200", "weapon WEAPON_PISTOL 50", "hold JUMP", "wait 100", "release JUMP", "wait 100")
-            Assert.Contains("disabled=24,25", M.Line(g, "player"))
+            Assert.Contains("disabled=24,25", g.Line("player"))
             g.Run("wait 200")
-            Assert.Contains("disabled=24,25", M.Line(g, "player"))
+            Assert.Contains("disabled=24,25", g.Line("player"))
             g.Run("wait 1200")
-            Assert.DoesNotContain("disabled=24,25", M.Line(g, "player"))
+            Assert.DoesNotContain("disabled=24,25", g.Line("player"))
         End Using
     End Sub
 End Class

@@ -13,10 +13,6 @@ Public Class CoreTests
         Return g
     End Function
 
-    Private Shared Function Num(g As Game, path As String) As Double
-        Return Convert.ToDouble(g.Peek(path))
-    End Function
-
     ''' <summary>Holds the power control, moves toward the mode and releases the control.</summary>
     Private Shared Function SelectMode(g As Game, move As String, Optional control As String = "CONTEXT") As String
         Return g.Run("hold " & control, "wait 30", "hold " & move, "wait 30", "release " & move, "release " & control, "wait 60", "hud")
@@ -26,8 +22,8 @@ Public Class CoreTests
     Public Sub HitCostsArmorAndEnergyByModeWithEffectsAndBothComeBack()
         Using g = Suited()
             Dim out = g.Run("hit SKEL_Head", "wait 30", "state", "hud")
-            Assert.Equal(98, Num(g, "cv.armorAmount"), 0)
-            Assert.InRange(Num(g, "cv.energyAmount"), 89.9, 90.1)
+            Assert.Equal(98, g.Num("cv.armorAmount"), 0)
+            Assert.InRange(g.Num("cv.energyAmount"), 89.9, 90.1)
             Assert.Contains("armor=98 ", out)
             Assert.Contains("particles cs_trev1_lighter_sparks", out)
             Assert.Matches("particles ent_(dst|brk)_concrete", out)
@@ -37,19 +33,19 @@ Public Class CoreTests
             Assert.Contains("text ""Armor"" at (0.9, 0.82)", out)
             ' energy waits 1 s, armor 2 s; the hit overlay fades within about 5 s
             g.Run("wait 700")
-            Assert.InRange(Num(g, "cv.energyAmount"), 89.9, 90.1)
+            Assert.InRange(g.Num("cv.energyAmount"), 89.9, 90.1)
             g.Run("wait 1000")
-            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
-            Assert.Equal(98, Num(g, "cv.armorAmount"), 0)
+            Assert.Equal(100, g.Num("cv.energyAmount"), 0)
+            Assert.Equal(98, g.Num("cv.armorAmount"), 0)
             out = g.Run("wait 3800", "state", "hud")
-            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.Equal(100, g.Num("cv.armorAmount"), 0)
             Assert.DoesNotMatch("hud\\b[123]\.png", out)
 
             ' outside armor mode a hit costs 10 armor and no energy, without sparks
             SelectMode(g, "MOVE_RIGHT_ONLY")
             out = g.Run("hit SKEL_Head", "wait 30")
-            Assert.Equal(90, Num(g, "cv.armorAmount"), 0)
-            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
+            Assert.Equal(90, g.Num("cv.armorAmount"), 0)
+            Assert.Equal(100, g.Num("cv.energyAmount"), 0)
             Assert.DoesNotContain("particles", out)
         End Using
     End Sub
@@ -58,13 +54,13 @@ Public Class CoreTests
     Public Sub ExplosionNearbyCostsArmorOutsideArmorModeThenHealth()
         Using g = Suited()
             g.Run("explode 3 0 0", "wait 1100")
-            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.Equal(100, g.Num("cv.armorAmount"), 0)
             SelectMode(g, "MOVE_RIGHT_ONLY")
             g.Poke("cv.timerExplosion", Date.MinValue)
             g.Run("explode 30 0 0", "wait 30")
-            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.Equal(100, g.Num("cv.armorAmount"), 0)
             g.Run("explode 3 0 0", "wait 20")
-            Assert.InRange(Num(g, "cv.armorAmount"), 90, 92)
+            Assert.InRange(g.Num("cv.armorAmount"), 90, 92)
             ' with armor gone (the player's Armor following) the player takes the damage
             g.Run("wait 1000")
             g.Poke("cv.armorAmount", 0)
@@ -103,14 +99,14 @@ Public Class CoreTests
             SelectMode(g, "MOVE_RIGHT_ONLY")
             Dim out = g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
             Assert.Contains("vel=(0, 3, 0)", out)
-            Assert.Equal(100, Num(g, "cv.energyAmount"), 0)
+            Assert.Equal(100, g.Num("cv.energyAmount"), 0)
             out = g.Run("hold SPRINT", "wait 300", "state")
             Assert.Contains("vel=(0, 8.5,", out)
-            Assert.InRange(Num(g, "cv.energyAmount"), 21, 99)
+            Assert.InRange(g.Num("cv.energyAmount"), 21, 99)
             g.Poke("cv.energyAmount", 21)
             out = g.Run("wait 300", "state")
             Assert.Contains("vel=(0, 7, 0)", out)
-            Assert.InRange(Num(g, "cv.energyAmount"), 19.5, 20.1)
+            Assert.InRange(g.Num("cv.energyAmount"), 19.5, 20.1)
         End Using
     End Sub
 
@@ -126,7 +122,7 @@ Public Class CoreTests
             Assert.Matches("ped handle=3 .* health=(90|0) ", out)
             out = g.Run("tap JUMP", "wait 300", "state")
             Assert.Contains("inair=True", out)
-            Assert.InRange(Num(g, "cv.energyAmount"), 65, 66)
+            Assert.InRange(g.Num("cv.energyAmount"), 65, 66)
         End Using
     End Sub
 
@@ -136,10 +132,10 @@ Public Class CoreTests
             Dim out = SelectMode(g, "MOVE_LEFT_ONLY") & g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
             Assert.Contains("alpha=75 ", out)
             Assert.Contains("sight=0 hearing=0", out)
-            Dim e = Num(g, "cv.energyAmount")
+            Dim e = g.Num("cv.energyAmount")
             Assert.InRange(e, 50, 99)
             g.Run("release MOVE_UP_ONLY", "wait 1300")
-            Assert.InRange(Num(g, "cv.energyAmount"), e - 1.1, e)
+            Assert.InRange(g.Num("cv.energyAmount"), e - 1.1, e)
             g.Poke("cv.energyAmount", 11)
             out = g.Run("hold MOVE_UP_ONLY", "wait 100", "state", "hud")
             Assert.Equal(1, Convert.ToInt32(g.Peek("cv.mode")))
@@ -166,7 +162,7 @@ Public Class CoreTests
             g.Run("wait 1500")
             Assert.Contains("v2EnergyBack.wav", g.Sounds())
             g.Run("wait 1000")
-            Assert.InRange(Num(g, "cv.energyAmount"), 71, 100)
+            Assert.InRange(g.Num("cv.energyAmount"), 71, 100)
             g.Poke("cv.energyAmount", 20)
             g.Run("wait 30")
             Assert.Equal("criticalEnergy.wav", g.Sounds())

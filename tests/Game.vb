@@ -39,6 +39,16 @@ Public Class Game
         Return runner.Peek(path)
     End Function
 
+    ''' <summary>A numeric field of the script, as Peek reaches it.</summary>
+    Public Function Num(path As String) As Double
+        Return Convert.ToDouble(runner.Peek(path))
+    End Function
+
+    ''' <summary>The line of `state` that starts with the given words ("player", "ped", ...).</summary>
+    Public Function Line(start As String) As String
+        Return Run("state").Split(ChrW(10)).First(Function(l) l.StartsWith(start))
+    End Function
+
     Public Sub Poke(path As String, value As Object)
         runner.Poke(path, value)
     End Sub

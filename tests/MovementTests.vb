@@ -17,32 +17,23 @@ Public Class MovementTests
         Return g.Run(script.Split("|"c))
     End Function
 
-    ''' <summary>The state line that starts with the given words.</summary>
-    Friend Shared Function Line(g As Game, start As String) As String
-        Return g.Run("state").Split(ChrW(10)).First(Function(l) l.StartsWith(start))
-    End Function
-
     Friend Shared Function Num(text As String, key As String, Optional i As Integer = 0) As Double
         Dim m = Regex.Match(text, key & "=\(?([-0-9.E]+)(?:, ([-0-9.E]+), ([-0-9.E]+)\))?")
         Return Double.Parse(m.Groups(i + 1).Value, Globalization.CultureInfo.InvariantCulture)
-    End Function
-
-    Friend Shared Function E(g As Game, path As String) As Double
-        Return CDbl(g.Peek(path))
     End Function
 
     <Fact>
     Public Sub V1StrengthJumpCosts35AndAHardLandingWrecksTheCarBelowHurtsArmorAndFellsPeds()
         Using g = Suited()
             Cmds(g, Strength & "|spawn vehicle adder 0.3 0 0|spawn ped a_m_y_business_01 2.5 0 0|tap JUMP|wait 100")
-            Assert.Contains("inair=True", Line(g, "player"))
-            Assert.InRange(E(g, "cv.energyAmount"), 64.9, 65.1)
+            Assert.Contains("inair=True", g.Line("player"))
+            Assert.InRange(g.Num("cv.energyAmount"), 64.9, 65.1)
             g.Run("wait 1000")
-            Dim car = Line(g, "vehicle")
+            Dim car = g.Line("vehicle")
             Assert.Contains("windows=4", car)
-            Assert.Contains("ragdoll=True", Line(g, "ped"))
+            Assert.Contains("ragdoll=True", g.Line("ped"))
             ' armor lost on landing waits 2 s before it regenerates
-            Assert.InRange(E(g, "cv.armorAmount"), 89.9, 90.1)
+            Assert.InRange(g.Num("cv.armorAmount"), 89.9, 90.1)
         End Using
     End Sub
 
@@ -50,12 +41,12 @@ Public Class MovementTests
     Public Sub V1JumpNeedsStrengthModeAnd35Energy()
         Using g = Suited()
             g.Run("tap JUMP", "wait 150")
-            Assert.Contains("inair=False", Line(g, "player"))
+            Assert.Contains("inair=False", g.Line("player"))
             Cmds(g, Strength)
             g.Poke("cv.energyAmount", 34)
             g.Run("tap JUMP", "wait 150")
-            Assert.Contains("inair=False", Line(g, "player"))
-            Assert.True(E(g, "cv.energyAmount") >= 34)
+            Assert.Contains("inair=False", g.Line("player"))
+            Assert.True(g.Num("cv.energyAmount") >= 34)
         End Using
     End Sub
 
@@ -64,16 +55,16 @@ Public Class MovementTests
         Using g = Suited(V2)
             ' holding jump charges a full jump that starts before the release
             Cmds(g, "hold MOVE_UP_ONLY|hold JUMP|wait 150")
-            Dim p = Line(g, "player")
+            Dim p = g.Line("player")
             Assert.Contains("inair=True", p)
             Assert.InRange(Num(p, "vel", 1), 6.5, 7.5)
-            Assert.InRange(E(g, "cv.energyAmount"), 79.9, 80.1)
+            Assert.InRange(g.Num("cv.energyAmount"), 79.9, 80.1)
             Cmds(g, "release JUMP|release MOVE_UP_ONLY|wait 1200")
-            Assert.Contains("inair=False", Line(g, "player"))
+            Assert.Contains("inair=False", g.Line("player"))
             g.Poke("cv.energyAmount", 15)
             g.Run("hold JUMP", "wait 150", "release JUMP")
-            Assert.Contains("inair=True", Line(g, "player"))
-            Assert.True(E(g, "cv.energyAmount") >= 15)
+            Assert.Contains("inair=True", g.Line("player"))
+            Assert.True(g.Num("cv.energyAmount") >= 15)
         End Using
     End Sub
 
@@ -108,8 +99,8 @@ Public Class MovementTests
         Using g = Suited(V2)
             Dim out = Cmds(g, "hold MOVE_UP_ONLY|wait 50|hold SPRINT|wait 60")
             Assert.Contains("effect on SwitchHUDMichaelOut", out)
-            Assert.True(Num(Line(g, "player"), "vel", 1) > 4)
-            Assert.InRange(E(g, "cv.energyAmount"), 95, 99.9)
+            Assert.True(Num(g.Line("player"), "vel", 1) > 4)
+            Assert.InRange(g.Num("cv.energyAmount"), 95, 99.9)
             g.Poke("cv.energyAmount", 0)
             g.Run("wait 30")
             g.Poke("cv.energyAmount", 60)
@@ -125,10 +116,10 @@ Public Class MovementTests
     Public Sub V1SprintOnlyInSpeedMode()
         Using g = Suited()
             g.Run("hold MOVE_UP_ONLY", "hold SPRINT", "wait 200")
-            Assert.InRange(Num(Line(g, "player"), "vel", 1), 6.9, 7.1)
+            Assert.InRange(Num(g.Line("player"), "vel", 1), 6.9, 7.1)
             Cmds(g, Speed & "|wait 60")
-            Assert.True(Num(Line(g, "player"), "vel", 1) > 8)
-            Assert.True(E(g, "cv.energyAmount") < 100)
+            Assert.True(Num(g.Line("player"), "vel", 1) > 8)
+            Assert.True(g.Num("cv.energyAmount") < 100)
         End Using
     End Sub
 
@@ -136,15 +127,15 @@ Public Class MovementTests
     Public Sub CrouchTogglesWithItsAnimationsRunsBackwardsInReverseAndEndsOnAim()
         Using g = Suited()
             g.Run("tap DUCK", "wait 100")
-            Assert.Contains("anim=move_crouch_proto/idle", Line(g, "player"))
+            Assert.Contains("anim=move_crouch_proto/idle", g.Line("player"))
             g.Run("hold MOVE_DOWN_ONLY", "wait 60")
-            Dim t1 = Double.Parse(Regex.Match(Line(g, "player"), "run@([0-9.]+)").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
+            Dim t1 = Double.Parse(Regex.Match(g.Line("player"), "run@([0-9.]+)").Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
             g.Run("wait 60")
-            Dim m = Regex.Match(Line(g, "player"), "run@([0-9.]+)x0\.001")
+            Dim m = Regex.Match(g.Line("player"), "run@([0-9.]+)x0\.001")
             Assert.True(m.Success)
             Assert.True(Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture) < t1)
             g.Run("release MOVE_DOWN_ONLY", "hold AIM", "wait 50")
-            Assert.DoesNotContain("move_crouch_proto", Line(g, "player"))
+            Assert.DoesNotContain("move_crouch_proto", g.Line("player"))
             Assert.False(CBool(g.Peek("cv.crouchEnabled")))
             g.Run("release AIM", "tap DUCK", "wait 50", "tap DUCK", "wait 50")
             Assert.False(CBool(g.Peek("cv.crouchEnabled")))

@@ -13,10 +13,6 @@ Public Class V2Tests
         Return g
     End Function
 
-    Private Shared Function Num(g As Game, path As String) As Double
-        Return Convert.ToDouble(g.Peek(path))
-    End Function
-
     Private Shared Function Count(hud As String, pattern As String) As Integer
         Return Regex.Matches(hud, pattern).Count
     End Function
@@ -41,14 +37,14 @@ Public Class V2Tests
             Assert.Contains("armor.png at (0, 0) size (1280, 720) rotation 0 alpha 255", out)
             Assert.Contains("light at", out)
             ' a hit costs 3 energy and no armor; the armor drains 2 a time and energy does not come back
-            Dim e = Num(g, "cv.energyAmount")
+            Dim e = g.Num("cv.energyAmount")
             out = g.Run("hit SKEL_Head", "wait 20", "hud")
-            Assert.InRange(Num(g, "cv.energyAmount"), e - 5.1, e - 3)
-            Assert.Equal(100, Num(g, "cv.armorAmount"), 0)
+            Assert.InRange(g.Num("cv.energyAmount"), e - 5.1, e - 3)
+            Assert.Equal(100, g.Num("cv.armorAmount"), 0)
             Assert.Contains("armorFX_dam", out)
-            e = Num(g, "cv.energyAmount")
+            e = g.Num("cv.energyAmount")
             g.Run("wait 2500")
-            Assert.InRange(Num(g, "cv.energyAmount"), e - 20, e - 4)
+            Assert.InRange(g.Num("cv.energyAmount"), e - 20, e - 4)
             g.Poke("cv.energyAmount", 1)
             g.Run("wait 1200")
             Assert.False(CBool(g.Peek("cv.v2ArmorEnabled")))
@@ -57,9 +53,9 @@ Public Class V2Tests
             g.Poke("cv.energyAmount", 50)
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             g.Run("wait 1500")
-            Assert.Equal(50, Num(g, "cv.energyAmount"), 0)
+            Assert.Equal(50, g.Num("cv.energyAmount"), 0)
             g.Run("wait 1000")
-            Assert.InRange(Num(g, "cv.energyAmount"), 51, 100)
+            Assert.InRange(g.Num("cv.energyAmount"), 51, 100)
         End Using
     End Sub
 
@@ -75,9 +71,9 @@ Public Class V2Tests
             Assert.Contains("alpha=75 ", out)
             Assert.Contains("sight=0 hearing=0", out)
             Assert.Contains("stealth.png at (0, 0) size (1280, 720) rotation 0 alpha 225", out)
-            Dim e = Num(g, "cv.energyAmount")
+            Dim e = g.Num("cv.energyAmount")
             g.Run("wait 2100")
-            Assert.InRange(Num(g, "cv.energyAmount"), e - 2, e - 0.5)
+            Assert.InRange(g.Num("cv.energyAmount"), e - 2, e - 0.5)
             ' attacking leaves cloak, which comes back a second later
             out = g.Run("tap ATTACK", "wait 30", "state")
             Assert.Contains("alpha=255 ", out)
