@@ -41,7 +41,7 @@ Partial Public Class CrysisNanosuit
     ''' <summary>
     ''' The player's suit: the version's own part, then the inputs that start powers. Attack and
     ''' action are left to the attachment menu while it is open. A jump starts when the jump
-    ''' control is released, or at once when holding it has charged a full jump.
+    ''' control is released (a held full charge starts it from updateControls).
     ''' </summary>
     Private Sub suitTick()
         If cv Is Nothing Then Return
