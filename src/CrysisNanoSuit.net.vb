@@ -236,6 +236,7 @@ Partial Public Class CrysisNanosuit
         ElseIf cv.mode = TNanosuitMode.strength Then
             THelper.play3DSound(n & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
         End If
+        If Now.Subtract(timerLastModeSound).TotalMilliseconds >= 2000 Then timerLastModeSound = Now
     End Sub
 
 #Region "v1 vars & methods"

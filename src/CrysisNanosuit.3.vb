@@ -18,7 +18,7 @@ Partial Public Class CrysisNanosuit
     Private bp As Date
     Private bq As Boolean
     Private br As Double
-    Private bs As Short
+    Private bs As Short = 1
     Private bt As Double
     Private bu As Date
     Private bv As Date

@@ -53,8 +53,9 @@ Partial Public Class CrysisNanosuit
         updateAimControl()
         updateFirstPersonJumpCam()
         If Not bm Then
+            Dim grabStepBefore = cv.grabPedStep
             If isAttackJustPressed() Then cv.attack()
-            If isActionButtonJustPressed() Then
+            If isActionButtonJustPressed() AndAlso cv.grabPedStep = grabStepBefore Then
                 If cv.grabPedStep = 0 Then
                     cv.grabEnt(cv.entToGrab)
                 Else

@@ -222,7 +222,6 @@ Public Module THelper
                               Optional bIsPed As Boolean = False, Optional fixedRot As Boolean = True)
         Try
             If Not Exists(ent1) OrElse Not Exists(ent2) Then Return
-            ent1.AttachTo(ent2, boneIndex, pos, rot)
             [Function].Call(Hash.ATTACH_ENTITY_TO_ENTITY, ent1, ent2, boneIndex, pos.X, pos.Y, pos.Z, rot.X, rot.Y, rot.Z,
                             p9, useSoftPinning, collision, bIsPed, vertexIndex, fixedRot)
         Catch
@@ -235,7 +234,6 @@ Public Module THelper
                                         Optional collision As Boolean = False, Optional teleport As Boolean = False, Optional rotOrder As Integer = 0)
         Try
             If Not Exists(ent1) OrElse Not Exists(ent2) Then Return
-            ent1.AttachTo(ent2, boneIndex2, pos1, rot)
             [Function].Call(Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY, ent1, ent2, boneIndex1, boneIndex2, pos1.X, pos1.Y, pos1.Z, pos2.X, pos2.Y, pos2.Z,
                             rot.X, rot.Y, rot.Z, CSng(breakForce), fixedRot, p15, collision, teleport, rotOrder)
         Catch
@@ -961,19 +959,16 @@ Public Module THelper
         Return s
     End Function
 
-    ''' <summary>Writes msg (indented by iLevel) to sFileName, by default .\Scripts\scriptname.log.</summary>
-    Public Sub logMsg(msg As String, Optional bAppend As Boolean = True, Optional bTimestamp As Boolean = True, Optional bNewLine As Boolean = True,
+    ''' <summary>Writes msg (indented by iLevel) as a line of its own to sFileName, by default .\Scripts\scriptname.log; bBlankLine adds an empty line after it.</summary>
+    Public Sub logMsg(msg As String, Optional bAppend As Boolean = True, Optional bTimestamp As Boolean = True, Optional bBlankLine As Boolean = False,
                       Optional sFileName As String = "", Optional iLevel As Integer = 0)
         Try
             If sFileName = "" Then sFileName = ".\Scripts\" & getScriptname() & ".log"
             Dim line As String = New String(" "c, System.Math.Max(0, iLevel) * 2) & msg
             If bTimestamp Then line = Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & line
             Using sw As New IO.StreamWriter(sFileName, bAppend)
-                If bNewLine Then
-                    sw.WriteLine(line)
-                Else
-                    sw.Write(line)
-                End If
+                sw.WriteLine(line)
+                If bBlankLine Then sw.WriteLine()
             End Using
         Catch
         End Try

@@ -62,10 +62,13 @@ Public Class CombatTests
     End Sub
 
     <Fact>
-    Public Sub GamepadLightMeleeGrabs()
+    Public Sub GamepadLightMeleeGrabsAndThenThrowsOnly()
         Using g = M.Suited(M.V2)
             g.Run("gamepad on", "spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap MELEE_ATTACK_LIGHT", "wait 800")
             Assert.Contains("attached=3", g.Line("ped"))
+            ' the next tap throws it, without grabbing it again (the grab's sound)
+            Assert.DoesNotContain("Architect_Fall", g.Run("tap MELEE_ATTACK_LIGHT", "wait 800"))
+            Assert.True(M.Num(g.Line("ped"), "pos", 1) > 5)
         End Using
     End Sub
 

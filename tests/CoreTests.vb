@@ -75,7 +75,8 @@ Public Class CoreTests
     <Fact>
     Public Sub PowerSelectorSwitchesModeShowsItPlaysItsSoundOnceAndLights()
         Using g = Suited("maxiSpeed.wav", "cloakEngaged.wav")
-            Dim out = g.Run("hold CONTEXT", "wait 30", "hold MOVE_RIGHT_ONLY", "wait 30", "hud")
+            ' the armor sound of putting the suit on keeps others off for 2 s
+            Dim out = g.Run("wait 2000", "hold CONTEXT", "wait 30", "hold MOVE_RIGHT_ONLY", "wait 30", "hud")
             Assert.Contains("text ""Speed"" at (0.6, 0.5) scale 0.6 alpha 255", out)
             Assert.Contains("text ""Cloak"" at (0.4, 0.5) scale 0.5 alpha 150", out)
             Assert.DoesNotContain("light at", out)
@@ -89,7 +90,8 @@ Public Class CoreTests
             out = SelectMode(g, "MOVE_LEFT_ONLY", "COVER")
             Assert.Equal(4, Convert.ToInt32(g.Peek("cv.mode")))
             Assert.Contains("text ""Cloak"" at (0.9, 0.82)", out)
-            Assert.Contains("cloakEngaged.wav", g.Sounds())
+            ' within 2 s of the last mode sound no other plays
+            Assert.DoesNotContain("cloakEngaged.wav", g.Sounds())
         End Using
     End Sub
 

@@ -106,8 +106,8 @@ Public Class V2Tests
             g.Poke("cv.armorAmount", 0)
             g.Poke("cv.timerLastDamage", Date.Now)
             out = g.Run("wait 200", "hud")
-            Assert.Contains("lowEnergy.png", out)
-            Assert.Contains("healthCritical.png", out)
+            Assert.Matches("lowEnergy\.png .* alpha [1-9]", out)
+            Assert.Matches("healthCritical\.png .* alpha [1-9]", out)
             Assert.Equal(4, Count(out, "eb1\.png .* alpha 100"))
             Assert.Equal(16, Count(out, "eb1\.png .* alpha 50"))
             ' first person: the crosshair, spreading while walking
@@ -118,6 +118,10 @@ Public Class V2Tests
             Dim moving = Regex.Matches(out, "crosshair\.png at \(([^)]*)\)").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).ToArray()
             Assert.Equal(3, moving.Length)
             Assert.NotEqual(still(0), moving(0))
+            ' unarmed: placeholder zeros instead of the ammo
+            out = g.Run("weapon WEAPON_UNARMED 0", "wait 30", "hud")
+            Assert.DoesNotContain("bullet.png", out)
+            Assert.Equal(6, Count(out, "scale 0\.6 "))
         End Using
     End Sub
 

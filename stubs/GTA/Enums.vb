@@ -50,12 +50,12 @@ Namespace GTA
         Trunk = 5
     End Enum
 
-    Public Enum WeaponGroup As UInteger
-        Unarmed = &HA00FC1E4UI
-        Melee = &HD49321D4UI
-        Thrown = &H5C4C5883UI
-        PetrolCan = &H5F1BE07CUI
-        Pistol = &H18D5FA97UI
+    Public Enum WeaponGroup As Integer
+        Unarmed = &HA00FC1E4
+        Melee = &HD49321D4
+        Thrown = &H5C4C5883
+        PetrolCan = &H5F1BE07C
+        Pistol = &H18D5FA97
     End Enum
 
     ''' <summary>Weapon attachment ids; the script casts raw numbers to it.</summary>

@@ -335,6 +335,8 @@ Namespace GTA.Native
                     Return If(e Is Nothing, Vector3.Zero, e.GetOffsetInWorldCoords(r.V(1)))
                 Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE : Return Engine.ViewMode
                 Case Hash.GET_PED_BONE_INDEX : Return r.I(1)
+                Case Hash.ATTACH_ENTITY_TO_ENTITY : If r.E(0) IsNot Nothing Then r.E(0).AttachTo(r.E(1), r.I(2), r.V(3), r.V(6))
+                Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY : If r.E(0) IsNot Nothing Then r.E(0).AttachTo(r.E(1), r.I(3), r.V(4), r.V(10))
                 Case Hash.RENDER_SCRIPT_CAMS
                     If r.B(0) Then
                         Recorder.Print("camera: script")
