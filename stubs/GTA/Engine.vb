@@ -11,7 +11,6 @@ Namespace GTA
 
     Friend Class Explosion
         Public Position As Vector3
-        Public Type As Integer
         Public Born As DateTime
     End Class
 
@@ -120,8 +119,8 @@ Namespace GTA
             Tapped.Clear()
         End Sub
 
-        Friend Shared Sub AddExplosion(pos As Vector3, type As Integer)
-            Explosions.Add(New Explosion With {.Position = pos, .Type = type, .Born = DateTime.Now})
+        Friend Shared Sub AddExplosion(pos As Vector3)
+            Explosions.Add(New Explosion With {.Position = pos, .Born = DateTime.Now})
             Recorder.Print(String.Format(CultureInfo.InvariantCulture, "explosion {0:0.###} {1:0.###} {2:0.###}", pos.X, pos.Y, pos.Z))
         End Sub
 
@@ -152,10 +151,6 @@ Namespace GTA
             If TypeOf o Is Single OrElse TypeOf o Is Double Then Return CInt(o)
             If TypeOf o Is String Then Return ToInt32(CLng(Joaat(CStr(o))))
             Return ToInt32(Convert.ToInt64(o))
-        End Function
-
-        Friend Shared Function Fmt(f As Single) As String
-            Return f.ToString("0.###", CultureInfo.InvariantCulture)
         End Function
     End Class
 

@@ -22,7 +22,6 @@ Namespace GTA
         Friend AttachedTo As Entity
         Friend AttachOffset As Vector3
         Friend AttachRotation As Vector3
-        Friend AttachBone As Integer
         Friend ReadOnly Anims As New Dictionary(Of String, AnimState)(StringComparer.OrdinalIgnoreCase)
 
         Protected Sub New(model As Model, position As Vector3)
@@ -113,7 +112,6 @@ Namespace GTA
 
         Public Sub AttachTo(entity As Entity, boneIndex As Integer, position As Vector3, rotation As Vector3)
             AttachedTo = entity
-            AttachBone = boneIndex
             AttachOffset = position
             AttachRotation = rotation
             Velocity = Vector3.Zero
@@ -292,13 +290,6 @@ Namespace GTA
             End Select
             Return Position
         End Function
-
-        Friend Sub ResetClothes()
-            For i = 0 To 11
-                Drawable(i) = 0 : Texture(i) = 0 : Palette(i) = 0
-            Next
-            Props.Clear()
-        End Sub
     End Class
 
     Public Class Vehicle
@@ -359,7 +350,6 @@ Namespace GTA
     End Class
 
     Public Class Blip
-        Private mRemoved As Boolean
         Friend ReadOnly Owner As Entity
 
         Friend Sub New(owner As Entity)
@@ -382,12 +372,8 @@ Namespace GTA
         End Property
 
         Public Function Exists() As Boolean
-            Return Not mRemoved AndAlso Owner.Exists()
+            Return Owner.Exists()
         End Function
-
-        Public Sub Remove()
-            mRemoved = True
-        End Sub
     End Class
 
     Public Structure Model

@@ -9,15 +9,9 @@ Namespace GTA
 
     Public Enum MarkerType As Integer
         UpsideDownCone = 0
-        VerticalCylinder = 1
-        ThickChevronUp = 2
-        ThinChevronUp = 3
-        CheckeredFlagRect = 4
-        ChevronUpx1 = 20
     End Enum
 
     Public Enum Bone As Integer
-        SKEL_ROOT = 0
         SKEL_R_Hand = 57005
         SKEL_L_Hand = 18905
         SKEL_L_Foot = 14201
@@ -43,11 +37,6 @@ Namespace GTA
 
     Public Enum VehicleDoor As Integer
         FrontLeftDoor = 0
-        FrontRightDoor = 1
-        BackLeftDoor = 2
-        BackRightDoor = 3
-        Hood = 4
-        Trunk = 5
     End Enum
 
     Public Enum WeaponGroup As Integer

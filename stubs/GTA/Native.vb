@@ -1,17 +1,17 @@
-' Stand-in for the game's script host (nothing is rendered; it records): native calls. Every call is
-' recorded; the natives whose results a script reads back keep state, the others return the default.
+' Stand-in for the game's script host (nothing is rendered; it records): native calls. The natives
+' whose results a script reads back keep state, those the player would see are recorded, the others
+' return the default.
 Imports System.Drawing
 Imports System.Globalization
 Imports GTA.Math
 
 Namespace GTA.Native
 
-    ''' <summary>Natives by name. The values are the stand-in's own; raw numbers cast to Hash are recorded as they are.</summary>
+    ''' <summary>Natives by name. The values are the stand-in's own; raw numbers cast to Hash return the default.</summary>
     Public Enum Hash As ULong
         _START_SCREEN_EFFECT = 1
         _STOP_SCREEN_EFFECT = 2
         GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS = 3
-        GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS = 4
         SET_VEHICLE_DAMAGE = 5
         SET_PED_MOVE_RATE_OVERRIDE = 6
         SET_PED_CAN_RAGDOLL = 7
@@ -31,15 +31,11 @@ Namespace GTA.Native
         SET_PED_COMPONENT_VARIATION = 21
         SET_PED_DEFAULT_COMPONENT_VARIATION = 22
         SET_PLAYER_MODEL = 23
-        IS_CONTROL_PRESSED = 24
-        IS_CONTROL_JUST_PRESSED = 25
-        IS_CONTROL_JUST_RELEASED = 26
         IS_DISABLED_CONTROL_PRESSED = 27
         IS_DISABLED_CONTROL_JUST_PRESSED = 28
         IS_DISABLED_CONTROL_JUST_RELEASED = 29
         DISABLE_CONTROL_ACTION = 30
         ENABLE_CONTROL_ACTION = 31
-        GET_CONTROL_NORMAL = 32
         GET_DISABLED_CONTROL_NORMAL = 33
         _IS_INPUT_DISABLED = 34
         REQUEST_ANIM_DICT = 35
@@ -52,12 +48,8 @@ Namespace GTA.Native
         SET_ENTITY_ANIM_CURRENT_TIME = 42
         SET_ENTITY_ANIM_SPEED = 43
         STOP_ANIM_TASK = 44
-        REQUEST_MODEL = 45
-        HAS_MODEL_LOADED = 46
-        IS_MODEL_VALID = 47
         GET_HASH_KEY = 48
         APPLY_DAMAGE_TO_PED = 49
-        SET_ENTITY_HEALTH = 50
         ADD_EXPLOSION = 51
         ADD_OWNED_EXPLOSION = 52
         IS_EXPLOSION_IN_SPHERE = 53
@@ -71,14 +63,11 @@ Namespace GTA.Native
         CLEAR_PED_PROP = 61
         GET_PED_BONE_INDEX = 62
         PLAY_SOUND_FROM_ENTITY = 63
-        PLAY_SOUND_FRONTEND = 64
         PLAY_PAIN = 65
-        RENDER_SCRIPT_CAMS = 66
         SET_TEXT_FONT = 67
         SET_TEXT_SCALE = 68
         SET_TEXT_COLOUR = 69
         SET_TEXT_CENTRE = 70
-        SET_TEXT_DROPSHADOW = 71
         SET_TEXT_OUTLINE = 72
         _SET_TEXT_ENTRY = 73
         ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME = 74
@@ -110,15 +99,6 @@ Namespace GTA.Native
         Public Shared Widening Operator CType(value As Integer) As InputArgument
             Return New InputArgument(value)
         End Operator
-        Public Shared Widening Operator CType(value As UInteger) As InputArgument
-            Return New InputArgument(value)
-        End Operator
-        Public Shared Widening Operator CType(value As Long) As InputArgument
-            Return New InputArgument(value)
-        End Operator
-        Public Shared Widening Operator CType(value As ULong) As InputArgument
-            Return New InputArgument(value)
-        End Operator
         Public Shared Widening Operator CType(value As Single) As InputArgument
             Return New InputArgument(value)
         End Operator
@@ -137,17 +117,6 @@ Namespace GTA.Native
         Public Shared Widening Operator CType(value As Player) As InputArgument
             Return New InputArgument(value)
         End Operator
-
-        Public Overrides Function ToString() As String
-            Dim v = Value
-            If v Is Nothing Then Return "null"
-            If TypeOf v Is String Then Return """" & CStr(v) & """"
-            If TypeOf v Is Entity Then Return DirectCast(v, Entity).Kind & "#" & DirectCast(v, Entity).Handle
-            If TypeOf v Is Player Then Return "player"
-            If TypeOf v Is Single Then Return CSng(v).ToString("0.###", CultureInfo.InvariantCulture)
-            If TypeOf v Is Double Then Return CDbl(v).ToString("0.###", CultureInfo.InvariantCulture)
-            Return Convert.ToString(v, CultureInfo.InvariantCulture)
-        End Function
     End Class
 
     Public Class OutputArgument
@@ -161,10 +130,6 @@ Namespace GTA.Native
 
         Public Function GetResult(Of T)() As T
             Return NativeTable.Convert(Of T)(Result)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Return "out"
         End Function
     End Class
 
@@ -186,14 +151,12 @@ Namespace GTA.Native
         End Sub
 
         ' text being assembled for _DRAW_TEXT
-        Private Shared textFont As Integer
         Private Shared textScale As Single
         Private Shared textColour As Color
         Private Shared textCentre As Boolean
         Private Shared textString As String
 
         Friend Shared Sub ResetText()
-            textFont = 0
             textScale = 1
             textColour = Color.White
             textCentre = False
@@ -208,28 +171,16 @@ Namespace GTA.Native
             Return DirectCast(System.Convert.ChangeType(value, target, CultureInfo.InvariantCulture), T)
         End Function
 
-        Friend Shared Function Name(hash As Hash) As String
-            If [Enum].IsDefined(GetType(Hash), hash) Then Return hash.ToString()
-            Return "0x" & CULng(hash).ToString("X16")
-        End Function
-
         Friend Shared Function Invoke(hash As Hash, args As InputArgument()) As Object
             If args Is Nothing Then args = New InputArgument() {}
-            Recorder.Native(Name(hash) & "(" & String.Join(", ", args.Select(Function(a) If(a Is Nothing, "null", a.ToString()))) & ")")
             Dim r As New Args(args)
             Select Case hash
                 ' controls
-                Case Hash.IS_CONTROL_PRESSED : Return Engine.Held.Contains(r.I(1)) AndAlso Not Engine.ControlDisabled(r.I(1))
-                Case Hash.IS_CONTROL_JUST_PRESSED : Return Engine.JustPressed.Contains(r.I(1)) AndAlso Not Engine.ControlDisabled(r.I(1))
-                Case Hash.IS_CONTROL_JUST_RELEASED : Return Engine.JustReleased.Contains(r.I(1)) AndAlso Not Engine.ControlDisabled(r.I(1))
                 Case Hash.IS_DISABLED_CONTROL_PRESSED : Return Engine.Held.Contains(r.I(1))
                 Case Hash.IS_DISABLED_CONTROL_JUST_PRESSED : Return Engine.JustPressed.Contains(r.I(1))
                 Case Hash.IS_DISABLED_CONTROL_JUST_RELEASED : Return Engine.JustReleased.Contains(r.I(1))
                 Case Hash.DISABLE_CONTROL_ACTION : Engine.Disabled.Add(r.I(1))
                 Case Hash.ENABLE_CONTROL_ACTION : Engine.Disabled.Remove(r.I(1))
-                Case Hash.GET_CONTROL_NORMAL
-                    If Engine.ControlDisabled(r.I(1)) Then Return 0.0F
-                    Return AxisOf(r.I(1))
                 Case Hash.GET_DISABLED_CONTROL_NORMAL : Return AxisOf(r.I(1))
                 Case Hash._IS_INPUT_DISABLED : Return Not Engine.Gamepad
 
@@ -257,9 +208,6 @@ Namespace GTA.Native
                     If e IsNot Nothing Then e.Anims.Remove(AnimKey(r))
 
                 ' models
-                Case Hash.REQUEST_MODEL : Engine.LoadedModels.Add(r.I(0))
-                Case Hash.HAS_MODEL_LOADED : Return Engine.LoadedModels.Contains(r.I(0))
-                Case Hash.IS_MODEL_VALID : Return True
                 Case Hash.SET_PLAYER_MODEL : Return Engine.ThePlayer.ChangeModel(New Model(r.I(1)))
                 Case Hash.GET_HASH_KEY : Return Engine.ToInt32(CLng(Engine.Joaat(r.S(0))))
 
@@ -282,16 +230,13 @@ Namespace GTA.Native
                 Case Hash.APPLY_DAMAGE_TO_PED
                     Dim p = r.P(0)
                     If p IsNot Nothing Then Damage(p, r.I(1), r.B(2))
-                Case Hash.SET_ENTITY_HEALTH
-                    Dim e = r.E(0)
-                    If e IsNot Nothing Then e.Health = r.I(1)
                 Case Hash.SET_PED_TO_RAGDOLL
                     Dim p = r.P(0)
                     If p IsNot Nothing Then p.RagdollUntil = DateTime.Now.AddMilliseconds(r.I(1))
 
                 ' explosions
-                Case Hash.ADD_EXPLOSION : Engine.AddExplosion(r.V(0), r.I(3))
-                Case Hash.ADD_OWNED_EXPLOSION : Engine.AddExplosion(r.V(1), r.I(4))
+                Case Hash.ADD_EXPLOSION : Engine.AddExplosion(r.V(0))
+                Case Hash.ADD_OWNED_EXPLOSION : Engine.AddExplosion(r.V(1))
                 Case Hash.IS_EXPLOSION_IN_SPHERE
                     Dim c = r.V(1), rad = r.F(4)
                     Return Engine.Explosions.Any(Function(x) x.Position.DistanceTo(c) <= rad AndAlso (DateTime.Now - x.Born).TotalSeconds < 1)
@@ -330,25 +275,15 @@ Namespace GTA.Native
                 Case Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS
                     Dim e = r.E(0)
                     Return If(e Is Nothing, Vector3.Zero, e.GetOffsetFromWorldCoords(r.V(1)))
-                Case Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS
-                    Dim e = r.E(0)
-                    Return If(e Is Nothing, Vector3.Zero, e.GetOffsetInWorldCoords(r.V(1)))
                 Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE : Return Engine.ViewMode
                 Case Hash.GET_PED_BONE_INDEX : Return r.I(1)
                 Case Hash.ATTACH_ENTITY_TO_ENTITY : If r.E(0) IsNot Nothing Then r.E(0).AttachTo(r.E(1), r.I(2), r.V(3), r.V(6))
                 Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY : If r.E(0) IsNot Nothing Then r.E(0).AttachTo(r.E(1), r.I(3), r.V(4), r.V(10))
-                Case Hash.RENDER_SCRIPT_CAMS
-                    If r.B(0) Then
-                        Recorder.Print("camera: script")
-                    Else
-                        Engine.RenderingCamera = Nothing
-                        Recorder.Print("camera: gameplay")
-                    End If
 
                 ' effects and sounds
                 Case Hash._START_SCREEN_EFFECT : Recorder.Print("effect on " & r.S(0))
                 Case Hash._STOP_SCREEN_EFFECT : Recorder.Print("effect off " & r.S(0))
-                Case Hash.PLAY_SOUND_FROM_ENTITY, Hash.PLAY_SOUND_FRONTEND : Recorder.Print("sound " & r.S(1))
+                Case Hash.PLAY_SOUND_FROM_ENTITY : Recorder.Print("sound " & r.S(1))
                 Case Hash.PLAY_PAIN : Recorder.Print("sound pain " & r.I(1))
                 Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS : Recorder.Print("bullet " & r.V(0).ToString() & " to " & r.V(3).ToString() & " weapon " & r.I(8))
                 Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE : Recorder.Print("particles " & r.S(0))
@@ -356,7 +291,6 @@ Namespace GTA.Native
                 Case Hash.SET_PED_HEARING_RANGE : If r.P(0) IsNot Nothing Then r.P(0).HearingRange = r.F(1)
 
                 ' drawing
-                Case Hash.SET_TEXT_FONT : textFont = r.I(0)
                 Case Hash.SET_TEXT_SCALE : textScale = If(args.Length > 1, r.F(1), r.F(0))
                 Case Hash.SET_TEXT_COLOUR : textColour = Color.FromArgb(Byte255(r.I(3)), Byte255(r.I(0)), Byte255(r.I(1)), Byte255(r.I(2)))
                 Case Hash.SET_TEXT_CENTRE : textCentre = r.B(0)

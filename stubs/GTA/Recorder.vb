@@ -1,5 +1,5 @@
 ' Stand-in for the game's script host (nothing is rendered; it records): the record of what the
-' player would see and hear, and of every native call, for the console program and for tests.
+' player would see and hear, for the console program and for tests.
 Imports System.Drawing
 Imports System.Globalization
 Imports GTA.Math
@@ -20,9 +20,6 @@ Namespace GTA
         ''' <summary>Raised for each event line as it happens.</summary>
         Public Shared Event Printed(line As String)
 
-        ''' <summary>The native calls of the current frame ("NAME(arg, ...)"); cleared when a frame starts.</summary>
-        Public Shared ReadOnly Natives As New List(Of String)
-
         ''' <summary>What the last finished frame drew.</summary>
         Public Shared ReadOnly Property Draws As List(Of DrawItem)
             Get
@@ -40,12 +37,6 @@ Namespace GTA
             RaiseEvent Printed(line)
         End Sub
 
-        Friend Shared Sub Native(line As String)
-            SyncLock Gate
-                Natives.Add(line)
-            End SyncLock
-        End Sub
-
         Friend Shared Sub Draw(item As DrawItem)
             SyncLock Gate
                 Drawing.Add(item)
@@ -54,7 +45,6 @@ Namespace GTA
 
         Friend Shared Sub BeginFrame()
             SyncLock Gate
-                Natives.Clear()
                 Drawing.Clear()
             End SyncLock
         End Sub
@@ -68,7 +58,6 @@ Namespace GTA
         Friend Shared Sub Reset()
             SyncLock Gate
                 Events.Clear()
-                Natives.Clear()
                 Drawing.Clear()
                 lastDraws = New List(Of DrawItem)
             End SyncLock

@@ -140,20 +140,15 @@ Namespace GTA
             Me.FieldOfView = fieldOfView
         End Sub
 
-        Public Property Position As Vector3
+        Public ReadOnly Property Position As Vector3
             Get
                 If mAttached IsNot Nothing Then Return mAttached.Position + mOffset
                 Return mPosition
             End Get
-            Set(value As Vector3)
-                mAttached = Nothing
-                mPosition = value
-            End Set
         End Property
 
         Public Property Direction As Vector3
         Public Property FieldOfView As Single
-        Friend Destroyed As Boolean
 
         Public Sub AttachTo(entity As Entity, offset As Vector3)
             mAttached = entity
@@ -161,7 +156,6 @@ Namespace GTA
         End Sub
 
         Public Sub Destroy()
-            Destroyed = True
         End Sub
     End Class
 

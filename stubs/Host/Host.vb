@@ -17,15 +17,13 @@ Public Class Host
 
     ''' <summary>Control names (with or without INPUT_) and their ids; a raw number is always accepted.</summary>
     Private Shared ReadOnly ControlIds As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
-        {"NEXT_WEAPON", 14}, {"PREV_WEAPON", 15}, {"SELECT_NEXT_WEAPON", 16}, {"SELECT_PREV_WEAPON", 17},
-        {"SPRINT", 21}, {"JUMP", 22}, {"ENTER", 23}, {"ATTACK", 24}, {"AIM", 25}, {"LOOK_BEHIND", 26}, {"PHONE", 27},
-        {"MOVE_LR", 30}, {"MOVE_UD", 31}, {"MOVE_UP_ONLY", 32}, {"MOVE_DOWN_ONLY", 33}, {"MOVE_LEFT_ONLY", 34},
-        {"MOVE_RIGHT_ONLY", 35}, {"DUCK", 36}, {"SELECT_WEAPON", 37}, {"PICKUP", 38}, {"SNIPER_ZOOM", 39},
-        {"SNIPER_ZOOM_IN_ONLY", 40}, {"SNIPER_ZOOM_OUT_ONLY", 41}, {"COVER", 44}, {"RELOAD", 45}, {"TALK", 46},
-        {"DETONATE", 47}, {"CONTEXT", 51}, {"WEAPON_SPECIAL_TWO", 54}, {"VEH_SELECT_NEXT_WEAPON", 99},
-        {"MELEE_ATTACK_LIGHT", 140}, {"MELEE_ATTACK_HEAVY", 141}, {"FRONTEND_PAUSE", 199}, {"FRONTEND_ACCEPT", 201},
-        {"FRONTEND_CANCEL", 202}, {"FRONTEND_SELECT", 217}, {"CURSOR_SCROLL_UP", 241}, {"CURSOR_SCROLL_DOWN", 242},
-        {"ATTACK2", 257}}
+        {"LOOK_LR", 1}, {"LOOK_UD", 2}, {"WEAPON_WHEEL_NEXT", 14}, {"WEAPON_WHEEL_PREV", 15},
+        {"SELECT_NEXT_WEAPON", 16}, {"SELECT_PREV_WEAPON", 17}, {"SPRINT", 21}, {"JUMP", 22}, {"ATTACK", 24},
+        {"AIM", 25}, {"LOOK_BEHIND", 26}, {"MOVE_UP_ONLY", 32}, {"MOVE_DOWN_ONLY", 33}, {"MOVE_LEFT_ONLY", 34},
+        {"MOVE_RIGHT_ONLY", 35}, {"DUCK", 36}, {"SNIPER_ZOOM_IN_ONLY", 40}, {"SNIPER_ZOOM_OUT_ONLY", 41},
+        {"COVER", 44}, {"TALK", 46}, {"DETONATE", 47}, {"CONTEXT", 51}, {"VEH_SELECT_NEXT_WEAPON", 99},
+        {"MELEE_ATTACK_LIGHT", 140}, {"MELEE_ATTACK_HEAVY", 141}, {"FRONTEND_ACCEPT", 201}, {"FRONTEND_CANCEL", 202},
+        {"ATTACK2", 257}, {"PREV_WEAPON", 261}, {"NEXT_WEAPON", 262}, {"REPLAY_STARTPOINT", 305}, {"REPLAY_TOOLS", 309}}
 
     Private ReadOnly mScripts As New List(Of Script)
     Private ReadOnly mLastError As New Dictionary(Of Script, String)
@@ -136,13 +134,9 @@ Public Class Host
     End Function
 
     Private Sub KeyDown(key As Keys)
-        Dim data = key
-        If Engine.KeysHeld.Overlaps({Keys.ShiftKey, Keys.LShiftKey, Keys.RShiftKey}) Then data = data Or Keys.Shift
-        If Engine.KeysHeld.Overlaps({Keys.ControlKey, Keys.LControlKey, Keys.RControlKey}) Then data = data Or Keys.Control
-        If Engine.KeysHeld.Overlaps({Keys.Menu, Keys.LMenu, Keys.RMenu}) Then data = data Or Keys.Alt
         For Each s In mScripts.ToArray()
             Try
-                s.RaiseKeyDown(New KeyEventArgs(data))
+                s.RaiseKeyDown(New KeyEventArgs(key))
             Catch ex As Exception
                 Report(s, ex)
             End Try
@@ -230,7 +224,7 @@ Public Class Host
                     NativeTable.Damage(player, If(w.Length > 2, Integer.Parse(w(2), Inv), 10), True)
                     Return "hit " & bone & " by " & If(attacker Is Nothing, "none", attacker.Handle.ToString(Inv))
                 Case "explode"
-                    Engine.AddExplosion(New Vector3(Num(w(1)), Num(w(2)), Num(w(3))), 0)
+                    Engine.AddExplosion(New Vector3(Num(w(1)), Num(w(2)), Num(w(3))))
                 Case "kill"
                     If w.Length > 1 Then Engine.ByHandle(Integer.Parse(w(1), Inv)).Health = 0 Else player.Health = 0
                 Case "attach"
