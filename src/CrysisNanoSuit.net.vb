@@ -258,11 +258,11 @@ Partial Public Class CrysisNanosuit
 #End Region
 
     Partial Private Class TNanosuit
-        Public mode As TNanosuitMode = TNanosuitMode.armor
-        Public bModeChanged As Boolean = False
+        Public mode As TNanosuitMode = TNanosuitMode.armor 'current suit mode
+        Public bModeChanged As Boolean = False 'is mode changed in the last cycle?
         Public armorAmount As Double = 100
         Public maxArmor As Integer = 100
-        Public energyAmount As Double = 100
+        Public energyAmount As Double = 100 'variable quantity, up to 0 <= x <= 100
         Public ammoInClip As Integer = 0
         Public ammoLeft As Integer = 0
         Public grenadesAmount As Integer = 0
@@ -274,7 +274,7 @@ Partial Public Class CrysisNanosuit
         Private soundPlayer As System.Media.SoundPlayer = Nothing
         Public bStealthMode As Boolean = False
         Public bPowerMode As Boolean = False
-        Public suitVersion As Byte = 1
+        Public suitVersion As Byte = 1 'should be 1 or 2
         Private timerExplosion As Date
         Private auxStep As Short = 0
         Private airStompStep As Short = 0
@@ -285,7 +285,7 @@ Partial Public Class CrysisNanosuit
         Private bCharging As Boolean = False
         Private hitEntities As New List(Of Entity)
         Private bEnergyAvailable As Boolean = True
-        Public v2ArmorEnabled As Boolean = False
+        Public v2ArmorEnabled As Boolean = False 'is body armor enabled
         Private bCanSprint As Boolean = True
         Private bCanJump As Boolean = True
         Private bCrouching As Boolean = False
@@ -315,7 +315,7 @@ Partial Public Class CrysisNanosuit
         Private bAttackHit As Boolean = False
         Private attackYaw As Double = 0
         Private attackPitch As Double = 0
-        Public attackDir As Vector3
+        Public attackDir As Vector3 'in-game set which direction user is attacking/firing at
         Private timerPendingStealth As Date
         Private bPendingStealth As Boolean = False
         Private previousWeapon As Weapon = Nothing

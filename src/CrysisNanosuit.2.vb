@@ -137,8 +137,8 @@ Partial Public Class CrysisNanosuit
         hudColor = Color.FromArgb(150, 232 + shade, 255 + shade, 231 + shade)
         THelper.drawTextureAux(n & "HUD\bin_top.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
         hudColor = Color.FromArgb(200, 232, 255, 231)
-        ' The texture name is built from dj, so dj = 2 loads "bin_zoom02x.png". Only single-digit
-        ' values fit the "0" prefix.
+        ' The texture name is built from VAR_enterNanoPose_GameplayCam_Mode, so 2 loads
+        ' "bin_zoom02x.png". Only single-digit values fit the "0" prefix.
         THelper.drawTextureAux(n & "HUD\bin_zoom0" & CStr(CInt(VAR_enterNanoPose_GameplayCam_Mode)) & "x.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
         THelper.drawTextureAux(n & "HUD\bin_VIS.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
         THelper.drawTextureAux(n & "HUD\bin_zoomAndMode.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
@@ -146,9 +146,9 @@ Partial Public Class CrysisNanosuit
         angleOffset = 0
         layer = 0
         hudColor = Color.FromArgb(215, hudColor.R, hudColor.G, hudColor.B)
-        ' Pitch ladder with a bar every 2 degrees. With dl = 0 the 0 bar sits at y = 0.481 and the
-        ' 10 bar at 0.481 + 0.0244 - 0.1 = 0.4055. Bars are drawn only inside 0.5 ± 0.22*aq, so
-        ' they appear as the visor opens.
+        ' Pitch ladder with a bar every 2 degrees. With VAR_enterNanoPose_CamPitch = 0 the 0 bar
+        ' sits at y = 0.481 and the 10 bar at 0.481 + 0.0244 - 0.1 = 0.4055. Bars are drawn only
+        ' inside 0.5 ± 0.22*aq, so they appear as the visor opens.
         For barAngle As Double = -270 To 270 Step 2
             pitchOffset = (VAR_enterNanoPose_CamPitch * 0.5 - barAngle) * 0.01
             angleOffset = barAngle / 90 * 0.22
@@ -279,8 +279,8 @@ Partial Public Class CrysisNanosuit
                 shade = -40
                 hudColor = Color.FromArgb(245, 232 + shade, 255 + shade, 231 + shade)
                 THelper.drawTextureAux(n & "HUD\v2\bin_bg.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)
-                ' Only dj values 2 and 4 have a label and an arrow position. Any other value draws
-                ' neither.
+                ' Only VAR_enterNanoPose_GameplayCam_Mode values 2 and 4 have a label and an arrow
+                ' position. Any other value draws neither.
                 If VAR_enterNanoPose_GameplayCam_Mode = 2 Then
                     TMenu.drawText("1x", 0.33, 0.553, hudColor, False, True, 0.3, 0)
                     THelper.drawTextureAux(n & "HUD\v2\bin_arrow.png", New Vector2(0, 0), New Vector2(1, 1), 0, hudColor, 100, 0, 0, 1, noOffset)

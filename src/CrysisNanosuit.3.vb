@@ -135,8 +135,8 @@ Partial Public Class CrysisNanosuit
         End If
     End Sub
     ''' <summary>
-    ''' With ai set, the fixed cover input is used. Otherwise version 1 reads the key in CHAA1 and
-    ''' every other version reads the key in bo.
+    ''' With ai set, the fixed cover input is used. Otherwise version 1 reads the key in
+    ''' hkActivateSuitPowers and every other version reads the key in hkActivateSuitPowersSuitV2.
     ''' </summary>
     Private Function v2PressedCover() As Boolean
         If (cw.version = 1) Then
@@ -182,8 +182,8 @@ Partial Public Class CrysisNanosuit
             End If
         End If
 
-        ' The crosshair is drawn only while ap is set and dh is 4, and it is hidden while zoomed
-        ' in under the tracked-weapon case.
+        ' The crosshair is drawn only while ap is set and VAR_curNanoPoseCamMode is 4, and it is
+        ' hidden while zoomed in under the tracked-weapon case.
         If ((ap) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso cq))) Then
             ' This takes effect for the current frame only, so it has to run every frame the
             ' custom crosshair is shown.

@@ -14,9 +14,9 @@ Partial Public Class CrysisNanosuit
 
     Partial Private Class TNanosuit
 
-        Public user As Ped
+        Public user As Ped  'script user, note that there may be more users that have a suit, don't assume he is the player.
 
-        Public timerRecoverEnergy As Date
+        Public timerRecoverEnergy As Date 'last time energy usage has ended
 
         Private specialMoveStep As Short
         Private attackStep As Short

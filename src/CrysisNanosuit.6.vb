@@ -250,7 +250,7 @@ Partial Public Class CrysisNanosuit
             If Now.Subtract(timerNearbyPeds).TotalMilliseconds > interval Then
                 timerNearbyPeds = Now
                 nearbyPeds.Clear()
-                ' gg is rebuilt from living peds within 50 m each time. gf only grows, with no
+                ' nearbyPeds is rebuilt from living peds within 50 m each time. gf only grows, with no
                 ' duplicate handles, until hd clears it. That way peds who walked out of range are
                 ' still restored.
                 Dim i As Integer, thisPeds As Ped() = World.GetNearbyPeds(user.Position, 50)

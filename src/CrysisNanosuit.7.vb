@@ -129,7 +129,7 @@ Partial Public Class CrysisNanosuit
                 End If
             Else
                 ' The target point is one metre ahead of the user, or one unit along the camera
-                ' direction when BAAAA() is true.
+                ' direction when isPlayer() is true.
                 Dim p As Vector3 = user.GetOffsetInWorldCoords(Vector3.RelativeFront)
                 If isPlayer() Then p = user.Position + GameplayCamera.Direction
                 ' A capsule of radius 0.5 is swept from half a metre in front of the user to p.
@@ -393,7 +393,7 @@ Partial Public Class CrysisNanosuit
 #End Region
 
         ''' <summary>
-        ''' Fading HUD overlay. It adds itself to ᙅ.fk on creation and removes itself once faded.
+        ''' Fading HUD overlay. It adds itself to effectList on creation and removes itself once faded.
         ''' </summary>
         Private Class ᙃ
             Private lastTimeDisplayed As Date

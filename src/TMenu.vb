@@ -99,19 +99,19 @@ Public Class TMenu
     ''' A closed menu ignores every key. Up/Down (NumPad8/NumPad2) move the selection, wrapping
     ''' around at both ends; Enter reports the selected item.
     ''' </summary>
-    Public Function keyDown(key As System.Windows.Forms.Keys) As menuResult
+    Public Function keyDown(key As Keys) As menuResult
         If Not menuOn OrElse items.Count = 0 Then
             Return menuResult.none
         End If
 
         Select Case key
-            Case System.Windows.Forms.Keys.Up, System.Windows.Forms.Keys.NumPad8
+            Case Keys.Up, Keys.NumPad8
                 selIndex -= 1
                 If selIndex < 0 Then selIndex = items.Count - 1
-            Case System.Windows.Forms.Keys.Down, System.Windows.Forms.Keys.NumPad2
+            Case Keys.Down, Keys.NumPad2
                 selIndex += 1
                 If selIndex >= items.Count Then selIndex = 0
-            Case System.Windows.Forms.Keys.Enter
+            Case Keys.Enter
                 If selIndex >= items.Count Then selIndex = 0
                 Return menuResult.selectItem
         End Select
@@ -128,18 +128,18 @@ Public Class TMenu
             Return
         End If
 
-        drawRect(menuX, menuY, width, titleHeight, System.Drawing.Color.FromArgb(230, 20, 60, 120))
-        drawText(title, menuX + textMargin, menuY + 0.006, System.Drawing.Color.White, False, False, titleTextSize, 1)
+        drawRect(menuX, menuY, width, titleHeight, Color.FromArgb(230, 20, 60, 120))
+        drawText(title, menuX + textMargin, menuY + 0.006, Color.White, False, False, titleTextSize, 1)
 
         Dim y As Double = menuY + titleHeight
         For i As Integer = 0 To items.Count - 1
             Dim item As TMenuItem = items(i)
             If i = selIndex Then
-                drawRect(menuX, y, width, itemHeight, System.Drawing.Color.FromArgb(220, 240, 240, 240))
-                drawText(item.text & item.value, menuX + textMargin, y + 0.004, System.Drawing.Color.Black, False, False, itemTextSize, 0)
+                drawRect(menuX, y, width, itemHeight, Color.FromArgb(220, 240, 240, 240))
+                drawText(item.text & item.value, menuX + textMargin, y + 0.004, Color.Black, False, False, itemTextSize, 0)
             Else
-                drawRect(menuX, y, width, itemHeight, System.Drawing.Color.FromArgb(160, 0, 0, 0))
-                drawText(item.text & item.value, menuX + textMargin, y + 0.004, System.Drawing.Color.White, False, False, itemTextSize, 0)
+                drawRect(menuX, y, width, itemHeight, Color.FromArgb(160, 0, 0, 0))
+                drawText(item.text & item.value, menuX + textMargin, y + 0.004, Color.White, False, False, itemTextSize, 0)
             End If
             y += itemHeight
         Next
@@ -149,25 +149,25 @@ Public Class TMenu
     ''' Draws one text for this frame at (x, y), its top-left corner or, when centered, its top
     ''' centre. size is the text scale, font the game font number.
     ''' </summary>
-    Public Shared Sub drawText(text As String, x As Double, y As Double, color As System.Drawing.Color, centered As Boolean, bOutline As Boolean, size As Double, font As Integer)
+    Public Shared Sub drawText(text As String, x As Double, y As Double, color As Color, centered As Boolean, bOutline As Boolean, size As Double, font As Integer)
         If text Is Nothing Then text = ""
 
-        GTA.Native.Function.Call(GTA.Native.Hash.SET_TEXT_FONT, font)
-        GTA.Native.Function.Call(GTA.Native.Hash.SET_TEXT_SCALE, CSng(size), CSng(size))
-        GTA.Native.Function.Call(GTA.Native.Hash.SET_TEXT_COLOUR, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
-        GTA.Native.Function.Call(GTA.Native.Hash.SET_TEXT_CENTRE, centered)
+        [Function].Call(Hash.SET_TEXT_FONT, font)
+        [Function].Call(Hash.SET_TEXT_SCALE, CSng(size), CSng(size))
+        [Function].Call(Hash.SET_TEXT_COLOUR, CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
+        [Function].Call(Hash.SET_TEXT_CENTRE, centered)
         If bOutline Then
-            GTA.Native.Function.Call(GTA.Native.Hash.SET_TEXT_OUTLINE)
+            [Function].Call(Hash.SET_TEXT_OUTLINE)
         End If
-        GTA.Native.Function.Call(GTA.Native.Hash._SET_TEXT_ENTRY, "STRING")
-        GTA.Native.Function.Call(GTA.Native.Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, text)
-        GTA.Native.Function.Call(GTA.Native.Hash._DRAW_TEXT, CSng(x), CSng(y))
+        [Function].Call(Hash._SET_TEXT_ENTRY, "STRING")
+        [Function].Call(Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, text)
+        [Function].Call(Hash._DRAW_TEXT, CSng(x), CSng(y))
     End Sub
 
     ''' <summary>
     ''' A filled rectangle for this frame, given by its top-left corner (the native takes the centre).
     ''' </summary>
-    Private Shared Sub drawRect(left As Double, top As Double, w As Double, h As Double, color As System.Drawing.Color)
-        GTA.Native.Function.Call(GTA.Native.Hash.DRAW_RECT, CSng(left + w / 2), CSng(top + h / 2), CSng(w), CSng(h), CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
+    Private Shared Sub drawRect(left As Double, top As Double, w As Double, h As Double, color As Color)
+        [Function].Call(Hash.DRAW_RECT, CSng(left + w / 2), CSng(top + h / 2), CSng(w), CSng(h), CInt(color.R), CInt(color.G), CInt(color.B), CInt(color.A))
     End Sub
 End Class
