@@ -6,12 +6,6 @@ Public Class AttachmentTests
     ' Item k's rows: x from 0.25k + 0.072 (0.17 wide); row 0 at y 0.35 to 0.387, row 1 from 0.387 to 0.437.
     Const Sights = 0, Tactical = 1, Silencer = 3
 
-    Private Shared Function Suited() As Game
-        Dim g As New Game()
-        g.Run("menu", "wait 1100", "key Down", "key Return", "wait 1500")
-        Return g
-    End Function
-
     ''' <summary>Moves the pointer with the look input onto row 0 (off) or 1 (on) of item k and presses attack.</summary>
     Private Shared Function Pick(g As Game, item As Integer, row As Integer) As String
         Dim target() As Single = {0.25F * item + 0.15F, If(row = 0, 0.365F, 0.42F)}
@@ -37,7 +31,7 @@ Public Class AttachmentTests
 
     <Fact>
     Public Sub CoverOpensOneItemPerTypeShowingTheWeaponsStateAndClosesGivingBackTheCamera()
-        Using g = Suited()
+        Using g = Game.Suited()
             Assert.DoesNotContain("weapon_comp", g.Run("tap 44", "wait 30", "hud"))
             g.Run("weapon Pistol 100 +" & Suppressor, "tap 44", "wait 50")
             Dim hud = g.Run("hud")
@@ -59,7 +53,7 @@ Public Class AttachmentTests
 
     <Fact>
     Public Sub PickingTogglesTheComponentOrRollsBackWhenTheWeaponHasNone()
-        Using g = Suited()
+        Using g = Game.Suited()
             g.Run("weapon Pistol 100 +" & Suppressor, "tap 44", "wait 30")
             Pick(g, Silencer, 0)
             Assert.Equal(0, SelectedRow(g, Silencer))
@@ -74,7 +68,7 @@ Public Class AttachmentTests
 
     <Fact>
     Public Sub TacticalWeaponFiresOneStunShotEvery10sInsteadOfItsAttack()
-        Using g = Suited()
+        Using g = Game.Suited()
             g.Run("spawn ped a_m_y_1 0 20 0", "aim 0 20 0", "weapon Pistol 100", "tap 44", "wait 30")
             Assert.DoesNotContain("bullet", Pick(g, Tactical, 1))
             Dim shots = g.Run("tap 44", "wait 30", "state", "tap 24", "wait 30", "tap 24", "wait 30")

@@ -6,7 +6,7 @@ Public Class CombatTests
 
     <Fact>
     Public Sub PunchHurtsThePedAheadAndAChargedPunchSpendsTheEnergyLeftAndScalesWithIt()
-        Using g = M.Suited(M.V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("spawn ped a_m_y_business_01 0 1.5 0", "tap MELEE_ATTACK_LIGHT", "wait 500")
             Dim ped = g.Line("ped")
             Assert.Equal(125, M.Num(ped, "health"))
@@ -22,7 +22,7 @@ Public Class CombatTests
 
     <Fact>
     Public Sub PunchedVehicleIsThrownAndPassesTheBlowOnWhileItFliesFast()
-        Using g = M.Suited(M.V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("spawn vehicle adder 0 2 0", "spawn ped a_m_y_business_01 0.6 3.2 0", "hold MELEE_ATTACK_LIGHT", "wait 150", "release MELEE_ATTACK_LIGHT", "wait 500")
             Assert.True(M.Num(g.Line("vehicle"), "pos", 1) > 8)
             Assert.True(M.Num(g.Line("ped"), "pos", 1) > 5)
@@ -31,7 +31,7 @@ Public Class CombatTests
 
     <Fact>
     Public Sub GrabHoldsThePedOnTheCarrierUnarmedAndAttackThrowsItThenTheWeaponIsBack()
-        Using g = M.Suited(M.V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("weapon WEAPON_PISTOL 100", "spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap 309", "wait 800")
             Dim s = g.Run("state")
             Assert.Contains("attached=3", s)
@@ -47,8 +47,9 @@ Public Class CombatTests
 
     <Fact>
     Public Sub StrengthThrowDeals110AndADeadHeldPedEndsTheGrab()
-        Using g = M.Suited()
-            M.Cmds(g, M.Strength & "|spawn ped a_m_y_business_01 0 1.5 0|wait 50|tap 309|wait 800|tap ATTACK|wait 900")
+        Using g = Game.Suited()
+            g.SelectMode("MOVE_DOWN_ONLY")
+            M.Cmds(g, "spawn ped a_m_y_business_01 0 1.5 0|wait 50|tap 309|wait 800|tap ATTACK|wait 900")
             Dim ped = g.Line("ped")
             Assert.Equal(90, M.Num(ped, "health"))
             Assert.InRange(M.Num(ped, "vel", 1), 59, 61)
@@ -63,7 +64,7 @@ Public Class CombatTests
 
     <Fact>
     Public Sub GamepadLightMeleeGrabsAndThenThrowsOnly()
-        Using g = M.Suited(M.V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("gamepad on", "spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap MELEE_ATTACK_LIGHT", "wait 800")
             Assert.Contains("attached=3", g.Line("ped"))
             ' the next tap throws it, without grabbing it again (the grab's sound)
@@ -74,10 +75,11 @@ Public Class CombatTests
 
     <Fact>
     Public Sub StrengthPushesAThrownWeaponIntoPedsAndAMeleeWeaponHitsInMeleeCombat()
-        Using g = M.Suited()
+        Using g = Game.Suited()
             g.Run("weapon WEAPON_GRENADE 5", "spawn ped a_m_y_business_01 0 6 0", "spawn prop WEAPON_GRENADE 0 1 1", "wait 300")
             Assert.Equal(200, M.Num(g.Line("ped"), "health"))
-            M.Cmds(g, M.Strength & "|wait 1200")
+            g.SelectMode("MOVE_DOWN_ONLY")
+            g.Run("wait 1200")
             Assert.Equal(90, M.Num(g.Line("ped"), "health"))
             Assert.Equal(6, CInt(g.Peek("ct._Ammo")))
             g.Run("weapon WEAPON_BAT 1", "spawn prop WEAPON_BAT 0 0 0", "attach 4", "spawn ped a_m_y_business_01 0.5 1 0", "wait 50")
@@ -89,7 +91,7 @@ Public Class CombatTests
 
     <Fact>
     Public Sub AimControlIsOffForAFirearmInTheAirAndOnAgainAfterLanding()
-        Using g = M.Suited(M.V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("hold JUMP", "wait 100", "release JUMP", "wait 100")
             Assert.DoesNotContain("disabled=24,25", g.Line("player"))
             g.Run("wait 1200", "weapon WEAPON_PISTOL 50", "hold JUMP", "wait 100", "release JUMP", "wait 100")

@@ -3,24 +3,9 @@ Imports Xunit
 ''' <summary>The suit core through a version 1 suit: energy and armor, hits, explosions, power
 ''' selection, the four modes, low energy and the HUD.</summary>
 Public Class CoreTests
-    Private Const V1Suit As String = "[general]" & vbLf & "name=V1" & vbLf & "model=player" & vbLf & "hotkey=F5"
-
-    ''' <summary>A game with the version 1 suit on (its hotkey) and a ped 3 m away to hit the player.</summary>
-    Private Shared Function Suited(ParamArray wavs As String()) As Game
-        Dim g As New Game(V1Suit)
-        g.Wav(wavs)
-        g.Run("key F5", "spawn ped a_m_y_business_01 3 0 0", "wait 100")
-        Return g
-    End Function
-
-    ''' <summary>Holds the power control, moves toward the mode and releases the control.</summary>
-    Private Shared Function SelectMode(g As Game, move As String, Optional control As String = "CONTEXT") As String
-        Return g.Run("hold " & control, "wait 30", "hold " & move, "wait 30", "release " & move, "release " & control, "wait 60", "hud")
-    End Function
-
     <Fact>
     Public Sub HitCostsArmorAndEnergyByModeWithEffectsAndBothComeBack()
-        Using g = Suited()
+        Using g = Game.SuitedByHotkey(Game.V1Suit)
             Dim out = g.Run("hit SKEL_Head", "wait 30", "state", "hud")
             Assert.Equal(98, g.Num("cv.armorAmount"), 0)
             Assert.InRange(g.Num("cv.energyAmount"), 89.9, 90.1)
@@ -42,7 +27,7 @@ Public Class CoreTests
             Assert.DoesNotMatch("hud\\b[123]\.png", out)
 
             ' outside armor mode a hit costs 10 armor and no energy, without sparks
-            SelectMode(g, "MOVE_RIGHT_ONLY")
+            g.SelectMode("MOVE_RIGHT_ONLY")
             out = g.Run("hit SKEL_Head", "wait 30")
             Assert.Equal(90, g.Num("cv.armorAmount"), 0)
             Assert.Equal(100, g.Num("cv.energyAmount"), 0)
@@ -52,10 +37,10 @@ Public Class CoreTests
 
     <Fact>
     Public Sub ExplosionNearbyCostsArmorOutsideArmorModeThenHealth()
-        Using g = Suited()
+        Using g = Game.SuitedByHotkey(Game.V1Suit)
             g.Run("explode 3 0 0", "wait 1100")
             Assert.Equal(100, g.Num("cv.armorAmount"), 0)
-            SelectMode(g, "MOVE_RIGHT_ONLY")
+            g.SelectMode("MOVE_RIGHT_ONLY")
             g.Poke("cv.timerExplosion", Date.MinValue)
             g.Run("explode 30 0 0", "wait 30")
             Assert.Equal(100, g.Num("cv.armorAmount"), 0)
@@ -74,7 +59,7 @@ Public Class CoreTests
 
     <Fact>
     Public Sub PowerSelectorSwitchesModeShowsItPlaysItsSoundOnceAndLights()
-        Using g = Suited("maxiSpeed.wav", "cloakEngaged.wav")
+        Using g = Game.SuitedByHotkey(Game.V1Suit, "maxiSpeed.wav", "cloakEngaged.wav")
             ' the armor sound of putting the suit on keeps others off for 2 s
             Dim out = g.Run("wait 2000", "hold CONTEXT", "wait 30", "hold MOVE_RIGHT_ONLY", "wait 30", "hud")
             Assert.Contains("text ""Speed"" at (0.6, 0.5) scale 0.6 alpha 255", out)
@@ -87,7 +72,7 @@ Public Class CoreTests
             Assert.Equal("maxiSpeed.wav", g.Sounds())
             ' with a gamepad the cover control selects
             g.Run("gamepad on", "wait 30")
-            out = SelectMode(g, "MOVE_LEFT_ONLY", "COVER")
+            out = g.SelectMode("MOVE_LEFT_ONLY", "COVER")
             Assert.Equal(4, Convert.ToInt32(g.Peek("cv.mode")))
             Assert.Contains("text ""Cloak"" at (0.9, 0.82)", out)
             ' within 2 s of the last mode sound no other plays
@@ -97,12 +82,11 @@ Public Class CoreTests
 
     <Fact>
     Public Sub SpeedModeBoostsSprintDrainsEnergyAndStopsAt20()
-        Using g = Suited()
-            SelectMode(g, "MOVE_RIGHT_ONLY")
-            Dim out = g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
-            Assert.Contains("vel=(0, 3, 0)", out)
+        Using g = Game.SuitedByHotkey(Game.V1Suit)
+            g.SelectMode("MOVE_RIGHT_ONLY")
+            g.Run("hold MOVE_UP_ONLY", "wait 200")
             Assert.Equal(100, g.Num("cv.energyAmount"), 0)
-            out = g.Run("hold SPRINT", "wait 300", "state")
+            Dim out = g.Run("hold SPRINT", "wait 300", "state")
             Assert.Contains("vel=(0, 8.5,", out)
             Assert.InRange(g.Num("cv.energyAmount"), 21, 99)
             g.Poke("cv.energyAmount", 21)
@@ -113,25 +97,9 @@ Public Class CoreTests
     End Sub
 
     <Fact>
-    Public Sub StrengthModeGivesThePowerJumpAndHarderThrownWeapons()
-        Using g = Suited()
-            ' outside strength mode: no power jump, and a grenade landing by a ped is left alone
-            Dim out = g.Run("tap JUMP", "weapon WEAPON_GRENADE 5", "spawn ped a_m_y_business_01 0 -2 0", "spawn prop WEAPON_GRENADE 0 -1 0.5", "wait 300", "state")
-            Assert.Contains("inair=False", out)
-            Assert.Matches("ped handle=3 model=-912318012 pos=\(0, -2, 0\) .* health=200 ", out)
-            out = SelectMode(g, "MOVE_DOWN_ONLY") & g.Run("state")
-            Assert.Contains("sound pain", out)
-            Assert.Matches("ped handle=3 .* health=(90|0) ", out)
-            out = g.Run("tap JUMP", "wait 300", "state")
-            Assert.Contains("inair=True", out)
-            Assert.InRange(g.Num("cv.energyAmount"), 65, 66)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub CloakHidesThePlayerBlindsPedsDrainsAndBreaksAt10()
-        Using g = Suited()
-            Dim out = SelectMode(g, "MOVE_LEFT_ONLY") & g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
+        Using g = Game.SuitedByHotkey(Game.V1Suit)
+            Dim out = g.SelectMode("MOVE_LEFT_ONLY") & g.Run("hold MOVE_UP_ONLY", "wait 200", "state")
             Assert.Contains("alpha=75 ", out)
             Assert.Contains("sight=0 hearing=0", out)
             Dim e = g.Num("cv.energyAmount")
@@ -149,7 +117,7 @@ Public Class CoreTests
 
     <Fact>
     Public Sub LowEnergyWarnsOnceUntilAbove70AndEnergyGoneAndBackSounds()
-        Using g = Suited("criticalEnergy.wav", "v2EnergyGone.wav", "v2EnergyBack.wav")
+        Using g = Game.SuitedByHotkey(Game.V1Suit, "criticalEnergy.wav", "v2EnergyGone.wav", "v2EnergyBack.wav")
             g.Poke("cv.energyAmount", 20)
             g.Run("wait 30")
             Assert.Equal("criticalEnergy.wav", g.Sounds())

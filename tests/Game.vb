@@ -12,6 +12,25 @@ Imports Xunit
 Public Class Game
     Implements IDisposable
 
+    ''' <summary>A version 1 and a version 2 suit that keep the player's model, both on the hotkey F5.</summary>
+    Public Const V1Suit As String = "[general]" & vbLf & "name=V1" & vbLf & "model=player" & vbLf & "hotkey=F5"
+    Public Const V2Suit As String = "[general]" & vbLf & "name=V2" & vbLf & "model=player" & vbLf & "version=2" & vbLf & "hotkey=F5"
+
+    ''' <summary>A game with the first suit on, put on from the menu (the default suit when none is given).</summary>
+    Public Shared Function Suited(ParamArray suits As String()) As Game
+        Dim g As New Game(suits)
+        g.Run("menu", "wait 1100", "key Down", "key Return", "wait 1500")
+        Return g
+    End Function
+
+    ''' <summary>A game with the suit put on by its hotkey, the sounds given in place and a ped 3 m away to hit the player.</summary>
+    Public Shared Function SuitedByHotkey(suit As String, ParamArray wavs As String()) As Game
+        Dim g As New Game(suit)
+        g.Wav(wavs)
+        g.Run("key F5", "spawn ped a_m_y_business_01 3 0 0", "wait 100")
+        Return g
+    End Function
+
     Private ReadOnly domain As AppDomain
     Private ReadOnly runner As Runner
     Public ReadOnly Dir As String
@@ -53,10 +72,9 @@ Public Class Game
         runner.Poke(path, value)
     End Sub
 
-    ''' <summary>Runs f in the game's own domain, where the script's objects are; f leaves its answer under "out".</summary>
-    Public Function InGame(f As CrossAppDomainDelegate) As String
-        domain.DoCallBack(f)
-        Return CStr(domain.GetData("out"))
+    ''' <summary>Holds the power control, moves toward the mode and releases the control; returns the HUD.</summary>
+    Public Function SelectMode(move As String, Optional control As String = "CONTEXT") As String
+        Return Run("hold " & control, "wait 30", "hold " & move, "wait 30", "release " & move, "release " & control, "wait 60", "hud")
     End Function
 
     ''' <summary>Files of the 3D sounds playing now.</summary>

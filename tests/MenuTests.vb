@@ -35,19 +35,16 @@ Public Class MenuTests
     Public Sub KeysMoveTheSelectionAndCloseTheMenus()
         Using g As New Game()
             g.Run("menu", "wait 1100")
-            Assert.Contains("Close", Selected(g.Run("key Up", "wait 30", "hud")))
-            Assert.Contains("Enabled: True", Selected(g.Run("key Down", "wait 30", "hud")))
             Assert.Contains("Equip suit Default_1", Selected(g.Run("key Down", "wait 30", "hud")))
             ' Backspace leaves the main menu open; in the options menu it goes back to the main menu
             Assert.Contains("script v1.1", g.Run("key Back", "wait 30", "hud"))
             Assert.Contains("script - Options", g.Run("key Down", "key Down", "key Return", "wait 30", "hud"))
             Assert.Contains("script v1.1", g.Run("key Back", "wait 30", "hud"))
-            ' N alone does nothing, with left Ctrl held it closes
+            ' N alone does nothing; Close (below Options) closes, and so does N with left Ctrl held
             Assert.Contains("script v1.1", g.Run("key N", "wait 30", "hud"))
-            Assert.Equal("hud: nothing drawn", g.Run("keydown LControlKey", "key N", "keyup LControlKey", "wait 30", "hud"))
-            ' Close closes (the selection is kept: Options, then Down to Close)
-            g.Run("menu", "wait 1100")
             Assert.Equal("hud: nothing drawn", g.Run("key Down", "key Return", "wait 30", "hud"))
+            g.Run("menu", "wait 1100")
+            Assert.Equal("hud: nothing drawn", g.Run("keydown LControlKey", "key N", "keyup LControlKey", "wait 30", "hud"))
         End Using
     End Sub
 

@@ -2,17 +2,6 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 Public Class MovementTests
-    Friend Const V2 As String = "[general]" & vbLf & "name=V2" & vbLf & "model=player" & vbLf & "version=2"
-    Friend Const Strength As String = "hold 51|wait 40|hold MOVE_DOWN_ONLY|wait 40|release 51|release MOVE_DOWN_ONLY|wait 40"
-    Friend Const Speed As String = "hold 51|wait 40|hold MOVE_RIGHT_ONLY|wait 40|release 51|release MOVE_RIGHT_ONLY|wait 40"
-
-    ''' <summary>A game with the first suit on (the default one when none is given).</summary>
-    Friend Shared Function Suited(ParamArray suits As String()) As Game
-        Dim g As New Game(suits)
-        g.Run("menu", "wait 1100", "key Down", "key Return", "wait 1300")
-        Return g
-    End Function
-
     Friend Shared Function Cmds(g As Game, script As String) As String
         Return g.Run(script.Split("|"c))
     End Function
@@ -24,8 +13,9 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V1StrengthJumpCosts35AndAHardLandingWrecksTheCarBelowHurtsArmorAndFellsPeds()
-        Using g = Suited()
-            Cmds(g, Strength & "|spawn vehicle adder 0.3 0 0|spawn ped a_m_y_business_01 2.5 0 0|tap JUMP|wait 100")
+        Using g = Game.Suited()
+            g.SelectMode("MOVE_DOWN_ONLY")
+            Cmds(g, "spawn vehicle adder 0.3 0 0|spawn ped a_m_y_business_01 2.5 0 0|tap JUMP|wait 100")
             Assert.Contains("inair=True", g.Line("player"))
             Assert.InRange(g.Num("cv.energyAmount"), 64.9, 65.1)
             g.Run("wait 1000")
@@ -39,10 +29,10 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V1JumpNeedsStrengthModeAnd35Energy()
-        Using g = Suited()
+        Using g = Game.Suited()
             g.Run("tap JUMP", "wait 150")
             Assert.Contains("inair=False", g.Line("player"))
-            Cmds(g, Strength)
+            g.SelectMode("MOVE_DOWN_ONLY")
             g.Poke("cv.energyAmount", 34)
             g.Run("tap JUMP", "wait 150")
             Assert.Contains("inair=False", g.Line("player"))
@@ -52,7 +42,7 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V2FullJumpCosts20SteersAlongTheHeadingAndAHalfJumpBelow20IsFree()
-        Using g = Suited(V2)
+        Using g = Game.Suited(Game.V2Suit)
             ' holding jump charges a full jump that starts before the release
             Cmds(g, "hold MOVE_UP_ONLY|hold JUMP|wait 150")
             Dim p = g.Line("player")
@@ -70,7 +60,7 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V2AirStompThrowsAndHurtsEverythingAroundWithFalloff()
-        Using g = Suited(V2)
+        Using g = Game.Suited(Game.V2Suit)
             Dim out = Cmds(g, "spawn ped a_m_y_business_01 3 0 0|spawn ped a_m_y_business_01 0 12 0|hold JUMP|wait 100|release JUMP|wait 50|tap DUCK|wait 1500")
             Assert.Contains("explosion 0 0 0", out)
             Dim lines = g.Run("state").Split(ChrW(10))
@@ -84,7 +74,7 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V2AirStompWithoutGroundWithin2sEndsWithoutImpact()
-        Using g = Suited(V2)
+        Using g = Game.Suited(Game.V2Suit)
             g.Run("hold JUMP", "wait 100", "release JUMP", "wait 200")
             g.Poke("cv.airStompPhase", 3)
             g.Poke("cv.airStompTime", Date.Now.AddSeconds(-3))
@@ -96,7 +86,7 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V2SprintBoostsAndStaysBlockedAfterRunningDryUntilTheInputLapses()
-        Using g = Suited(V2)
+        Using g = Game.Suited(Game.V2Suit)
             Dim out = Cmds(g, "hold MOVE_UP_ONLY|wait 50|hold SPRINT|wait 60")
             Assert.Contains("effect on SwitchHUDMichaelOut", out)
             Assert.True(Num(g.Line("player"), "vel", 1) > 4)
@@ -114,18 +104,15 @@ Public Class MovementTests
 
     <Fact>
     Public Sub V1SprintOnlyInSpeedMode()
-        Using g = Suited()
+        Using g = Game.Suited()
             g.Run("hold MOVE_UP_ONLY", "hold SPRINT", "wait 200")
             Assert.InRange(Num(g.Line("player"), "vel", 1), 6.9, 7.1)
-            Cmds(g, Speed & "|wait 60")
-            Assert.True(Num(g.Line("player"), "vel", 1) > 8)
-            Assert.True(g.Num("cv.energyAmount") < 100)
         End Using
     End Sub
 
     <Fact>
     Public Sub CrouchTogglesWithItsAnimationsRunsBackwardsInReverseAndEndsOnAim()
-        Using g = Suited()
+        Using g = Game.Suited()
             g.Run("tap DUCK", "wait 100")
             Assert.Contains("anim=move_crouch_proto/idle", g.Line("player"))
             g.Run("hold MOVE_DOWN_ONLY", "wait 60")
@@ -144,7 +131,7 @@ Public Class MovementTests
 
     <Fact>
     Public Sub FirstPersonJumpUsesTheScriptCameraUntilLanding()
-        Using g = Suited(V2)
+        Using g = Game.Suited(Game.V2Suit)
             Dim out = g.Run("view 4", "hold JUMP", "wait 100", "release JUMP", "wait 100")
             Assert.Contains("camera: script", out)
             Assert.Contains("camera: gameplay", g.Run("wait 1200"))

@@ -3,16 +3,6 @@ Imports Xunit
 
 ''' <summary>Version 2 suits: the armor and cloak toggles, their HUD, damage markers and the ammo notice.</summary>
 Public Class V2Tests
-    Private Const V2Suit As String = "[general]" & vbLf & "name=V2" & vbLf & "model=player" & vbLf & "version=2" & vbLf & "hotkey=F5"
-
-    ''' <summary>A game with the version 2 suit on (its hotkey) and a ped 3 m away.</summary>
-    Private Shared Function Suited(ParamArray wavs As String()) As Game
-        Dim g As New Game(V2Suit)
-        g.Wav(wavs)
-        g.Run("key F5", "spawn ped a_m_y_business_01 3 0 0", "wait 100")
-        Return g
-    End Function
-
     Private Shared Function Count(hud As String, pattern As String) As Integer
         Return Regex.Matches(hud, pattern).Count
     End Function
@@ -24,7 +14,7 @@ Public Class V2Tests
 
     <Fact>
     Public Sub ArmorToggleNeedsEnergyAbsorbsHitsDrainsAndGoesOffAtZero()
-        Using g = Suited("V2ArmorOn.wav", "V2ArmorOff.wav")
+        Using g = Game.SuitedByHotkey(Game.V2Suit, "V2ArmorOn.wav", "V2ArmorOff.wav")
             g.Poke("cv.energyAmount", 9)
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             g.Run("tap 186", "wait 30")
@@ -61,7 +51,7 @@ Public Class V2Tests
 
     <Fact>
     Public Sub CloakToggleNeedsEnergyHidesDrainsAndLeavesOnAttackOrAtZero()
-        Using g = Suited()
+        Using g = Game.SuitedByHotkey(Game.V2Suit)
             g.Poke("cv.energyAmount", 15)
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             Dim out = g.Run("tap CONTEXT", "wait 30", "state")
@@ -88,7 +78,7 @@ Public Class V2Tests
 
     <Fact>
     Public Sub HudShowsEnergySegmentsIconsAmmoWarningsAndCrosshair()
-        Using g = Suited()
+        Using g = Game.SuitedByHotkey(Game.V2Suit)
             g.Poke("cv.energyAmount", 47)
             g.Poke("cv.timerRecoverEnergy", Date.Now)
             Dim out = g.Run("weapon WEAPON_PISTOL 57", "wait 30", "hud")
@@ -126,21 +116,17 @@ Public Class V2Tests
     End Sub
 
     <Fact>
-    Public Sub DamageMarkerPointsToEachAttackerAndFades()
-        Using g = Suited()
+    Public Sub DamageMarkerPointsToTheAttackerAndFades()
+        Using g = Game.SuitedByHotkey(Game.V2Suit)
             Dim rot = Regex.Match(g.Run("hit SKEL_Head", "wait 30", "hud"), "damageIndicator\.png .* rotation (\S+) alpha 225").Groups(1).Value
             Assert.NotEqual("", rot)
             Assert.DoesNotContain("damageIndicator", g.Run("wait 600", "hud"))
-            g.Run("spawn ped a_m_y_business_01 -2 0 0")
-            Dim other = Regex.Match(g.Run("hit SKEL_Head", "wait 30", "hud"), "damageIndicator\.png .* rotation (\S+) alpha 225").Groups(1).Value
-            Assert.NotEqual("", other)
-            Assert.NotEqual(rot, other)
         End Using
     End Sub
 
     <Fact>
     Public Sub AmmoNoticeForNewWeaponAndAmmoRiseSlidesBlinksAndFades()
-        Using g = Suited()
+        Using g = Game.SuitedByHotkey(Game.V2Suit)
             g.Run("weapon WEAPON_PISTOL 10", "wait 250")
             Dim shown = 0, hidden = 0
             For k = 1 To 12

@@ -3,12 +3,9 @@ Imports Xunit
 
 ''' <summary>The binoculars (visor): held with INPUT_REPLAY_STARTPOINT (305) while a suit is on.</summary>
 Public Class VisorTests
-    Const V2Suit = "[general]" & vbLf & "name=V2" & vbLf & "version=2" & vbLf & "model=" & vbLf
-
     Private Shared Function Suited(ParamArray suits As String()) As Game
-        Dim g As New Game(suits)
+        Dim g = Game.Suited(suits)
         g.Wav("binocular_select.wav", "binocular_deselect.wav", "binocular_tagged.wav", "v2BinOn.wav", "v2BinOff.wav")
-        g.Run("menu", "wait 1100", "key Down", "key Return", "wait 1500")
         Return g
     End Function
 
@@ -61,7 +58,7 @@ Public Class VisorTests
 
     <Fact>
     Public Sub V2SwitchesBetween1xAnd3xWithAim()
-        Using g = Suited(V2Suit)
+        Using g = Suited(Game.V2Suit)
             Assert.Contains("text ""1x""", g.Run("hold 305", "wait 50", "hud"))
             Assert.Contains("v2BinOn.wav", g.Sounds())
             Assert.Contains("text ""3x""", g.Run("hold 25", "wait 30", "hud"))
