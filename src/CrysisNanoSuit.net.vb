@@ -224,8 +224,9 @@ Partial Public Class CrysisNanosuit
 
     Private Sub playModeSound()
         ' A mode sound plays only when at least 2000 ms have passed since timerLastModeSound.
-        If Now.Subtract(timerLastModeSound).TotalMilliseconds < 2000 Then
-        ElseIf cv.mode = TNanosuitMode.armor Then
+        If Now.Subtract(timerLastModeSound).TotalMilliseconds < 2000 Then Return
+        timerLastModeSound = Now
+        If cv.mode = TNanosuitMode.armor Then
             ' The previous armor sound is stopped first, so repeated armor switches do not stack.
             If VAR_playerAimTarget IsNot Nothing Then VAR_playerAimTarget.stopPlay(False)
             VAR_playerAimTarget = THelper.play3DSound(n & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
@@ -236,7 +237,6 @@ Partial Public Class CrysisNanosuit
         ElseIf cv.mode = TNanosuitMode.strength Then
             THelper.play3DSound(n & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
         End If
-        If Now.Subtract(timerLastModeSound).TotalMilliseconds >= 2000 Then timerLastModeSound = Now
     End Sub
 
 #Region "v1 vars & methods"
