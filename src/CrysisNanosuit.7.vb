@@ -467,11 +467,11 @@ Partial Public Class CrysisNanosuit
                 If opacity > 0 Then
                     Dim dir As Double = directionToHeading(Vector3.Normalize(attacker.Position - GameplayCamera.Position))
                     dir -= directionToHeading(GameplayCamera.Direction)
-                    ' The heading difference is clamped to ±180, not wrapped.
+                    ' The heading difference is wrapped into ±180.
                     If dir > 180 Then
-                        dir = 180
+                        dir -= 360
                     ElseIf dir < -180 Then
-                        dir = -180
+                        dir += 360
                     End If
                     ' Rotation is damped near the front. With dir 0, rot is 0. With dir 90, ptt2
                     ' is 0.75 and rot is 90 / 270 × -60 = -20. With dir 180, rot is -30.

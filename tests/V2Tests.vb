@@ -119,7 +119,8 @@ Public Class V2Tests
     Public Sub DamageMarkerPointsToTheAttackerAndFades()
         Using g = Game.SuitedByHotkey(Game.V2Suit)
             Dim rot = Regex.Match(g.Run("hit SKEL_Head", "wait 30", "hud"), "damageIndicator\.png .* rotation (\S+) alpha 225").Groups(1).Value
-            Assert.NotEqual("", rot)
+            ' the ped ahead on the right (heading 315 from the camera, which faces 0) is 45 degrees off
+            Assert.Equal("15", rot)
             Assert.DoesNotContain("damageIndicator", g.Run("wait 600", "hud"))
         End Using
     End Sub
