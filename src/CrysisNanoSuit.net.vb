@@ -569,7 +569,7 @@ Partial Public Class CrysisNanosuit
                 ' 500. At zero it switches itself off.
                 If ah Mod 500 = 0 Then
                     energyAmount -= 2
-                    If energyAmount < 0 Then
+                    If energyAmount <= 0 Then
                         energyAmount = 0
                         toggleV2ArmorMode()
                     End If

@@ -270,7 +270,7 @@ Partial Public Class CrysisNanosuit
                 lastJumpTime = Now
                 timerRecoverEnergy = Now
 
-                If energyAmount < 0 Then
+                If energyAmount <= 0 Then
                     energyAmount = 0
                     energyDepleted()
                 End If

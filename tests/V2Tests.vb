@@ -35,8 +35,14 @@ Public Class V2Tests
             e = g.Num("cv.energyAmount")
             g.Run("wait 2500")
             Assert.InRange(g.Num("cv.energyAmount"), e - 20, e - 4)
-            g.Poke("cv.energyAmount", 1)
-            g.Run("wait 1200")
+            ' it goes off on the drain that brings energy to zero (the next one is at tick count 500)
+            g.Poke("ah", 5)
+            g.Poke("cv.energyAmount", 2)
+            Dim polls = 0
+            Do
+                g.Run("wait 20")
+                polls += 1
+            Loop Until g.Num("cv.energyAmount") = 0 OrElse polls > 100
             Assert.False(CBool(g.Peek("cv.v2ArmorEnabled")))
             Assert.Contains("V2ArmorOff.wav", g.Sounds())
             ' version 2 energy comes back after 2 s
