@@ -44,7 +44,7 @@ Partial Public Class CrysisNanosuit
                         Dim toCamera As Vector3 = Vector3.Normalize(GameplayCamera.Position - am(i).Position) * 0.5F
                         World.DrawLightWithRange(am(i).Position + toCamera, Color.Red, 0.5F, 10.0F)
                         World.DrawLightWithRange(am(i).Position + toCamera + Vector3.WorldUp * 0.5F, Color.Red, 0.5F, 10.0F)
-                        World.DrawLightWithRange(am(i).Position + toCamera + Vector3.WorldDown * 0.5F, Color.Red, 0.5F, 1.0F)
+                        World.DrawLightWithRange(am(i).Position + toCamera + Vector3.WorldDown * 0.5F, Color.Red, 0.5F, 10.0F)
                         Dim indicatorPos As Vector3 = am(i).Position + Vector3.WorldUp * 1.1F
                         Dim indicatorSize As Vector3 = New Vector3(0.25F, 0.25F, 0.25F)
                         THelper.drawTargetIndicatorV2(indicatorPos, indicatorSize, MarkerType.UpsideDownCone, 200, 0, 0, 150)
@@ -337,10 +337,10 @@ Partial Public Class CrysisNanosuit
             THelper.drawTextureAux(n & "HUD\v2\block_symbol.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\v2\crouchedIcon.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\v2\damageIndicator.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
-            THelper.drawTextureAux(n & "HUD\v2\healthCritical.png", New Vector2(-0.449F, -0.105F), New Vector2(1, 1), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
-            THelper.drawTextureAux(n & "HUD\v2\lowEnergy.png", New Vector2(-0.449F, -0.105F), New Vector2(1, 1), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
+            THelper.drawTextureAux(n & "HUD\v2\healthCritical.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
+            THelper.drawTextureAux(n & "HUD\v2\lowEnergy.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\v2\standingIcon.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
-            THelper.drawTextureAux(n & "HUD\v2\textSides.png", New Vector2(-0.449F, -0.105F), New Vector2(1, 1), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
+            THelper.drawTextureAux(n & "HUD\v2\textSides.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
             THelper.drawTextureAux(n & "HUD\v2\weapon_details.png", New Vector2(-0.449F, -0.105F), New Vector2(0.001F, 0.001F), 0, Color.FromArgb(215, 232, 255, 231), 100, 2, 0, 1, noOffset)
         End If
     End Sub

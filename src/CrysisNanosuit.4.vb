@@ -207,10 +207,10 @@ Public Partial Class CrysisNanosuit
                                                 ' coordinates relative to the entity.
                                                 Dim newPos As Vector3 = hitPos + Vector3.Normalize(Me.user.Position - hitPos) * 2.0
 
-                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
+                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(vehX, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
                                                     CType(newPos.Z + plusZ, InputArgument))
 
-                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
+                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(vehX, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
                                                         CType(200 * powerF * 1.5, InputArgument), CType(200 * powerF * 1.5, InputArgument), CType(1, InputArgument))
 
                                             Next

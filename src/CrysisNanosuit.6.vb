@@ -83,7 +83,7 @@ Partial Public Class CrysisNanosuit
                     Else ' melee
                         If ct.Group = WeaponGroup.Melee AndAlso user.IsInMeleeCombat Then
                             Dim base As Vector3 = latestWeaponProp.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.7F)
-                            Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, latestWeaponProp.Position, 0.35, IntersectOptions.Everything, Game.Player.Character)
+                            Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, base, 0.35, IntersectOptions.Everything, Game.Player.Character)
 
                             If hit.DitHitEntity Then
                                 THelper.fakeBulletHit(hit.HitEntity, user, False)

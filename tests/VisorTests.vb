@@ -79,7 +79,7 @@ Public Class VisorTests
             Assert.Equal(1, Count(shown, "blip ""Tagged ped"" on 2"))
             Assert.Contains("binocular_tagged.wav", g.Sounds())
             ' tagged peds keep their red lights after the visor closes, while alive
-            Assert.Contains("intensity 1" & Environment.NewLine, g.Run("release 305", "wait 50", "hud") & Environment.NewLine)
+            Assert.Contains("intensity 10" & Environment.NewLine, g.Run("release 305", "wait 50", "hud") & Environment.NewLine)
             g.Run("kill 2", "wait 50")
             Assert.DoesNotContain("marker", g.Run("hud"))
             ' a dead ped is not tagged
