@@ -32,7 +32,7 @@ Partial Public Class CrysisNanosuit
     End Enum
 
 
-    Partial Private Class g
+    Partial Private Class v2Item
         Public Sub tick(pMousePos As Vector2)
             Dim txtPos As Vector2
             ' The spin angle wraps into 0 to 360, so 360.1 becomes 0.1.
@@ -44,28 +44,28 @@ Partial Public Class CrysisNanosuit
 
             Dim itmSize As New Vector2(lb.X * 2.13, lb.Y * 0.25)
             Dim sTitleNamImg As String = "weapon_comp"
-            If cw.version > 1 Then
+            If playerSuitData.version > 1 Then
                 sTitleNamImg = "v2\wc"
 
                 ' titulo imagem
-                THelper.drawTextureAux(n + "hud\" & sTitleNamImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(195, 82, 101, 82), 100, bi, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(195, 82, 101, 82), 100, menuLayer, 0, 1, txtPos)
 
-                THelper.drawTextureAux(n + "hud\" & sTitleNamImg & sTitleImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & sTitleImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
 
                 'icone
-                THelper.drawTextureAux(n + "hud\v2\wc_n" & id & ".png", BBAAA + New Vector2(0.154, 0.01 * itens.Count * 0.5), itmSize + New Vector2(0.05399, 0.03), 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\v2\wc_n" & id & ".png", BBAAA + New Vector2(0.154, 0.01 * itens.Count * 0.5), itmSize + New Vector2(0.05399, 0.03), 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
 
-                bi += 1
+                menuLayer += 1
 
             Else 'ver 1
                 'fundo
-                THelper.drawTextureAux(n & "hud\" & sTitleNamImg & "_backg.png", BBAAA, lb, 0, Color.FromArgb(150, 182, 242, 230), 100, bi, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath & "hud\" & sTitleNamImg & "_backg.png", BBAAA, lb, 0, Color.FromArgb(150, 182, 242, 230), 100, menuLayer, 0, 1, txtPos)
 
-                bi += 1
+                menuLayer += 1
 
                 'Spin loading
-                THelper.drawTextureAuxSpin(n & "hud\weapon_comp_spin.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), lc, Color.FromArgb(200, 151, 198, 204), 100, bi, 0, 1, txtPos)
-                bi += 1
+                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_spin.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), lc, Color.FromArgb(200, 151, 198, 204), 100, menuLayer, 0, 1, txtPos)
+                menuLayer += 1
 
 
             End If
@@ -80,7 +80,7 @@ Partial Public Class CrysisNanosuit
             For iItem As Short = 0 To itens.Count - 1
                 Dim itemPos As Vector2 = BBAAA
 
-                If cw.version = 1 Then
+                If playerSuitData.version = 1 Then
                     itemPos += New Vector2(0.072, iItem * 0.037 + fy)
                 Else
                     itemPos += New Vector2(0.072, iItem * 0.03 + fy)
@@ -96,9 +96,9 @@ Partial Public Class CrysisNanosuit
                     End If
 
                     itemIndex = iItem
-                    ' A selection needs bh as well as hover. bItemChanged is never cleared here,
+                    ' A selection needs bMenuClick as well as hover. bItemChanged is never cleared here,
                     ' so whoever reads it must reset it.
-                    If bh Then
+                    If bMenuClick Then
                         If itemIndexSelected <> iItem Then
                             rotoItemIndex = itemIndexSelected
                             itemIndexSelected = iItem
@@ -120,17 +120,17 @@ Partial Public Class CrysisNanosuit
 
                 'barra + bg
 
-                If cw.version = 1 Then
-                    THelper.drawTextureAux(n & "hud\weapon_comp_item.png", itemPos, itmSize, 0, cA, 100, bi, 0, 1, txtPos)
-                    bi += 1
+                If playerSuitData.version = 1 Then
+                    THelper.drawTextureAux(soundsPath & "hud\weapon_comp_item.png", itemPos, itmSize, 0, cA, 100, menuLayer, 0, 1, txtPos)
+                    menuLayer += 1
                 End If
 
-                If cw.version = 1 Then
+                If playerSuitData.version = 1 Then
 
                     If itemIndexSelected = iItem Then
                         ' bg item selecionado
-                        THelper.drawTextureAux(n & "hud\weapon_comp_itemSelBar.png", itemPos, itmSize, 0, Color.FromArgb(150, 252, 254, 144), 100, bi, 0, 1, txtPos)
-                        bi += 1
+                        THelper.drawTextureAux(soundsPath & "hud\weapon_comp_itemSelBar.png", itemPos, itmSize, 0, Color.FromArgb(150, 252, 254, 144), 100, menuLayer, 0, 1, txtPos)
+                        menuLayer += 1
 
                         Dim v3 As New Vector3(itemPos.X, itemPos.Y, 0)
                         Dim v4 As New Vector3(BBAAA.X, BBAAA.Y, 0)
@@ -143,7 +143,7 @@ Partial Public Class CrysisNanosuit
 
                     'imagem (icone)
 
-                    THelper.drawTextureAux(n + "hud\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 255, 255, 255), 100, bi, 0, 1, txtPos)
+                    THelper.drawTextureAux(soundsPath + "hud\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 255, 255, 255), 100, menuLayer, 0, 1, txtPos)
                 Else
 
                     If itemIndexSelected = iItem Then
@@ -154,18 +154,18 @@ Partial Public Class CrysisNanosuit
                         cA = Color.FromArgb(190, 20, 35, 28)
                     End If
 
-                    THelper.drawTextureAux(n + "hud\v2\wc_item.png", itemPos, itmSize, 0, cA, 100, bi, 0, 1, txtPos)
-                    bi += 1
-                    THelper.drawTextureAux(n + "hud\v2\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, bi, 0, 1, txtPos)
+                    THelper.drawTextureAux(soundsPath + "hud\v2\wc_item.png", itemPos, itmSize, 0, cA, 100, menuLayer, 0, 1, txtPos)
+                    menuLayer += 1
+                    THelper.drawTextureAux(soundsPath + "hud\v2\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
                 End If
 
-                ' bi is advanced after every draw, so no two textures in a tick share a value.
-                bi += 1
+                ' menuLayer is advanced after every draw, so no two textures in a tick share a value.
+                menuLayer += 1
             Next
 
-            If cw.version = 1 Then
-                THelper.drawTextureAuxSpin(n & "hud\weapon_comp_indicator.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), fHead, Color.FromArgb(200, 202, 253, 246), 100, bi, 0, 1, txtPos)
-                bi += 1
+            If playerSuitData.version = 1 Then
+                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_indicator.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), fHead, Color.FromArgb(200, 202, 253, 246), 100, menuLayer, 0, 1, txtPos)
+                menuLayer += 1
                 TMenu.drawText(id, BBAAA.X + lb.X * 0.5 - 0.004, BBAAA.Y + lb.Y * 0.5 - 0.02, Color.White, False, True, 0.6, 4)
             End If
 
@@ -183,18 +183,18 @@ Partial Public Class CrysisNanosuit
     End Class
 
 
-    Private Class i
+    Private Class counterFire
         Public weaponHash As Native.WeaponHash
         Public totalAmmo As Integer
         Public bAdded As Boolean = False
 
         ''' <summary>
-        ''' If B10AA already has an entry for this weapon's hash, this object is never added and
+        ''' If ammoCounters already has an entry for this weapon's hash, this object is never added and
         ''' that entry keeps its ammo for ammoIncreased to compare, so bAdded stays False and callers
         ''' should check it before using this object.
         ''' </summary>
         Public Sub New(pWeapon As Weapon)
-            For Each oItem As i In B10AA
+            For Each oItem As counterFire In ammoCounters
                 If oItem.weaponHash = pWeapon.Hash Then
                     Exit Sub
                 End If
@@ -202,7 +202,7 @@ Partial Public Class CrysisNanosuit
 
             weaponHash = pWeapon.Hash
             totalAmmo = pWeapon.Ammo
-            B10AA.Add(Me)
+            ammoCounters.Add(Me)
             bAdded = True
         End Sub
 
@@ -221,7 +221,7 @@ Partial Public Class CrysisNanosuit
         End Function
 
         Public Sub remove()
-            B10AA.Remove(Me)
+            ammoCounters.Remove(Me)
         End Sub
 
     End Class

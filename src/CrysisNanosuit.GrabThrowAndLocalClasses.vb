@@ -9,7 +9,7 @@ Partial Public Class CrysisNanosuit
 
 #Region "Local classes"
 
-    Partial Private Class g
+    Partial Private Class v2Item
         Private coordOfs As Vector2
         Private sro As Vector2
         Private sph As Vector2
@@ -57,18 +57,18 @@ Partial Public Class CrysisNanosuit
                     timerRecoverEnergy = Now
                     If B6AAA Then
                         If isPlayer() AndAlso suitVersion = 1 Then
-                            play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
+                            play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
                         End If
                         he()
                     End If
                 End If
             End If
 
-            ' Each strength-mode attack costs 10 energy and stamps both CA0A1 and the recovery
+            ' Each strength-mode attack costs 10 energy and stamps both energyRecoverTimer and the recovery
             ' timer with the current time.
             If mode = TNanosuitMode.strength Then
                 energyAmount -= 10
-                CA0A1 = Now
+                energyRecoverTimer = Now
                 timerRecoverEnergy = Now
             End If
 
@@ -78,7 +78,7 @@ Partial Public Class CrysisNanosuit
             ' Any switch from stealth mode to armour made here is flagged through bModeChanged.
             If (bStealthMode = False AndAlso mode = TNanosuitMode.stealth) Then
                 If B6AAA AndAlso isPlayer() AndAlso suitVersion = 1 Then
-                    play3DSound(CrysisNanosuit.n & "armorOn.wav", user, False, 1, 150, False)
+                    play3DSound(CrysisNanosuit.soundsPath & "armorOn.wav", user, False, 1, 150, False)
                 End If
                 mode = TNanosuitMode.armor
                 hd()
@@ -141,7 +141,7 @@ Partial Public Class CrysisNanosuit
                     entToGrab = Nothing
                 End If
                 If Exists(entToGrab) Then
-                    If suitVersion = 1 Then drawTextureAux(CrysisNanosuit.n & "HUD\grabEnemy.png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0.0, Color.FromArgb(225, 211, 254, 175), 100, 0, 0, 1.0, Nothing)
+                    If suitVersion = 1 Then drawTextureAux(CrysisNanosuit.soundsPath & "HUD\grabEnemy.png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0.0, Color.FromArgb(225, 211, 254, 175), 100, 0, 0, 1.0, Nothing)
                 End If
 
                 If gm IsNot Nothing AndAlso user.Weapons.Current.Hash <> gm.Hash Then
@@ -395,7 +395,7 @@ Partial Public Class CrysisNanosuit
         ''' <summary>
         ''' Fading HUD overlay. It adds itself to effectList on creation and removes itself once faded.
         ''' </summary>
-        Private Class ᙃ
+        Private Class TEffect
             Private lastTimeDisplayed As Date
             Private opacity As Double = 1.0
             Private rotOscPtt As Double = 255.0
@@ -424,12 +424,12 @@ Partial Public Class CrysisNanosuit
                         End If
                     End If
                 End If
-                drawTextureAux(n & "hud\" & "b" & iId & ".png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0, Color.FromArgb(CInt(rotOscPtt * opacity), 200, 200, 200), 100, 0, 0, 1, Nothing)
+                drawTextureAux(soundsPath & "hud\" & "b" & iId & ".png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0, Color.FromArgb(CInt(rotOscPtt * opacity), 200, 200, 200), 100, 0, 0, 1, Nothing)
             End Sub
         End Class
     End Class
 
-    Private Class d
+    Private Class TWeaponShootMode
         Public weaponHash As WeaponHash
         Public mode As TShootMode = TShootMode.normal
         Public Sub New(ByVal pHash As WeaponHash)
@@ -438,10 +438,10 @@ Partial Public Class CrysisNanosuit
     End Class
 
     ''' <summary>
-    ''' Damage direction marker pointing from the camera toward the attacker. It adds itself to cs
+    ''' Damage direction marker pointing from the camera toward the attacker. It adds itself to damageMarkers
     ''' and removes itself once faded.
     ''' </summary>
-    Private Class a
+    Private Class TAttacker
         Private attacker As Ped = Nothing
         Private tickCreated As DateTime
         Private opacity As Double = 1.0
@@ -456,7 +456,7 @@ Partial Public Class CrysisNanosuit
             life = CShort(rnd.Next(1, 4))
             rotOscPtt = System.Math.Max(0.5, rnd.NextDouble())
 
-            cs.Add(Me)
+            damageMarkers.Add(Me)
         End Sub
 
         Public Sub tick()
@@ -479,22 +479,22 @@ Partial Public Class CrysisNanosuit
                     Dim rot As Double = dir / (360 * ptt2) * -60
                     Dim size As Double = 0.8
 
-                    drawTextureAuxSpin(n & "hud\v2\" & "damageIndicator.png", New Vector2(0.335!, 0.31!), New Vector2(0.801!, 0.378!) * CSng(size), rot, Color.FromArgb(CInt(225 * opacity), 200, 200, 200), 100, CShort(cs.Count), 0, 1, Nothing)
-                    If cv.v2ArmorEnabled Then
-                        drawTextureAux(n & "hud\v2\" & "armorFX_dam" & life & ".png", New Vector2(0.0!, 0.0!) + cc * 0.75F - cd * 0.5F + New Vector2(-0.075!, -0.075!), New Vector2(1.15!, 1.15!) + cd, 0, Color.FromArgb(CInt(255 * rotOscPtt * opacity), 255, 255, 255), 100, 0, 0, 1, Nothing)
+                    drawTextureAuxSpin(soundsPath & "hud\v2\" & "damageIndicator.png", New Vector2(0.335!, 0.31!), New Vector2(0.801!, 0.378!) * CSng(size), rot, Color.FromArgb(CInt(225 * opacity), 200, 200, 200), 100, CShort(damageMarkers.Count), 0, 1, Nothing)
+                    If playerSuit.v2ArmorEnabled Then
+                        drawTextureAux(soundsPath & "hud\v2\" & "armorFX_dam" & life & ".png", New Vector2(0.0!, 0.0!) + v2HudOffset * 0.75F - armorFxGrowth * 0.5F + New Vector2(-0.075!, -0.075!), New Vector2(1.15!, 1.15!) + armorFxGrowth, 0, Color.FromArgb(CInt(255 * rotOscPtt * opacity), 255, 255, 255), 100, 0, 0, 1, Nothing)
                     End If
                 Else
                     ' Throwing here reaches the Catch. Any failure during drawing also removes the
-                    ' marker from cs that way.
+                    ' marker from damageMarkers that way.
                     Throw New Exception("done")
                 End If
             Catch
-                cs.Remove(Me)
+                damageMarkers.Remove(Me)
             End Try
         End Sub
     End Class
 
-    Private Class f
+    Private Class TPowerSelectorItem
         Public iIndex As Short = 0
         Private startSpin As Double = 0.0
         Private lightOff As Double = 0.0

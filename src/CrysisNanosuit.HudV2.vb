@@ -7,37 +7,30 @@ Partial Public Class CrysisNanosuit
     Inherits Script
 
 #Region "Attributes"
-    Private ae As List(Of Double)
-    Private af As List(Of Double)
-    Private ag As List(Of Double)
-    Private bb As Vector2
-    Private bj As New List(Of g)
-    Private bm As Boolean
-    Private CHAA1 As Integer
-    Private bo As Integer
-    Private bp As Date
-    Private bq As Boolean
-    Private br As Double
-    Private bs As Short = 1
-    Private bt As Double
-    Private bu As Date
-    Private bv As Date
-    Private bw As Boolean
-    Private bx As Double
-    Private BA0AA As Short
-    Private Shared CA0A1 As Date
-    Private bz As Date
-    Private ca As Boolean
-    Private co As Double
-    Private cp As Double
-    Private cq As Boolean
-    Private cr As Date
-    Private C10A1 As Boolean
-    Private dh As Short
-    Private Shared ah As Short
-    Private Shared cc As Vector2
-    Private Shared cs As New List(Of a)
-    Private Shared B10AA As New List(Of i)
+    Private menuPointerPos As Vector2
+    Private attachmentItems As New List(Of v2Item)
+    Private bAttachmentMenuOn As Boolean
+    Private timerEnergyFlash As Date
+    Private bEnergyFlashOn As Boolean
+    Private warningAlpha As Double
+    Private warningAlphaStep As Short = 1
+    Private ammoNoticeY As Double
+    Private timerAmmoNotice As Date
+    Private timerAmmoNoticeBlink As Date
+    Private bAmmoNoticeOn As Boolean
+    Private ammoNoticeAlpha As Double
+    Private ammoNoticeBlinks As Short
+    Private Shared energyRecoverTimer As Date
+    Private timerPowerBlink As Date
+    Private bPowerIconOn As Boolean
+    Private crosshairSpreadTarget As Double
+    Private crosshairSpread As Double
+    Private bSniperZoomIn As Boolean
+    Private timerLastFired As Date
+    Private bSkipAmmoNotice As Boolean
+    Private Shared v2HudOffset As Vector2
+    Private Shared damageMarkers As New List(Of TAttacker)
+    Private Shared ammoCounters As New List(Of counterFire)
 #End Region
 
     Private Function toString(value As Double, precision As Short) As String
@@ -53,11 +46,11 @@ Partial Public Class CrysisNanosuit
 
     ''' <summary>
     ''' Each item starts at 0 and becomes 1 when a matching attachment is active. Tactical checks
-    ''' the weapon hash against bl instead of components, and other item types stay at 0. The
+    ''' the weapon hash against tacticalWeapons instead of components, and other item types stay at 0. The
     ''' component lists are filled once, on the first call, before any is read or toggled.
     ''' </summary>
     Private Sub initializeItemsValues()
-        Dim actorToCheck As Weapon = ct
+        Dim actorToCheck As Weapon = curWeapon
         If gyros.Count = 0 Then
             gyros.Add(3271853210)
             gyros.Add(1709866683)
@@ -77,7 +70,7 @@ Partial Public Class CrysisNanosuit
             gyrosAux2.Add(2855028148)
             gyrosAux2.Add(1006677997)
         End If
-        For Each currentItem In bj
+        For Each currentItem In attachmentItems
             currentItem.itemIndexSelected = 0
             currentItem.itemIndex = 0
             If (currentItem.iType = TWeaponCompTtype.silencer) Then
@@ -99,7 +92,7 @@ Partial Public Class CrysisNanosuit
                     End If
                 Next
             ElseIf (currentItem.iType = TWeaponCompTtype.tactical) Then
-                If bl.Contains(actorToCheck.Hash) Then
+                If tacticalWeapons.Contains(actorToCheck.Hash) Then
                     currentItem.itemIndexSelected = 1
                     currentItem.itemIndex = 1
                 End If
@@ -118,45 +111,45 @@ Partial Public Class CrysisNanosuit
 
 #Region "v2Events"
     Private Sub v2GoOff()
-        bm = False
+        bAttachmentMenuOn = False
         THelper.toggleCameraControls(True)
         THelper.anim_PL_stopPedAnim("combat@aim_turns@pistol", "l_0", 2.0)
-        bb = Nothing
+        menuPointerPos = Nothing
     End Sub
     Private Sub doV2tickPart()
-        ' Nothing runs while the player is dead or cv is unset. cw.version values other than 1 and
+        ' Nothing runs while the player is dead or playerSuit is unset. playerSuitData.version values other than 1 and
         ' 2 do nothing.
-        If (cv IsNot Nothing AndAlso Not Game.Player.Character.IsDead) Then
-            If (cw.version = 1) Then
-                ev()
-            ElseIf (cw.version = 2) Then
+        If (playerSuit IsNot Nothing AndAlso Not Game.Player.Character.IsDead) Then
+            If (playerSuitData.version = 1) Then
+                powerSelectorV1()
+            ElseIf (playerSuitData.version = 2) Then
                 Main_MainCode()
             End If
         End If
     End Sub
     ''' <summary>
-    ''' With ai set, the fixed cover input is used. Otherwise version 1 reads the key in
+    ''' With usingGamepad set, the fixed cover input is used. Otherwise version 1 reads the key in
     ''' hkActivateSuitPowers and every other version reads the key in hkActivateSuitPowersSuitV2.
     ''' </summary>
     Private Function v2PressedCover() As Boolean
-        If (cw.version = 1) Then
-            If (ai) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
+        If (playerSuitData.version = 1) Then
+            If (usingGamepad) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
             Return THelper.isButtonJustPressed(CType(hkActivateSuitPowers, THelper.controls), True)
         End If
-        If (ai) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
+        If (usingGamepad) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, True)
         Return THelper.isButtonJustPressed(CType(hkActivateSuitPowersSuitV2, THelper.controls), True)
     End Function
     Private Function v2HoldingCover() As Boolean
-        If (cw.version = 1) Then
-            If (ai) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
+        If (playerSuitData.version = 1) Then
+            If (usingGamepad) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
             Return THelper.isButtonPressed(CType(hkActivateSuitPowers, THelper.controls))
         End If
-        If (ai) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
+        If (usingGamepad) Then Return THelper.isButtonPressed(THelper.controls.INPUT_COVER)
         Return THelper.isButtonPressed(CType(hkActivateSuitPowersSuitV2, THelper.controls))
     End Function
     Private Function v2PressedContext() As Boolean
-        ' With ai set, INPUT_TALK replaces INPUT_CONTEXT.
-        If (ai) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_TALK, False)
+        ' With usingGamepad set, INPUT_TALK replaces INPUT_CONTEXT.
+        If (usingGamepad) Then Return THelper.isButtonJustPressed(THelper.controls.INPUT_TALK, False)
         Return THelper.isButtonJustPressed(THelper.controls.INPUT_CONTEXT, False)
     End Function
 
@@ -166,8 +159,8 @@ Partial Public Class CrysisNanosuit
 
         ' Zoom input is tracked only while aiming with a weapon outside these four groups. With
         ' any of them, or when not aiming, zoom presses are ignored.
-        If ((ct.Group = -728555052) OrElse (ct.Group = -1609580060) OrElse
-                (ct.Group = 1548507267) OrElse (ct.Group = 1595662460) OrElse
+        If ((curWeapon.Group = -728555052) OrElse (curWeapon.Group = -1609580060) OrElse
+                (curWeapon.Group = 1548507267) OrElse (curWeapon.Group = 1595662460) OrElse
                 (Not THelper.isButtonPressed(THelper.controls.INPUT_AIM))) Then
             shootingAtHeavyWeapon = False
         Else
@@ -176,41 +169,41 @@ Partial Public Class CrysisNanosuit
 
         If (shootingAtHeavyWeapon) Then
             If (THelper.isButtonJustPressed(THelper.controls.INPUT_SNIPER_ZOOM_IN_ONLY, False)) Then
-                cq = True
+                bSniperZoomIn = True
             ElseIf (THelper.isButtonJustPressed(THelper.controls.INPUT_SNIPER_ZOOM_OUT_ONLY, False)) Then
-                cq = False
+                bSniperZoomIn = False
             End If
         End If
 
-        ' The crosshair is drawn only while ap is set and VAR_curNanoPoseCamMode is 4, and it is
+        ' The crosshair is drawn only while bBinocularsClosed is set and VAR_curNanoPoseCamMode is 4, and it is
         ' hidden while zoomed in under the tracked-weapon case.
-        If ((ap) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso cq))) Then
+        If ((bBinocularsClosed) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso bSniperZoomIn))) Then
             ' This takes effect for the current frame only, so it has to run every frame the
             ' custom crosshair is shown.
             Native.Function.Call(Hash.HIDE_HUD_COMPONENT_THIS_FRAME, New InputArgument() {14})
             ' Each frame closes 10% of the gap to the target spread. From 0 toward 10 it goes 1,
-            ' 1.9, 2.71. co is then reset, so the spread decays unless movement or firing below
+            ' 1.9, 2.71. crosshairSpreadTarget is then reset, so the spread decays unless movement or firing below
             ' sets it again.
-            cp += (co - cp) * 0.1
-            co = 0.0
+            crosshairSpread += (crosshairSpreadTarget - crosshairSpread) * 0.1
+            crosshairSpreadTarget = 0.0
             If (THelper.isButtonPressed(THelper.controls.INPUT_ATTACK) OrElse THelper.isButtonPressed(THelper.controls.INPUT_ATTACK2)) Then
-                cr = Now
+                timerLastFired = Now
             End If
-            Dim interval As TimeSpan = Now.Subtract(cr)
-            ' Holding either attack button keeps cr fresh, so firing counts as recent for 100 ms
+            Dim interval As TimeSpan = Now.Subtract(timerLastFired)
+            ' Holding either attack button keeps timerLastFired fresh, so firing counts as recent for 100 ms
             ' after release.
             Dim lastFired As Boolean = interval.TotalMilliseconds < 100
             If ((Game.Player.Character.Velocity.Length > 0.5) OrElse lastFired) Then
                 ' Speed over 0.5 with no move key, no jump and no recent shot leaves the target at
                 ' 0.
-                If (cv.bWasJumping OrElse cv.inMidAir OrElse (Game.Player.Character.Velocity.Length > 6)) Then
-                    co = 10
+                If (playerSuit.bWasJumping OrElse playerSuit.inMidAir OrElse (Game.Player.Character.Velocity.Length > 6)) Then
+                    crosshairSpreadTarget = 10
                 ElseIf (THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY) OrElse
                         THelper.isButtonPressed(THelper.controls.INPUT_MOVE_DOWN_ONLY) OrElse
                         THelper.isButtonPressed(THelper.controls.INPUT_MOVE_LEFT_ONLY) OrElse
                         THelper.isButtonPressed(THelper.controls.INPUT_MOVE_RIGHT_ONLY) OrElse
                         lastFired) Then
-                    co = 2
+                    crosshairSpreadTarget = 2
                 End If
             End If
 
@@ -220,26 +213,26 @@ Partial Public Class CrysisNanosuit
             Dim backCrosshair As String
             angleToLook = 0
             ' Each of the three pieces is pushed out from the base point along its heading (0,
-            ' 145, -145) by 0.012 times cp, so the pieces spread apart as cp grows.
-            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(cp))
-            backCrosshair = n & "hud\v2\crosshair.png"
+            ' 145, -145) by 0.012 times crosshairSpread, so the pieces spread apart as crosshairSpread grows.
+            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(crosshairSpread))
+            backCrosshair = soundsPath & "hud\v2\crosshair.png"
             THelper.drawTextureAuxSpin(backCrosshair, New Vector2(CrosshairPos.X, CrosshairPos.Y), New Vector2(0.01999F, 0.03F), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, gameResolution)
             angleToLook = 145
-            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(cp))
+            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(crosshairSpread))
             THelper.drawTextureAuxSpin(backCrosshair, New Vector2(CrosshairPos.X, CrosshairPos.Y), New Vector2(0.01999F, 0.03F), 136, Color.FromArgb(255, 255, 255, 255), 100, 1, 0, 1, gameResolution)
             angleToLook = -145
-            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(cp))
+            CrosshairPos = CrosshairBasePos - (THelper.HeadingToDirection(angleToLook) * 0.012F * CSng(crosshairSpread))
             THelper.drawTextureAuxSpin(backCrosshair, New Vector2(CrosshairPos.X, CrosshairPos.Y), New Vector2(0.01999F, 0.03F), -136, Color.FromArgb(255, 255, 255, 255), 100, 2, 0, 1, gameResolution)
         End If
     End Sub
     Private Sub runSubsystemsTick()
         ' Walking backwards lets RemoveAt drop an element without skipping the next one. A
         ' subsystem whose tick throws is removed for good, and the rest still run.
-        For i = cs.Count - 1 To 0 Step -1
+        For i = damageMarkers.Count - 1 To 0 Step -1
             Try
-                cs(i).tick()
+                damageMarkers(i).tick()
             Catch ex As Exception
-                cs.RemoveAt(i)
+                damageMarkers.RemoveAt(i)
             End Try
         Next
     End Sub
@@ -267,71 +260,71 @@ Partial Public Class CrysisNanosuit
         manageFireCounters()
 
         If (v2PressedContext()) Then
-            cv.toggleStealth()
+            playerSuit.toggleStealth()
         End If
-        el()
-        en()
-        ep()
+        updateV2ArmorToggle()
+        updateAttachmentMenu()
+        updateTacticalShot()
         ' This early return skips only the bars and counters; subsystems, crosshair, fire counters
         ' and the stealth toggle have already run for this frame.
-        If ((cl) OrElse (bm)) Then
+        If ((bHudHidden) OrElse (bAttachmentMenuOn)) Then
             Return
         End If
 
         colorBar = Color.FromArgb(255, 227, 250, 244)
 
-        THelper.drawTextureAux((n & "hud\v2\ammoSplitBar.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
-        THelper.drawTextureAux((n & "hud\v2\SDAndPerc.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(100, 255, 255, 255), 100, 0, 0, 1, gameResolution)
-        If ((cv IsNot Nothing) AndAlso (cv.bStealthMode)) Then
-            THelper.drawTextureAux((n & "hud\v2\stealth.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(225, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+        THelper.drawTextureAux((soundsPath & "hud\v2\ammoSplitBar.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
+        THelper.drawTextureAux((soundsPath & "hud\v2\SDAndPerc.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(100, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+        If ((playerSuit IsNot Nothing) AndAlso (playerSuit.bStealthMode)) Then
+            THelper.drawTextureAux((soundsPath & "hud\v2\stealth.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(225, 255, 255, 255), 100, 0, 0, 1, gameResolution)
         Else
-            THelper.drawTextureAux((n & "hud\v2\stealth.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+            THelper.drawTextureAux((soundsPath & "hud\v2\stealth.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
         End If
-        If ((cv IsNot Nothing) AndAlso (cv.v2ArmorEnabled)) Then
-            THelper.drawTextureAux((n & "hud\v2\armor.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+        If ((playerSuit IsNot Nothing) AndAlso (playerSuit.v2ArmorEnabled)) Then
+            THelper.drawTextureAux((soundsPath & "hud\v2\armor.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, gameResolution)
         Else
-            THelper.drawTextureAux((n & "hud\v2\armor.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+            THelper.drawTextureAux((soundsPath & "hud\v2\armor.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
         End If
-        ' The power icon blinks while strength mode is on and for 500 ms after CA0A1. It toggles
+        ' The power icon blinks while strength mode is on and for 500 ms after energyRecoverTimer. It toggles
         ' every 200 ms and is not drawn at all in the off phase.
-        If ((cv IsNot Nothing) AndAlso ((cv.mode = TNanosuitMode.strength) OrElse (Now().Subtract(CA0A1).TotalMilliseconds < 500))) Then
-            If (ca) Then
-                THelper.drawTextureAux((n & "hud\v2\power.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+        If ((playerSuit IsNot Nothing) AndAlso ((playerSuit.mode = TNanosuitMode.strength) OrElse (Now().Subtract(energyRecoverTimer).TotalMilliseconds < 500))) Then
+            If (bPowerIconOn) Then
+                THelper.drawTextureAux((soundsPath & "hud\v2\power.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(255, 255, 255, 255), 100, 0, 0, 1, gameResolution)
             End If
 
             currentTime = Now()
-            elapsedTime = currentTime.Subtract(bz)
+            elapsedTime = currentTime.Subtract(timerPowerBlink)
             If (elapsedTime.TotalMilliseconds > 200) Then
-                bz = Now()
-                ca = Not ca
+                timerPowerBlink = Now()
+                bPowerIconOn = Not bPowerIconOn
             End If
         Else
-            THelper.drawTextureAux((n & "hud\v2\power.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+            THelper.drawTextureAux((soundsPath & "hud\v2\power.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(75, 255, 255, 255), 100, 0, 0, 1, gameResolution)
         End If
 
         ' VB "/" gives a Double: 100 health, 0 armor and 200 max gives 0.5, which counts as low. A
         ' MaxHealth of 0 gives Infinity or NaN, so the warning stays off.
         lowHealth = ((Game.Player.Character.Health + Game.Player.Character.Armor) / Game.Player.Character.MaxHealth) < 0.75
         If (lowHealth) Then
-            criticalColor = Color.FromArgb(255 * br, colorBar.R, colorBar.G, colorBar.B)
-            THelper.drawTextureAux((n & "hud\v2\healthCritical.png"), New Vector2(0.0F, 0.05F) + cc, New Vector2(1, 1), 0, criticalColor, 100, 0, 0, 1, gameResolution)
-            THelper.drawTextureAux((n & "hud\v2\textSides.png"), New Vector2(0.0F, 0.05F) + cc, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
+            criticalColor = Color.FromArgb(255 * warningAlpha, colorBar.R, colorBar.G, colorBar.B)
+            THelper.drawTextureAux((soundsPath & "hud\v2\healthCritical.png"), New Vector2(0.0F, 0.05F) + v2HudOffset, New Vector2(1, 1), 0, criticalColor, 100, 0, 0, 1, gameResolution)
+            THelper.drawTextureAux((soundsPath & "hud\v2\textSides.png"), New Vector2(0.0F, 0.05F) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
 
-            ' br pulses between 0 and 1 in steps of 0.055, about 19 frames each way, and is used
+            ' warningAlpha pulses between 0 and 1 in steps of 0.055, about 19 frames each way, and is used
             ' as the warning alpha.
-            br += 0.055 * bs
-            If (br < 0) Then
-                br = 0
-                bs = 1
-            ElseIf (br > 1) Then
-                br = 1
-                bs = -1
+            warningAlpha += 0.055 * warningAlphaStep
+            If (warningAlpha < 0) Then
+                warningAlpha = 0
+                warningAlphaStep = 1
+            ElseIf (warningAlpha > 1) Then
+                warningAlpha = 1
+                warningAlphaStep = -1
             End If
         End If
 
         startX = 0
         startY = 0
-        energyPerc = cv.energyAmount / 100
+        energyPerc = playerSuit.energyAmount / 100
         ' Assigning to a Short rounds the value. Energy 47 gives 9.4, so 9 of the 20 segments are
         ' lit.
         energyMeterValue = 20 * energyPerc
@@ -342,29 +335,29 @@ Partial Public Class CrysisNanosuit
                 Else
                     basicColor = Color.FromArgb(50, colorBar.R, colorBar.G, colorBar.B)
                 End If
-                THelper.drawTextureAux((n & "hud\v2\eb1.png"), New Vector2(startX, startY) + cc, New Vector2(1, 1), 0, basicColor, 100, i, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\eb1.png"), New Vector2(startX, startY) + v2HudOffset, New Vector2(1, 1), 0, basicColor, 100, i, 0, 1, gameResolution)
             Else
                 If (energyPerc < 0.25) Then
                     basicColor = Color.FromArgb(100, 252, 40, 26)
-                    THelper.drawTextureAux((n & "hud\v2\eb1.png"), New Vector2(startX, startY) + cc, New Vector2(1, 1), 0, basicColor, 100, i, 0, 1, gameResolution)
+                    THelper.drawTextureAux((soundsPath & "hud\v2\eb1.png"), New Vector2(startX, startY) + v2HudOffset, New Vector2(1, 1), 0, basicColor, 100, i, 0, 1, gameResolution)
                     ' The red overlay shows for 200 ms and hides for 300 ms. The timer is checked
                     ' only on lit segments, so with none lit it does not advance.
                     flashTime = 300
-                    If (bq) Then
+                    If (bEnergyFlashOn) Then
                         flashTime = flashTime - 100
                     End If
                     currentTime = Now()
-                    elapsedTime = currentTime.Subtract(bp)
+                    elapsedTime = currentTime.Subtract(timerEnergyFlash)
                     If (elapsedTime.TotalMilliseconds > flashTime) Then
-                        bp = Now()
-                        bq = Not bq
+                        timerEnergyFlash = Now()
+                        bEnergyFlashOn = Not bEnergyFlashOn
                     End If
 
-                    If (bq) Then
-                        THelper.drawTextureAux((n & "hud\v2\eb1.png"), New Vector2(startX, startY) + cc, New Vector2(1, 1), 0, colorBar, 100, (i + 21), 0, 1, gameResolution)
+                    If (bEnergyFlashOn) Then
+                        THelper.drawTextureAux((soundsPath & "hud\v2\eb1.png"), New Vector2(startX, startY) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, (i + 21), 0, 1, gameResolution)
                     End If
                 Else
-                    THelper.drawTextureAux((n & "hud\v2\eb1.png"), New Vector2(startX, startY) + cc, New Vector2(1, 1), 0, colorBar, 100, i, 0, 1, gameResolution)
+                    THelper.drawTextureAux((soundsPath & "hud\v2\eb1.png"), New Vector2(startX, startY) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, i, 0, 1, gameResolution)
                 End If
             End If
 
@@ -374,121 +367,121 @@ Partial Public Class CrysisNanosuit
         Next
 
         If (energyPerc < 0.25) Then
-            lowEnergyColor = Color.FromArgb(255 * br, colorBar.R, colorBar.G, colorBar.B)
+            lowEnergyColor = Color.FromArgb(255 * warningAlpha, colorBar.R, colorBar.G, colorBar.B)
             ' With both warnings up, low energy sits below the health warning and shares its
-            ' pulse. br is advanced only once per frame, so the pulse speed does not double.
+            ' pulse. warningAlpha is advanced only once per frame, so the pulse speed does not double.
             If (lowHealth) Then
-                THelper.drawTextureAux((n & "hud\v2\lowEnergy.png"), New Vector2(0.0F, 0.0775F) + cc, New Vector2(1, 1), 0, lowEnergyColor, 100, 0, 0, 1, gameResolution)
-                THelper.drawTextureAux((n & "hud\v2\textSides.png"), New Vector2(0.0F, 0.0775F) + cc, New Vector2(1, 1), 0, colorBar, 100, 1, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\lowEnergy.png"), New Vector2(0.0F, 0.0775F) + v2HudOffset, New Vector2(1, 1), 0, lowEnergyColor, 100, 0, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\textSides.png"), New Vector2(0.0F, 0.0775F) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, 1, 0, 1, gameResolution)
             Else
-                THelper.drawTextureAux((n & "hud\v2\lowEnergy.png"), New Vector2(0.0F, 0.05F) + cc, New Vector2(1, 1), 0, lowEnergyColor, 100, 0, 0, 1, gameResolution)
-                THelper.drawTextureAux((n & "hud\v2\textSides.png"), New Vector2(0.0F, 0.05F) + cc, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
-                br += 0.055 * bs
-                If (br < 0) Then
-                    br = 0
-                    bs = 1
-                ElseIf (br > 1) Then
-                    br = 1
-                    bs = -1
+                THelper.drawTextureAux((soundsPath & "hud\v2\lowEnergy.png"), New Vector2(0.0F, 0.05F) + v2HudOffset, New Vector2(1, 1), 0, lowEnergyColor, 100, 0, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\textSides.png"), New Vector2(0.0F, 0.05F) + v2HudOffset, New Vector2(1, 1), 0, colorBar, 100, 0, 0, 1, gameResolution)
+                warningAlpha += 0.055 * warningAlphaStep
+                If (warningAlpha < 0) Then
+                    warningAlpha = 0
+                    warningAlphaStep = 1
+                ElseIf (warningAlpha > 1) Then
+                    warningAlpha = 1
+                    warningAlphaStep = -1
                 End If
             End If
         End If
 
-        THelper.drawTextureAux((n & "hud\v2\energy.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
+        THelper.drawTextureAux((soundsPath & "hud\v2\energy.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
 
         ' The current weapon is read only here, after refreshReadyTargetCounters has already used
-        ' ct, so the crosshair checks in a frame see the weapon from the previous frame.
-        ct = Game.Player.Character.Weapons.Current
+        ' curWeapon, so the crosshair checks in a frame see the weapon from the previous frame.
+        curWeapon = Game.Player.Character.Weapons.Current
 
         basicColor = Color.FromArgb(75, 198, 254, 229)
-        drawText("+0", (0.86135 + cc.X), (0.81975 + cc.Y), basicColor, True, True, 0.3, 4, -68, 100)
+        drawText("+0", (0.86135 + v2HudOffset.X), (0.81975 + v2HudOffset.Y), basicColor, True, True, 0.3, 4, -68, 100)
         basicColor = Color.FromArgb(255, 198, 254, 229)
         ' myColor keeps alpha 0 throughout this method, since every assignment reuses myColor.A.
         ' How the "000" backgrounds look is therefore set only by the transparency argument.
         myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
-        drawText("000", (0.79125 + cc.X), (0.8475 + cc.Y), myColor, True, True, 0.4, 4, -68, 100)
-        drawText(toString(energyPerc * 100, 3), (0.79125 + cc.X), (0.8475 + cc.Y), basicColor, True, True, 0.4, 4, -68, 100)
+        drawText("000", (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), myColor, True, True, 0.4, 4, -68, 100)
+        drawText(toString(energyPerc * 100, 3), (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), basicColor, True, True, 0.4, 4, -68, 100)
 
         ' Weapons in these four groups show placeholder zeros instead of ammo counts.
-        If ((ct.Group = -1609580060) OrElse (ct.Group = -728555052) OrElse (ct.Group = 1595662460) OrElse (ct.Group = 1548507267)) Then
-            drawText("000", (0.84025 + cc.X), (0.818 + cc.Y), basicColor, True, True, 0.6, 4, -68, 100)
-            drawText("000", (0.8765 + cc.X), (0.83425 + cc.Y), basicColor, True, True, 0.6, 4, -68, 100)
+        If ((curWeapon.Group = -1609580060) OrElse (curWeapon.Group = -728555052) OrElse (curWeapon.Group = 1595662460) OrElse (curWeapon.Group = 1548507267)) Then
+            drawText("000", (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 100)
+            drawText("000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 100)
         Else
-            THelper.drawTextureAux((n & "hud\v2\bullet.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
+            THelper.drawTextureAux((soundsPath & "hud\v2\bullet.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
             If (Game.Player.Character.IsReloading) Then
-                THelper.drawTextureAux((n & "hud\v2\block_symbol.png"), New Vector2(0.0F, 0.0F) + cc, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\block_symbol.png"), New Vector2(0.0F, 0.0F) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(200, 255, 255, 255), 100, 21, 0, 1, gameResolution)
             End If
 
             myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
 
             ' Clips over 999 switch to a four-digit field. An empty clip turns the count red.
-            If (ct.AmmoInClip > 999) Then
-                drawText("0000", (0.833 + cc.X), (0.8157 + cc.Y), myColor, True, True, 0.6, 4, -68, 100)
+            If (curWeapon.AmmoInClip > 999) Then
+                drawText("0000", (0.833 + v2HudOffset.X), (0.8157 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
                 ' Drawn with transparency 0, so its leading zeros vanish and the dim "000"
                 ' underneath shows through.
-                drawText(toString(ct.AmmoInClip, 4), (0.833 + cc.X), (0.8157 + cc.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText(toString(curWeapon.AmmoInClip, 4), (0.833 + v2HudOffset.X), (0.8157 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             Else
-                If (ct.AmmoInClip <= 0) Then
+                If (curWeapon.AmmoInClip <= 0) Then
                     basicColor = Color.FromArgb(255, 252, 40, 26)
                     myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
                 End If
-                drawText("000", (0.84025 + cc.X), (0.818 + cc.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(ct.AmmoInClip, 3), (0.84025 + cc.X), (0.818 + cc.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText("000", (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
+                drawText(toString(curWeapon.AmmoInClip, 3), (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             End If
 
             basicColor = Color.FromArgb(255, 198, 254, 229)
             myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
-            If ((ct.Ammo - ct.AmmoInClip) > 999) Then
-                drawText("0000", (0.8765 + cc.X), (0.83425 + cc.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(ct.Ammo - ct.AmmoInClip, 4), (0.8765 + cc.X), (0.83425 + cc.Y), basicColor, True, True, 0.6, 4, -68, 0)
+            If ((curWeapon.Ammo - curWeapon.AmmoInClip) > 999) Then
+                drawText("0000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
+                drawText(toString(curWeapon.Ammo - curWeapon.AmmoInClip, 4), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             Else
-                If ((ct.Ammo - ct.AmmoInClip) <= 0) Then
+                If ((curWeapon.Ammo - curWeapon.AmmoInClip) <= 0) Then
                     basicColor = Color.FromArgb(255, 252, 40, 26)
                     myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
                 End If
-                drawText("000", (0.8765 + cc.X), (0.83425 + cc.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(ct.Ammo - ct.AmmoInClip, 3), (0.8765 + cc.X), (0.83425 + cc.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText("000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
+                drawText(toString(curWeapon.Ammo - curWeapon.AmmoInClip, 3), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             End If
         End If
 
         ' In the pickup notice, the icon first slides down to 0.03 in 0.0025 steps (about 12
         ' frames) while fading in. It then blinks in 250 ms steps and stays up until 3 s after the
         ' slide ended. Finally it fades by 0.01 per frame, about 100 frames from full.
-        If (bw) Then
+        If (bAmmoNoticeOn) Then
             restingNVIsOn = False
-            If (bt < 0.03) Then
+            If (ammoNoticeY < 0.03) Then
                 restingNVIsOn = True
-                bt = bt + 0.0025
-                bx = bt / 0.03
-                bu = Now()
-                bv = Now()
+                ammoNoticeY = ammoNoticeY + 0.0025
+                ammoNoticeAlpha = ammoNoticeY / 0.03
+                timerAmmoNotice = Now()
+                timerAmmoNoticeBlink = Now()
             Else
                 currentTime = Now()
-                elapsedTime = currentTime.Subtract(bu)
+                elapsedTime = currentTime.Subtract(timerAmmoNotice)
                 If (elapsedTime.TotalMilliseconds > 3000) Then
-                    bw = False
+                    bAmmoNoticeOn = False
                 Else
                     currentTime = Now()
-                    elapsedTime = currentTime.Subtract(bv)
+                    elapsedTime = currentTime.Subtract(timerAmmoNoticeBlink)
                     If (elapsedTime.TotalMilliseconds > 250) Then
-                        If ((BA0AA < 4)) Then
-                            bv = Now()
-                            BA0AA = BA0AA + 1
+                        If ((ammoNoticeBlinks < 4)) Then
+                            timerAmmoNoticeBlink = Now()
+                            ammoNoticeBlinks = ammoNoticeBlinks + 1
                         End If
                     End If
                 End If
                 ' Even counts are visible: shown 0-250 ms, hidden, shown, hidden, then shown from
                 ' 1000 ms on, because the count stops at 4.
-                restingNVIsOn = (BA0AA Mod 2 = 0)
+                restingNVIsOn = (ammoNoticeBlinks Mod 2 = 0)
             End If
 
             If (restingNVIsOn) Then
-                THelper.drawTextureAux((n & "hud\v2\ammoPicked.png"), New Vector2(0.0F, 0 + bt) + cc, New Vector2(1, 1), 0, Color.FromArgb(200 * bx, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+                THelper.drawTextureAux((soundsPath & "hud\v2\ammoPicked.png"), New Vector2(0.0F, 0 + ammoNoticeY) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(200 * ammoNoticeAlpha, 255, 255, 255), 100, 0, 0, 1, gameResolution)
             End If
         Else
-            If (bx > 0) Then
-                THelper.drawTextureAux((n & "hud\v2\ammoPicked.png"), New Vector2(0.0F, 0 + bt) + cc, New Vector2(1, 1), 0, Color.FromArgb(200 * bx, 255, 255, 255), 100, 0, 0, 1, gameResolution)
-                bx = bx - 0.01
+            If (ammoNoticeAlpha > 0) Then
+                THelper.drawTextureAux((soundsPath & "hud\v2\ammoPicked.png"), New Vector2(0.0F, 0 + ammoNoticeY) + v2HudOffset, New Vector2(1, 1), 0, Color.FromArgb(200 * ammoNoticeAlpha, 255, 255, 255), 100, 0, 0, 1, gameResolution)
+                ammoNoticeAlpha = ammoNoticeAlpha - 0.01
             End If
         End If
     End Sub
@@ -496,16 +489,16 @@ Partial Public Class CrysisNanosuit
     Private Sub manageFireCounters()
         Dim current As Short
 
-        ' The scan runs only on frames where ah is a multiple of 200. ah is not changed in this
+        ' The scan runs only on frames where auxTimePassed is a multiple of 200. auxTimePassed is not changed in this
         ' method.
-        If (ah Mod 200 = 0) Then
+        If (auxTimePassed Mod 200 = 0) Then
             For Each currentWeapon As WeaponHash In THelper.getWeaponsList()
                 Dim currentCode As UInteger = currentWeapon
                 Dim tempWeapon As Weapon = Game.Player.Character.Weapons(currentWeapon)
                 If (tempWeapon IsNot Nothing) AndAlso (tempWeapon.Ammo > 0) Then
-                    Dim nCounter As i
-                    nCounter = New i(Game.Player.Character.Weapons(currentWeapon))
-                    If ((Not C10A1) AndAlso (nCounter.bAdded)) Then
+                    Dim nCounter As counterFire
+                    nCounter = New counterFire(Game.Player.Character.Weapons(currentWeapon))
+                    If ((Not bSkipAmmoNotice) AndAlso (nCounter.bAdded)) Then
                         v2AmmoReloaded()
                     End If
                 End If
@@ -513,30 +506,30 @@ Partial Public Class CrysisNanosuit
 
             ' Going backwards keeps RemoveAt safe. Entries whose weapon is gone or has no ammo are
             ' dropped.
-            For current = B10AA.Count - 1 To 0 Step -1
-                Dim currentWeapon As Weapon = Game.Player.Character.Weapons(B10AA(current).weaponHash)
+            For current = ammoCounters.Count - 1 To 0 Step -1
+                Dim currentWeapon As Weapon = Game.Player.Character.Weapons(ammoCounters(current).weaponHash)
                 If (currentWeapon Is Nothing) OrElse (currentWeapon.Ammo <= 0) Then
-                    B10AA.RemoveAt(current)
+                    ammoCounters.RemoveAt(current)
                 Else
-                    Dim increased As Boolean = B10AA(current).ammoIncreased(currentWeapon.Ammo)
+                    Dim increased As Boolean = ammoCounters(current).ammoIncreased(currentWeapon.Ammo)
                     If (increased) Then
                         v2AmmoReloaded()
                     End If
                 End If
             Next
-            ' C10A1 suppresses the new-weapon notice for a single pass only, since it is cleared
+            ' bSkipAmmoNotice suppresses the new-weapon notice for a single pass only, since it is cleared
             ' here.
-            C10A1 = False
+            bSkipAmmoNotice = False
         End If
     End Sub
     ''' <summary>
     ''' This restarts the notice from its first frame even if one is already showing.
     ''' </summary>
     Private Sub v2AmmoReloaded()
-        bw = True
-        bt = 0
-        BA0AA = 0
-        bx = 0
+        bAmmoNoticeOn = True
+        ammoNoticeY = 0
+        ammoNoticeBlinks = 0
+        ammoNoticeAlpha = 0
     End Sub
 
     Private Sub drawText(text As String, posDowX As Double, posDowY As Double, outColor As Color, centered As Boolean, changeNVAcha As Boolean, tamanoTexto2 As Double, separationDigits As Short, heading As Double, Optional transparency As Short = 100)

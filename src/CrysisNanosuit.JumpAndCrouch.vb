@@ -287,7 +287,7 @@ Partial Public Class CrysisNanosuit
                     anim_playPedAnim(user, "move_fall", "high_land_stand", 8, animFlags.Secondary Or animFlags.FullAnimDecompose, False, 1, 0)
                 Else
                     anim_setAnimTime(user, "move_fall", "high_land_stand", 0)
-                    If suitVersion = 1 Then play3DSound(n & "jump.wav", user, False, 1, 150, False)
+                    If suitVersion = 1 Then play3DSound(soundsPath & "jump.wav", user, False, 1, 150, False)
                     jumpStep = 2
                 End If
             ElseIf jumpStep = 2 Then
@@ -308,13 +308,13 @@ Partial Public Class CrysisNanosuit
 
                     If suitVersion > 1 Then
                         If jumpStrength > 0.5 Then
-                            play3DSound(n & "v2BigJump" & rnd.Next(1, 4) & ".wav", user, False, 0.75, 150, False)
+                            play3DSound(soundsPath & "v2BigJump" & rnd.Next(1, 4) & ".wav", user, False, 0.75, 150, False)
 
                             If isPlayer() Then
                                 Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                             End If
                         Else
-                            play3DSound(n & "v2JumpStart" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
+                            play3DSound(soundsPath & "v2JumpStart" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
                         End If
                     End If
 
@@ -543,7 +543,7 @@ Partial Public Class CrysisNanosuit
                     End If
 
                     If specialMoveStep = 0 Then
-                        If suitVersion > 1 Then play3DSound(n & "v2JumpEnd" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
+                        If suitVersion > 1 Then play3DSound(soundsPath & "v2JumpEnd" & rnd.Next(1, 4) & ".wav", user, False, 0.5, 150, False)
                         ptfx_triggerOnEntity(user, "ent_dst_rocks", "core", Vector3.RelativeBottom * 0.75, Vector3.Zero, 1.2 * dmgMultiplier, 1)
                     End If
 

@@ -23,9 +23,9 @@ Partial Public Class CrysisNanosuit
         Private gl As Boolean
 
         Private Sub ha()
-            If ct.Group = WeaponGroup.Thrown OrElse ct.Group = WeaponGroup.Melee Then
+            If curWeapon.Group = WeaponGroup.Thrown OrElse curWeapon.Group = WeaponGroup.Melee Then
                 If Exists(latestWeaponProp) Then
-                    If ct.Group = WeaponGroup.Thrown Then ' thrown weapons
+                    If curWeapon.Group = WeaponGroup.Thrown Then ' thrown weapons
                         If latestWeaponProp.IsAttached = False Then
 
                             ' This raises the speed cap so the repeated push along gb is not
@@ -38,8 +38,8 @@ Partial Public Class CrysisNanosuit
                             If hit.DitHitEntity Then
                                 ' A hit by a thrown weapon refunds one round to both the clip and
                                 ' the reserve.
-                                ct.AmmoInClip += 1
-                                ct.Ammo += 1
+                                curWeapon.AmmoInClip += 1
+                                curWeapon.Ammo += 1
 
                                 THelper.fakeBulletHit(hit.HitEntity, user, False)
 
@@ -81,7 +81,7 @@ Partial Public Class CrysisNanosuit
                             End If
                         End If
                     Else ' melee
-                        If ct.Group = WeaponGroup.Melee AndAlso user.IsInMeleeCombat Then
+                        If curWeapon.Group = WeaponGroup.Melee AndAlso user.IsInMeleeCombat Then
                             Dim base As Vector3 = latestWeaponProp.GetOffsetInWorldCoords(Vector3.RelativeTop * 0.7F)
                             Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, base, 0.35, IntersectOptions.Everything, Game.Player.Character)
 
@@ -122,12 +122,12 @@ Partial Public Class CrysisNanosuit
                 ' meaning one just thrown. Melee needs a prop attached to the player. Try/Catch
                 ' covers props that vanish mid-scan.
                 If Not Exists(latestWeaponProp) Then
-                    Dim props As Prop() = World.GetNearbyProps(Game.Player.Character.Position, 1.5, ct.Model)
+                    Dim props As Prop() = World.GetNearbyProps(Game.Player.Character.Position, 1.5, curWeapon.Model)
                     Dim i As Integer
                     For i = 0 To props.Length - 1
                         Dim thisProp As Prop = props(i)
                         Try
-                            If Exists(thisProp) AndAlso (thisProp.IsAttachedTo(Game.Player.Character) OrElse ct.Group = WeaponGroup.Thrown) Then
+                            If Exists(thisProp) AndAlso (thisProp.IsAttachedTo(Game.Player.Character) OrElse curWeapon.Group = WeaponGroup.Thrown) Then
                                 latestWeaponProp = thisProp
                                 ' The aim direction is captured once here and reused for every
                                 ' push on this prop.
@@ -203,9 +203,9 @@ Partial Public Class CrysisNanosuit
                 End If
                 If Exists(gd) Then gd.Alpha = 75
 
-                ' Ped handling runs only when ah is a multiple of 100. The list refresh is also
+                ' Ped handling runs only when auxTimePassed is a multiple of 100. The list refresh is also
                 ' limited to once per 200 ms.
-                If ah Mod 100 = 0 Then
+                If auxTimePassed Mod 100 = 0 Then
                     hc(200)
 
                     For Each t As Ped In gf
@@ -236,7 +236,7 @@ Partial Public Class CrysisNanosuit
             Else ' break
                 ' B6AAA is set by hf above 70 energy and cleared by he. The version 1 armor sound
                 ' therefore plays at most once per recharge.
-                If suitVersion = 1 AndAlso B6AAA AndAlso isPlayer() Then play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
+                If suitVersion = 1 AndAlso B6AAA AndAlso isPlayer() Then play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
                 mode = TNanosuitMode.armor
                 hd()
 
@@ -306,7 +306,7 @@ Partial Public Class CrysisNanosuit
             If suitVersion = 1 AndAlso B6AAA Then
                 B6AAA = False
                 If isPlayer() Then
-                    play3DSound(n & "criticalEnergy.wav", Game.Player.Character, False, 1, 150, False)
+                    play3DSound(soundsPath & "criticalEnergy.wav", Game.Player.Character, False, 1, 150, False)
                     B30AA = Now
                 End If
             End If
@@ -371,13 +371,13 @@ Partial Public Class CrysisNanosuit
                             If user.Velocity.Length > 1 AndAlso user.Velocity.Length < 20 * decr Then
                                 user.Velocity += dir * 1.5F
                                 energyAmount -= 0.2 * speedUsage
-                                CA0A1 = Now
+                                energyRecoverTimer = Now
                                 bUsingSpeed = True
 
                             ElseIf user.Velocity.Length > 4 Then
                                 user.Velocity = (dir * 30) * CSng(decr)
                                 energyAmount -= 0.4 * speedUsage
-                                CA0A1 = Now
+                                energyRecoverTimer = Now
                                 bUsingSpeed = True
                             End If
 
@@ -393,13 +393,13 @@ Partial Public Class CrysisNanosuit
                                         ' Each sound is made once and reused while sprinting. hi
                                         ' stops it and sets it to Nothing. Version 2 picks its
                                         ' loop by armor state only when the loop starts.
-                                        If fg Is Nothing Then fg = THelper.play3DSound(n & "speedLoop.wav", user, True, 0.5, 150, False)
+                                        If fg Is Nothing Then fg = THelper.play3DSound(soundsPath & "speedLoop.wav", user, True, 0.5, 150, False)
                                     Else
                                         If fh Is Nothing Then
                                             If v2ArmorEnabled Then
-                                                fh = playWaveFile(n & "v2RunArmor.wav", False)
+                                                fh = playWaveFile(soundsPath & "v2RunArmor.wav", False)
                                             Else
-                                                fh = playWaveFile(n & "v2sprintSound.wav", False)
+                                                fh = playWaveFile(soundsPath & "v2sprintSound.wav", False)
                                             End If
                                             fh.PlayLooping()
                                         End If
@@ -410,7 +410,7 @@ Partial Public Class CrysisNanosuit
 
                             If isPlayer() Then
                                 user.Heading = directionToHeading(GameplayCamera.Direction)
-                                If ai Then
+                                If usingGamepad Then
                                     If isButtonPressed(controls.INPUT_MOVE_LEFT_ONLY) Then
                                         ' The steer offset ramps by 0.05 per call up to 1, so
                                         ' holding left reaches the full 25 degrees after 20 calls.
@@ -478,7 +478,7 @@ Partial Public Class CrysisNanosuit
                 fg = Nothing
                 fh = Nothing
 
-                If isPlayer() AndAlso suitVersion = 1 Then play3DSound(n & "speedStop.wav", user, False, 0.5, 150, False)
+                If isPlayer() AndAlso suitVersion = 1 Then play3DSound(soundsPath & "speedStop.wav", user, False, 0.5, 150, False)
             End If
         End Sub
 

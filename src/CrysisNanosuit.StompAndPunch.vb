@@ -70,7 +70,7 @@ Public Partial Class CrysisNanosuit
                         THelper.anim_setAnimTime(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 0.19)
 
 
-                        THelper.play3DSound(n & "v2AirStompStart.wav", Me.user, False, 1.0, 150.0, False)
+                        THelper.play3DSound(soundsPath & "v2AirStompStart.wav", Me.user, False, 1.0, 150.0, False)
 
                         'start the timer
                         Me.airStompTime = Now
@@ -149,7 +149,7 @@ Public Partial Class CrysisNanosuit
                         THelper.anim_setAnimTime(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 0.31)
                         THelper.anim_setAnimSpeed(Me.user, "melee@small_wpn@streamed_core", "ground_attack_on_spot", 2.0)
 
-                        THelper.play3DSound(n & "v2AirStompHit.wav", Me.user, False, 1.0, 150.0, False)
+                        THelper.play3DSound(soundsPath & "v2AirStompHit.wav", Me.user, False, 1.0, 150.0, False)
 
                         ' Pauses this whole script for about 25 ms between the hit sound and the
                         ' explosion, so nothing else in it runs during that time.
@@ -434,7 +434,7 @@ Public Partial Class CrysisNanosuit
                         Me.airStompGrabValue = 3
 
                         If Me.airStompPowerCharge < 1.0 Then
-                            THelper.play3DSound(n & "v2Melee" & rnd.Next(1, 4) & ".wav", Me.user, False, 0.45, 150.0, False)
+                            THelper.play3DSound(soundsPath & "v2Melee" & rnd.Next(1, 4) & ".wav", Me.user, False, 0.45, 150.0, False)
                         Else
                             ' A charged punch (charge 2.0) is scaled by the remaining energy and
                             ' then spends all of it. With 60 energy the charge becomes 1.2; with
@@ -443,7 +443,7 @@ Public Partial Class CrysisNanosuit
                             Me.energyAmount = 0.0
 
                             Me.timerRecoverEnergy = Now
-                            CrysisNanosuit.CA0A1 = Now
+                            CrysisNanosuit.energyRecoverTimer = Now
                         End If
 
                         ' Capsule from below the body to the right hand. If it misses, a wider and
@@ -570,14 +570,14 @@ Public Partial Class CrysisNanosuit
                 Me.runSpeedHowl = Nothing
 
                 If Me.v2ArmorEnabled Then
-                    THelper.play3DSound(n & "V2ArmorOn.wav", Me.user, False, 0.75, 150.0, False)
+                    THelper.play3DSound(soundsPath & "V2ArmorOn.wav", Me.user, False, 0.75, 150.0, False)
 
                     If IsPlayer() Then
                         Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 300, False)
                     End If
                 Else
 
-                    THelper.play3DSound(n & "V2ArmorOff.wav", Me.user, False, 0.75, 150.0, False)
+                    THelper.play3DSound(soundsPath & "V2ArmorOff.wav", Me.user, False, 0.75, 150.0, False)
                 End If
 
 
@@ -620,7 +620,7 @@ Public Partial Class CrysisNanosuit
                     ' the ground, so a planted foot does not repeat the sound.
                     If Me.footStepLeft Then
                         Me.footStepLeft = False
-                        THelper.play3DSound(n & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
+                        THelper.play3DSound(soundsPath & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
                     End If
                 Else
                     Me.footStepLeft = True
@@ -632,7 +632,7 @@ Public Partial Class CrysisNanosuit
                 If r.DitHitAnything Then
                     If Me.footStepRight Then
                         Me.footStepRight = False
-                        THelper.play3DSound(n & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
+                        THelper.play3DSound(soundsPath & "v2" & tmode & "ArmorStep.wav", Me.user, False, 0.35, 150.0, False)
                     End If
                 Else
                     Me.footStepRight = True

@@ -31,13 +31,13 @@ Partial Public Class CrysisNanosuit
     Private Sub updateAimControl()
         ' Aim control applies only to firearms. Unarmed, melee and thrown weapons leave it
         ' untouched.
-        If ct.Hash <> WeaponHash.Unarmed AndAlso ct.Group <> WeaponGroup.Melee AndAlso ct.Group <> WeaponGroup.Thrown Then
+        If curWeapon.Hash <> WeaponHash.Unarmed AndAlso curWeapon.Group <> WeaponGroup.Melee AndAlso curWeapon.Group <> WeaponGroup.Thrown Then
             ' Aim control is enabled only when not grabbing, throwing or airborne. Otherwise it is
             ' disabled, but only if it had been enabled.
-            If cv.grabPedStep = 0 AndAlso cv.throwEntStep = 0 AndAlso Not cv.inMidAir Then
+            If playerSuit.grabPedStep = 0 AndAlso playerSuit.throwEntStep = 0 AndAlso Not playerSuit.inMidAir Then
                 VAR_bTargetingEntity = True
                 enableAimControl()
-                VAR_aimControlWeapon = ct.Hash
+                VAR_aimControlWeapon = curWeapon.Hash
                 VAR_aimControlTarget = Nothing
             ElseIf VAR_bTargetingEntity Then
                 disableAimControl()
@@ -48,12 +48,12 @@ Partial Public Class CrysisNanosuit
     Private Sub startJump()
         VAR_canDoNanoPose = False
         ' A strength of 0.95 or more is kept, and anything lower is reset to 0.5.
-        If cv.jumpStrength < 0.95 Then cv.jumpStrength = 0.5
-        cv.bJump = True
+        If playerSuit.jumpStrength < 0.95 Then playerSuit.jumpStrength = 0.5
+        playerSuit.bJump = True
     End Sub
 
     Private Function isAttackJustPressed() As Boolean
-        If ai Then
+        If usingGamepad Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK, False)
@@ -61,7 +61,7 @@ Partial Public Class CrysisNanosuit
     End Function
 
     Private Function isCoverJustPressed() As Boolean
-        If ai Then
+        If usingGamepad Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_DETONATE, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_COVER, False)
@@ -73,7 +73,7 @@ Partial Public Class CrysisNanosuit
     ''' here and as just pressed below.
     ''' </summary>
     Private Function isActionButtonPressed() As Boolean
-        If ai Then
+        If usingGamepad Then
             Return THelper.isButtonPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT)
         Else
             Return THelper.isButtonPressed(THelper.controls.INPUT_REPLAY_TOOLS)
@@ -81,7 +81,7 @@ Partial Public Class CrysisNanosuit
     End Function
 
     Private Function isActionButtonJustPressed() As Boolean
-        If ai Then
+        If usingGamepad Then
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
         Else
             Return THelper.isButtonJustPressed(THelper.controls.INPUT_REPLAY_TOOLS, False)
@@ -92,7 +92,7 @@ Partial Public Class CrysisNanosuit
         VAR_curNanoPoseCamMode = CShort([Function].Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE))
         ' View mode 4 is first person. While airborne in it, the camera is anchored at the neck
         ' and yaw comes from input instead of the gameplay camera.
-        If cv.inMidAir AndAlso VAR_curNanoPoseCamMode = 4 Then
+        If playerSuit.inMidAir AndAlso VAR_curNanoPoseCamMode = 4 Then
             If VAR_curNanoPoseYaw = -500 Then VAR_curNanoPoseYaw = Game.Player.Character.Heading
             THelper.camDistCoef = 0
             THelper.camRightOff = 0
@@ -103,10 +103,10 @@ Partial Public Class CrysisNanosuit
             ' yaw.
             dir.Z = GameplayCamera.Direction.Z
             THelper.camForcedDir = dir
-            VAR_curNanoPoseYaw += THelper.getMouseChange_X(ai) * -0.3
+            VAR_curNanoPoseYaw += THelper.getMouseChange_X(usingGamepad) * -0.3
             Game.Player.Character.Heading = CSng(VAR_curNanoPoseYaw)
             ' jumpDir is cleared on every frame this camera is active.
-            cv.jumpDir = Vector3.Zero
+            playerSuit.jumpDir = Vector3.Zero
             VAR_doingNanoPose = True
         ElseIf VAR_doingNanoPose Then
             VAR_doingNanoPose = False
@@ -119,10 +119,10 @@ Partial Public Class CrysisNanosuit
 
     Private Sub updateBinoculars()
         Dim fovReduction As Double
-        If di Is Nothing Then
+        If VAR_enterNanoPose_GameplayCam Is Nothing Then
             ' The first call only creates the camera and records the starting yaw and pitch. Input
             ' handling and rendering through it begin on the next call.
-            di = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, 50)
+            VAR_enterNanoPose_GameplayCam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, 50)
             VAR_enterNanoPose_CamYaw = THelper.directionToHeading(GameplayCamera.Direction)
             VAR_enterNanoPose_CamPitch = GameplayCamera.Rotation.X
         Else
@@ -134,9 +134,9 @@ Partial Public Class CrysisNanosuit
             End If
             ' Base sensitivity is 4, 2 at mode 4 and 0.5 at mode 6, times 0.8 on a gamepad.
             ' Example: a mouse change of 10 at mode 2 turns the yaw by -0.4.
-            If ai Then sensitivity *= 0.8
-            VAR_enterNanoPose_CamYaw += THelper.getMouseChange_X(ai) * -0.01 * sensitivity
-            VAR_enterNanoPose_CamPitch += THelper.getMouseChange_Y(ai) * -0.01 * sensitivity
+            If usingGamepad Then sensitivity *= 0.8
+            VAR_enterNanoPose_CamYaw += THelper.getMouseChange_X(usingGamepad) * -0.01 * sensitivity
+            VAR_enterNanoPose_CamPitch += THelper.getMouseChange_Y(usingGamepad) * -0.01 * sensitivity
             ' The character is turned to face the view only on foot, so a vehicle's heading is
             ' never changed.
             If Not THelper.Exists(Game.Player.Character.CurrentVehicle) Then Game.Player.Character.Heading = CSng(VAR_enterNanoPose_CamYaw)
@@ -152,7 +152,7 @@ Partial Public Class CrysisNanosuit
             End If
             ' Mode 2 gives a field of view of 15 and mode 4 gives 5. Any other mode leaves the
             ' reduction at 0 and the view at 40.
-            di.FieldOfView = CSng(40 - fovReduction)
+            VAR_enterNanoPose_GameplayCam.FieldOfView = CSng(40 - fovReduction)
             ' Weapon switching, attacks and aim are disabled so the wheel and aim buttons only
             ' drive the zoom.
             THelper.toggleControl(THelper.controls.INPUT_NEXT_WEAPON, False)
@@ -170,7 +170,7 @@ Partial Public Class CrysisNanosuit
             THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_HEAVY, False)
             THelper.toggleControl(THelper.controls.INPUT_MELEE_ATTACK_LIGHT, False)
             THelper.toggleControl(THelper.controls.INPUT_AIM, False)
-            Dim isV1 As Boolean = cw.version = 1
+            Dim isV1 As Boolean = playerSuitData.version = 1
             If Not isV1 Then
                 If THelper.isButtonJustPressed(THelper.controls.INPUT_AIM, False) Then
                     VAR_enterNanoPose_GameplayCam_Mode = 4
@@ -182,13 +182,13 @@ Partial Public Class CrysisNanosuit
             ' is held between 2 and 6, and a sound plays only when it actually changes. On a
             ' gamepad, aim cycles 2, 4, 6 and back to 2.
             If isV1 AndAlso Now.Subtract(VAR_nanopose_timerEnterExit).TotalMilliseconds > 200 Then
-                If Not ai Then
+                If Not usingGamepad Then
                     If THelper.isButtonJustPressed(THelper.controls.INPUT_WEAPON_WHEEL_PREV, False) Then
                         VAR_enterNanoPose_GameplayCam_Mode += 2
                         If VAR_enterNanoPose_GameplayCam_Mode > 6 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 6
                         Else
-                            THelper.playWaveFile(n & "binocular_zoom_in.wav", False)
+                            THelper.playWaveFile(soundsPath & "binocular_zoom_in.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_WEAPON_WHEEL_NEXT, False) Then
@@ -196,7 +196,7 @@ Partial Public Class CrysisNanosuit
                         If VAR_enterNanoPose_GameplayCam_Mode < 2 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 2
                         Else
-                            THelper.playWaveFile(n & "binocular_zoom_out.wav", False)
+                            THelper.playWaveFile(soundsPath & "binocular_zoom_out.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     End If
@@ -205,20 +205,20 @@ Partial Public Class CrysisNanosuit
                         VAR_enterNanoPose_GameplayCam_Mode += 2
                         If VAR_enterNanoPose_GameplayCam_Mode > 6 Then
                             VAR_enterNanoPose_GameplayCam_Mode = 2
-                            THelper.playWaveFile(n & "binocular_zoom_out.wav", False)
+                            THelper.playWaveFile(soundsPath & "binocular_zoom_out.wav", False)
                         Else
-                            THelper.playWaveFile(n & "binocular_zoom_in.wav", False)
+                            THelper.playWaveFile(soundsPath & "binocular_zoom_in.wav", False)
                             VAR_nanopose_timerEnterExit = Now
                         End If
                     End If
                 End If
             End If
-            di.Direction = camDir
+            VAR_enterNanoPose_GameplayCam.Direction = camDir
             ' The camera sits 0.4 above a point 0.4 up and 0.5 along the gameplay camera direction
             ' from the ped. That point is converted to ped-local coordinates so the attachment
             ' follows the ped.
-            di.AttachTo(Game.Player.Character, Vector3.RelativeTop * 0.4F + Game.Player.Character.GetOffsetFromWorldCoords(Game.Player.Character.Position + Vector3.WorldUp * 0.4F + GameplayCamera.Direction * 0.5F))
-            World.RenderingCamera = di
+            VAR_enterNanoPose_GameplayCam.AttachTo(Game.Player.Character, Vector3.RelativeTop * 0.4F + Game.Player.Character.GetOffsetFromWorldCoords(Game.Player.Character.Position + Vector3.WorldUp * 0.4F + GameplayCamera.Direction * 0.5F))
+            World.RenderingCamera = VAR_enterNanoPose_GameplayCam
         End If
     End Sub
 
@@ -226,16 +226,16 @@ Partial Public Class CrysisNanosuit
         ' A mode sound plays only when at least 2000 ms have passed since timerLastModeSound.
         If Now.Subtract(timerLastModeSound).TotalMilliseconds < 2000 Then Return
         timerLastModeSound = Now
-        If cv.mode = TNanosuitMode.armor Then
+        If playerSuit.mode = TNanosuitMode.armor Then
             ' The previous armor sound is stopped first, so repeated armor switches do not stack.
             If VAR_playerAimTarget IsNot Nothing Then VAR_playerAimTarget.stopPlay(False)
-            VAR_playerAimTarget = THelper.play3DSound(n & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf cv.mode = TNanosuitMode.speed Then
-            THelper.play3DSound(n & "maxiSpeed.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf cv.mode = TNanosuitMode.stealth Then
-            THelper.play3DSound(n & "cloakEngaged.wav", Game.Player.Character, False, 1, 150, False)
-        ElseIf cv.mode = TNanosuitMode.strength Then
-            THelper.play3DSound(n & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
+            VAR_playerAimTarget = THelper.play3DSound(soundsPath & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf playerSuit.mode = TNanosuitMode.speed Then
+            THelper.play3DSound(soundsPath & "maxiSpeed.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf playerSuit.mode = TNanosuitMode.stealth Then
+            THelper.play3DSound(soundsPath & "cloakEngaged.wav", Game.Player.Character, False, 1, 150, False)
+        ElseIf playerSuit.mode = TNanosuitMode.strength Then
+            THelper.play3DSound(soundsPath & "maxiStrength.wav", Game.Player.Character, False, 1, 150, False)
         End If
     End Sub
 
@@ -325,7 +325,7 @@ Partial Public Class CrysisNanosuit
         Public grabPedEntAux As Vehicle = Nothing
         Public throwEntStep As Short = 0
         Private thrownEnt As Entity = Nothing
-        Private Shared effectList As New List(Of ᙃ)
+        Private Shared effectList As New List(Of TEffect)
 
         ''' <summary>
         ''' Starting armor is at least 100, and maxArmor takes that value. Example: a ped with 150
@@ -390,9 +390,9 @@ Partial Public Class CrysisNanosuit
                 Else
                     If isPlayer() Then
                         If Not bStealthMode Then
-                            THelper.play3DSound(n & "v2CloakOff.wav", Game.Player.Character, False, 1, 150, False)
+                            THelper.play3DSound(soundsPath & "v2CloakOff.wav", Game.Player.Character, False, 1, 150, False)
                         Else
-                            THelper.play3DSound(n & "v2CloakOn.wav", Game.Player.Character, False, 1, 150, False)
+                            THelper.play3DSound(soundsPath & "v2CloakOn.wav", Game.Player.Character, False, 1, 150, False)
                             If isPlayer() Then
                                 [Function].Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                             End If
@@ -423,7 +423,7 @@ Partial Public Class CrysisNanosuit
             Dim isV2 As Boolean
             Dim i As Integer
             Dim curPed As Ped
-            Dim attacker As a
+            Dim attacker As TAttacker
             Dim recoverDelay As Short
             [Function].Call(CType(1028689870813569457UL, Hash), user, 200.0)
             ' Walks backwards so an effect can take itself out of effectList during its own tick
@@ -493,7 +493,7 @@ Partial Public Class CrysisNanosuit
                         ' Each ped is checked inside its own Try, so a ped that vanishes during
                         ' the loop does not end the scan.
                         If THelper.Exists(curPed) AndAlso curPed.Handle <> user.Handle AndAlso [Function].Call(Of Boolean)(Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY, user, curPed, 1) Then
-                            attacker = New a(curPed)
+                            attacker = New TAttacker(curPed)
                         End If
                     Catch ex As Exception
                     End Try
@@ -503,7 +503,7 @@ Partial Public Class CrysisNanosuit
             End If
             If wasHit Then
                 timerLastDamage = Now
-                If isPlayer() Then Dim hitFx As New ᙃ(CShort(rnd.Next(1, 4)))
+                If isPlayer() Then Dim hitFx As New TEffect(CShort(rnd.Next(1, 4)))
             End If
             ' Outside armor mode, or once energy is gone, each hit on version 1 costs 10 armor.
             If suitVersion = 1 AndAlso (mode <> TNanosuitMode.armor OrElse energyAmount <= 0) Then
@@ -567,7 +567,7 @@ Partial Public Class CrysisNanosuit
             If v2ArmorEnabled Then
                 ' Version 2 armor drains 2 energy on each tick where tickCount is a multiple of
                 ' 500. At zero it switches itself off.
-                If ah Mod 500 = 0 Then
+                If auxTimePassed Mod 500 = 0 Then
                     energyAmount -= 2
                     If energyAmount <= 0 Then
                         energyAmount = 0
@@ -598,7 +598,7 @@ Partial Public Class CrysisNanosuit
                         toggleStealth()
                     End If
                     If suitVersion = 1 AndAlso bModeSounds AndAlso isPlayer() Then
-                        THelper.play3DSound(n & "armorOn.wav", user, False, 1, 150, False)
+                        THelper.play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
                     End If
                     bModeChanged = True
                 End If
@@ -631,12 +631,12 @@ Partial Public Class CrysisNanosuit
                 If energyAmount <= 0 Then
                     If bEnergyAvailable Then
                         bEnergyAvailable = False
-                        THelper.play3DSound(n & "v2EnergyGone.wav", user, False, 0.5, 150, False)
+                        THelper.play3DSound(soundsPath & "v2EnergyGone.wav", user, False, 0.5, 150, False)
                     End If
                 ElseIf energyAmount > 10 Then
                     If Not bEnergyAvailable Then
                         bEnergyAvailable = True
-                        THelper.play3DSound(n & "v2EnergyBack.wav", user, False, 0.5, 150, False)
+                        THelper.play3DSound(soundsPath & "v2EnergyBack.wav", user, False, 0.5, 150, False)
                     End If
                 End If
             End If

@@ -6,10 +6,10 @@ Imports GTA.Native
 Partial Public Class CrysisNanosuit
     Inherits Script
 
-    Private Shared cd As Vector2
-    Private Shared bi As Short
-    Private Shared bh As Boolean
-    Private powerSelector As New List(Of f)
+    Private Shared armorFxGrowth As Vector2
+    Private Shared menuLayer As Short
+    Private Shared bMenuClick As Boolean
+    Private powerSelector As New List(Of TPowerSelectorItem)
 
     Private Class TSuitTarget
     End Class
@@ -27,15 +27,15 @@ Partial Public Class CrysisNanosuit
     End Class
 
     Private Sub tickPrepare()
-        n = scriptHelperFolder
-        ct = Game.Player.Character.Weapons.Current
+        soundsPath = scriptHelperFolder
+        curWeapon = Game.Player.Character.Weapons.Current
     End Sub
 
     ''' <summary>
     ''' The visor keeps running after the suit comes off, so an open visor still closes.
     ''' </summary>
     Private Sub fxStuff_tick()
-        If cw IsNot Nothing Then dy()
+        If playerSuitData IsNot Nothing Then binocularsTick()
     End Sub
 
     ''' <summary>
@@ -44,22 +44,22 @@ Partial Public Class CrysisNanosuit
     ''' control is released (a held full charge starts it from updateControls).
     ''' </summary>
     Private Sub suitTick()
-        If cv Is Nothing Then Return
+        If playerSuit Is Nothing Then Return
         doV2tickPart()
-        If cv.bModeChanged Then
-            cv.bModeChanged = False
-            If cw.version = 1 Then playModeSound()
+        If playerSuit.bModeChanged Then
+            playerSuit.bModeChanged = False
+            If playerSuitData.version = 1 Then playModeSound()
         End If
         updateAimControl()
         updateFirstPersonJumpCam()
-        If Not bm Then
-            Dim grabStepBefore = cv.grabPedStep
-            If isAttackJustPressed() Then cv.attack()
-            If isActionButtonJustPressed() AndAlso cv.grabPedStep = grabStepBefore Then
-                If cv.grabPedStep = 0 Then
-                    cv.grabEnt(cv.entToGrab)
+        If Not bAttachmentMenuOn Then
+            Dim grabStepBefore = playerSuit.grabPedStep
+            If isAttackJustPressed() Then playerSuit.attack()
+            If isActionButtonJustPressed() AndAlso playerSuit.grabPedStep = grabStepBefore Then
+                If playerSuit.grabPedStep = 0 Then
+                    playerSuit.grabEnt(playerSuit.entToGrab)
                 Else
-                    cv.cancelGrab()
+                    playerSuit.cancelGrab()
                 End If
             End If
         End If
@@ -67,8 +67,8 @@ Partial Public Class CrysisNanosuit
     End Sub
 
     Private Sub powers_setAllOfNone()
-        If bm Then v2GoOff()
-        If cv IsNot Nothing Then cv.cancelGrab()
+        If bAttachmentMenuOn Then v2GoOff()
+        If playerSuit IsNot Nothing Then playerSuit.cancelGrab()
     End Sub
 
     ''' <summary>
@@ -76,25 +76,25 @@ Partial Public Class CrysisNanosuit
     ''' input picks one (up armor, right speed, down strength, left cloak); releasing the control
     ''' switches to the pick.
     ''' </summary>
-    Private Sub ev()
+    Private Sub powerSelectorV1()
         Dim picks() As THelper.controls = {THelper.controls.INPUT_MOVE_UP_ONLY, THelper.controls.INPUT_MOVE_RIGHT_ONLY, THelper.controls.INPUT_MOVE_DOWN_ONLY, THelper.controls.INPUT_MOVE_LEFT_ONLY}
         Dim offsets() As Vector2 = {New Vector2(0, -0.1F), New Vector2(0.1F, 0), New Vector2(0, 0.1F), New Vector2(-0.1F, 0)}
 
         If powerSelector.Count = 0 Then
             For iMode As Short = 1 To 4
-                powerSelector.Add(New f(iMode))
+                powerSelector.Add(New TPowerSelectorItem(iMode))
             Next
         End If
 
         If v2HoldingCover() Then
-            For Each entry As f In powerSelector
+            For Each entry As TPowerSelectorItem In powerSelector
                 If THelper.isButtonPressed(picks(entry.iIndex - 1)) Then
-                    For Each other As f In powerSelector
+                    For Each other As TPowerSelectorItem In powerSelector
                         other.bSelected = other Is entry
                     Next
                 End If
             Next
-            For Each entry As f In powerSelector
+            For Each entry As TPowerSelectorItem In powerSelector
                 entry.pos = New Vector2(0.5F, 0.5F) + offsets(entry.iIndex - 1)
                 If entry.bSelected Then
                     TMenu.drawText(getModeStr(CType(entry.iIndex, TNanosuitMode)), entry.pos.X, entry.pos.Y, Color.White, True, True, 0.6, 4)
@@ -103,64 +103,64 @@ Partial Public Class CrysisNanosuit
                 End If
             Next
         ElseIf v2PressedCover() Then
-            For Each entry As f In powerSelector
-                If entry.bSelected Then cv.mode = CType(entry.iIndex, TNanosuitMode)
+            For Each entry As TPowerSelectorItem In powerSelector
+                If entry.bSelected Then playerSuit.mode = CType(entry.iIndex, TNanosuitMode)
                 entry.bSelected = False
             Next
         End If
 
-        TMenu.drawText(getModeStr(cv.mode), hudPos.X + 0.9, hudPos.Y + 0.82, Color.FromArgb(215, 232, 255, 231), True, True, 0.45, 4)
-        en()
-        ep()
+        TMenu.drawText(getModeStr(playerSuit.mode), hudPos.X + 0.9, hudPos.Y + 0.82, Color.FromArgb(215, 232, 255, 231), True, True, 0.45, 4)
+        updateAttachmentMenu()
+        updateTacticalShot()
     End Sub
 
-    Private Sub el()
-        If v2PressedCover() Then cv.toggleV2ArmorMode()
+    Private Sub updateV2ArmorToggle()
+        If v2PressedCover() Then playerSuit.toggleV2ArmorMode()
     End Sub
 
     ''' <summary>
     ''' The weapon attachment menu: the cover control opens it for an armed player and closes it.
     ''' While open, the look input moves the pointer and attack picks the row under it.
     ''' </summary>
-    Private Sub en()
+    Private Sub updateAttachmentMenu()
         If isCoverJustPressed() Then
-            If bm Then
+            If bAttachmentMenuOn Then
                 v2GoOff()
-            ElseIf ct.Hash <> WeaponHash.Unarmed Then
-                If bj.Count = 0 Then
+            ElseIf curWeapon.Hash <> WeaponHash.Unarmed Then
+                If attachmentItems.Count = 0 Then
                     For Each compType As TWeaponCompTtype In {TWeaponCompTtype.sights, TWeaponCompTtype.tactical, TWeaponCompTtype.flash, TWeaponCompTtype.silencer}
-                        Dim item As New g(New Vector2(0.25F * bj.Count, 0.3F), New Vector2(0.08F, 0.2F), New Vector2(-0.03F, -0.03F))
+                        Dim item As New v2Item(New Vector2(0.25F * attachmentItems.Count, 0.3F), New Vector2(0.08F, 0.2F), New Vector2(-0.03F, -0.03F))
                         item.iType = compType
-                        item.id = CShort(bj.Count + 1)
+                        item.id = CShort(attachmentItems.Count + 1)
                         item.sTitleImg = "_" & compType.ToString()
                         item.itens.Add("weapon_comp_off")
                         item.itens.Add("weapon_comp_on")
-                        bj.Add(item)
+                        attachmentItems.Add(item)
                     Next
                 End If
                 initializeItemsValues()
-                bm = True
-                bb = New Vector2(0.5F, 0.5F)
+                bAttachmentMenuOn = True
+                menuPointerPos = New Vector2(0.5F, 0.5F)
                 THelper.toggleCameraControls(False)
                 THelper.anim_playPedAnim(Game.Player.Character, "combat@aim_turns@pistol", "l_0", 8, THelper.animFlags.repeat, False, 1, 0)
             End If
         End If
 
-        If bm Then
-            bb += New Vector2(CSng(THelper.getMouseChange_X(ai) * 0.01), CSng(THelper.getMouseChange_Y(ai) * 0.01))
-            bh = THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK, False)
+        If bAttachmentMenuOn Then
+            menuPointerPos += New Vector2(CSng(THelper.getMouseChange_X(usingGamepad) * 0.01), CSng(THelper.getMouseChange_Y(usingGamepad) * 0.01))
+            bMenuClick = THelper.isButtonJustPressed(THelper.controls.INPUT_ATTACK, False)
             THelper.toggleControl(THelper.controls.INPUT_ATTACK, False)
             THelper.toggleControl(THelper.controls.INPUT_ATTACK2, False)
-            bi = 0
-            For Each item As g In bj
-                item.tick(bb)
+            menuLayer = 0
+            For Each item As v2Item In attachmentItems
+                item.tick(menuPointerPos)
                 If item.bItemChanged Then
                     item.bItemChanged = False
                     If item.iType = TWeaponCompTtype.tactical Then
                         If item.itemIndexSelected = 1 Then
-                            bl.Add(ct.Hash)
+                            tacticalWeapons.Add(curWeapon.Hash)
                         Else
-                            bl.Remove(ct.Hash)
+                            tacticalWeapons.Remove(curWeapon.Hash)
                         End If
                     ElseIf item.iType = TWeaponCompTtype.silencer Then
                         If Not toggleWeaponComponent(gyros) Then item.rollbackChange()
@@ -171,15 +171,15 @@ Partial Public Class CrysisNanosuit
                     End If
                 End If
             Next
-            TMenu.drawText("+", bb.X, bb.Y, Color.White, True, True, 0.5, 0)
+            TMenu.drawText("+", menuPointerPos.X, menuPointerPos.Y, Color.White, True, True, 0.5, 0)
         End If
     End Sub
 
     ''' <summary>
     ''' The tactical shot; while the attachment menu is open, attack picks its rows instead.
     ''' </summary>
-    Private Sub ep()
-        If Not bm Then C3AA1()
+    Private Sub updateTacticalShot()
+        If Not bAttachmentMenuOn Then tacticalShot()
     End Sub
 
     ''' <summary>
@@ -291,8 +291,8 @@ Partial Public Class CrysisNanosuit
             If suit IsNot Nothing Then suit.keepPartsVisible()
             If suitVersion <> 1 OrElse Not isPlayer() Then Return
             Dim barColor As Color = Color.FromArgb(215, 232, 255, 231)
-            drawTextureAux(n & "HUD\energyBar.png", energyBarPos + New Vector2(0.8F, 0.9F), New Vector2(CSng(0.15 * energyAmount / 100), 0.01F), 0, barColor, 100, 0, 0, 1, Nothing)
-            drawTextureAux(n & "HUD\armorBar.png", armorBarPos + New Vector2(0.8F, 0.93F), New Vector2(CSng(0.15 * armorAmount / maxArmor), 0.01F), 0, barColor, 100, 1, 0, 1, Nothing)
+            drawTextureAux(soundsPath & "HUD\energyBar.png", energyBarPos + New Vector2(0.8F, 0.9F), New Vector2(CSng(0.15 * energyAmount / 100), 0.01F), 0, barColor, 100, 0, 0, 1, Nothing)
+            drawTextureAux(soundsPath & "HUD\armorBar.png", armorBarPos + New Vector2(0.8F, 0.93F), New Vector2(CSng(0.15 * armorAmount / maxArmor), 0.01F), 0, barColor, 100, 1, 0, 1, Nothing)
             TMenu.drawText("Energy " & CInt(energyAmount), hudPos.X + 0.78, hudPos.Y + 0.885, barColor, False, True, 0.35, 4)
             TMenu.drawText("Armor " & CInt(armorAmount), hudPos.X + 0.78, hudPos.Y + 0.915, barColor, False, True, 0.35, 4)
         End Sub

@@ -119,7 +119,6 @@ Partial Public Class CrysisNanosuit
     Shared bEnabled As Boolean = True
     Shared mNanosuits As New List(Of TSuitData)
     Shared auxTimePassed As Short = 0
-    Shared usingController As Boolean = False
     Shared NanoBeams As New List(Of TNanosuit)
     Shared stpos As Double = 0
     Shared stop_ As Double = 0
@@ -133,8 +132,6 @@ Partial Public Class CrysisNanosuit
     Shared sparklesFx As List(Of TFxFromSuit) = New List(Of TFxFromSuit)
     Shared DoHookedToPed_charges As New List(Of THookedPed)
     Shared lastWeaponObj As Weapon = Nothing
-    Shared mCurrSuit As TNanosuit = Nothing
-    Shared mCurrSuitR As TNanosuit = Nothing
     Shared suitSound As SoundPlayer = Nothing
 
 
@@ -322,7 +319,7 @@ Partial Public Class CrysisNanosuit
             ' Removal is only attempted when a suit is equipped; otherwise the player just gets a
             ' notice.
             If mMenu.selectedItem().name.StartsWith("noSuit") Then
-                If (Not cv Is Nothing) Then
+                If (Not playerSuit Is Nothing) Then
                     changeSuit(Nothing, False)
                 Else
                     GTA.UI.ShowSubtitle("No suit equipped", 3000)
@@ -426,9 +423,9 @@ Partial Public Class CrysisNanosuit
             ' Switching straight from one suit to another first puts back the original model,
             ' clothes and weapons. The equip branch below then saves the unsuited state instead of
             ' the previous suit's.
-            If (Not cv Is Nothing) AndAlso ((Not newSuit Is Nothing) OrElse forceRemove) Then
-                cv.remove()
-                cv = Nothing
+            If (Not playerSuit Is Nothing) AndAlso ((Not newSuit Is Nothing) OrElse forceRemove) Then
+                playerSuit.remove()
+                playerSuit = Nothing
 
                 ' The model is only changed when it differs. The restores after the wait are keyed
                 ' by the hash of the model the player has at that point.
@@ -438,26 +435,26 @@ Partial Public Class CrysisNanosuit
                 THelper.restoreUserClothes((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
             End If
 
-            If (cv Is Nothing) Then
+            If (playerSuit Is Nothing) Then
                 GTA.UI.ShowSubtitle("", 100)
 
                 If (Not newSuit Is Nothing) Then
-                    cw = Nothing
+                    playerSuitData = Nothing
                     ' The match is by object reference, not by name, so only the TSuit instances
                     ' loaded by this script can match.
                     For Each crNt As TSuitData In mNanosuits
                         If (crNt.suit Is newSuit) Then
-                            cw = crNt
+                            playerSuitData = crNt
                             Exit For
                         End If
                     Next
 
-                    If (cw Is Nothing) Then
+                    If (playerSuitData Is Nothing) Then
                         GTA.UI.ShowSubtitle("Error locating the suit config :(", 5000)
                         Exit Try
                     End If
                 Else
-                    cw = New TSuitData(Nothing, 1)
+                    playerSuitData = New TSuitData(Nothing, 1)
                 End If
 
 
@@ -474,15 +471,15 @@ Partial Public Class CrysisNanosuit
                     GTA.Game.Player.ChangeModel(newSuit.mModel)
                 End If
 
-                cv = New TNanosuit(GTA.Game.Player.Character, cw)
+                playerSuit = New TNanosuit(GTA.Game.Player.Character, playerSuitData)
                 Wait(500)
 
                 ' Weapons are looked up under the pre-suit model's hash, so the suited model gets
                 ' the player's own loadout.
                 THelper.restorePedWeapons((GTA.Game.Player.Character), myMultiPlayerModel.Hash)
             Else
-                cv.remove()
-                cv = Nothing
+                playerSuit.remove()
+                playerSuit = Nothing
 
 
                 If (GTA.Game.Player.Character).Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
@@ -622,8 +619,8 @@ Partial Public Class CrysisNanosuit
         tickPrepare()
         handleMenu()
 
-        ai = THelper.usingController()
-        If ai Then
+        usingGamepad = THelper.usingController()
+        If usingGamepad Then
             If THelper.control_showMenuPressed() Then
                 closeAllMenus()
             Else
@@ -642,8 +639,8 @@ Partial Public Class CrysisNanosuit
 
         ' Counts nominal milliseconds by adding the tick interval, not real elapsed time. With 5
         ' ms it passes 1000 after 201 ticks, reaching 1005, and resets to 0.
-        ah = ah + iInterval
-        If ah > 1000 Then ah = 0 'reset once a sec
+        auxTimePassed = auxTimePassed + iInterval
+        If auxTimePassed > 1000 Then auxTimePassed = 0 'reset once a sec
 
 
         ' Walks backwards so that RemoveAt never shifts an entry that has not been ticked yet. A
@@ -665,7 +662,7 @@ Partial Public Class CrysisNanosuit
         ' through the plain removal path, which restores the saved model, weapons and clothes.
         ' hasPlayerDied is only updated afterwards so this edge is seen once.
         If hasPlayerDied AndAlso Not (GTA.Game.Player.Character).IsDead Then
-            If Not cv Is Nothing Then
+            If Not playerSuit Is Nothing Then
                 changeSuit(Nothing, False)
 
                 THelper.toggleCameraControls(True)

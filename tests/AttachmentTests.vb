@@ -10,7 +10,7 @@ Public Class AttachmentTests
     Private Shared Function Pick(g As Game, item As Integer, row As Integer) As String
         Dim target() As Single = {0.25F * item + 0.15F, If(row = 0, 0.365F, 0.42F)}
         For axis = 1 To 2
-            Dim field = If(axis = 1, "bb.X", "bb.Y")
+            Dim field = If(axis = 1, "menuPointerPos.X", "menuPointerPos.Y")
             Dim sign = Math.Sign(target(axis - 1) - CSng(g.Peek(field)))
             g.Run("axis " & axis & " " & (sign * 0.01).ToString(Globalization.CultureInfo.InvariantCulture))
             While sign * (target(axis - 1) - CSng(g.Peek(field))) > 0
@@ -74,10 +74,10 @@ Public Class AttachmentTests
             Dim shots = g.Run("tap 44", "wait 30", "state", "tap 24", "wait 30", "tap 24", "wait 30")
             Assert.Contains("disabled=24,", shots)
             Assert.Single(shots.Split(ControlChars.Lf), Function(l) l = "bullet (0, 18.25, 1) to (0, 21.25, 1) weapon 911657153")
-            g.Poke("av", Date.Now.AddSeconds(-11))
+            g.Poke("timerTacticalShot", Date.Now.AddSeconds(-11))
             Assert.Contains("bullet", g.Run("tap 24", "wait 30"))
 
-            g.Poke("av", Date.Now.AddSeconds(-11))
+            g.Poke("timerTacticalShot", Date.Now.AddSeconds(-11))
             g.Run("tap 44", "wait 30")
             Pick(g, Tactical, 0)
             Dim plain = g.Run("tap 44", "wait 30", "tap 24", "wait 30", "state")

@@ -11,12 +11,12 @@ Public Class CombatTests
             Dim ped = g.Line("ped")
             Assert.Equal(125, M.Num(ped, "health"))
             Assert.Contains("ragdoll=True", ped)
-            g.Poke("cv.energyAmount", 30)
-            g.Poke("cv.timerRecoverEnergy", Date.Now)
+            g.Poke("playerSuit.energyAmount", 30)
+            g.Poke("playerSuit.timerRecoverEnergy", Date.Now)
             g.Run("hold MELEE_ATTACK_LIGHT", "wait 150", "release MELEE_ATTACK_LIGHT", "wait 500")
             ' a full charge (2) times the 30 % energy left: 150 * 0.6 = 90
             Assert.Equal(35, M.Num(g.Line("ped"), "health"))
-            Assert.Equal(0.0, g.Num("cv.energyAmount"))
+            Assert.Equal(0.0, g.Num("playerSuit.energyAmount"))
         End Using
     End Sub
 
@@ -56,7 +56,7 @@ Public Class CombatTests
             g.Run("spawn ped a_m_y_business_01 0 1.5 0", "wait 50", "tap 309", "wait 800")
             Assert.Contains("attached=3", g.Line("ped handle=4"))
             g.Run("kill 4", "wait 50")
-            Assert.Equal(0, CInt(g.Peek("cv.grabPedStep")))
+            Assert.Equal(0, CInt(g.Peek("playerSuit.grabPedStep")))
             Assert.Contains("attached=-", g.Line("ped handle=4"))
             Assert.Contains("exists=False", g.Line("vehicle handle=3"))
         End Using
@@ -81,7 +81,7 @@ Public Class CombatTests
             g.SelectMode("MOVE_DOWN_ONLY")
             g.Run("wait 1200")
             Assert.Equal(90, M.Num(g.Line("ped"), "health"))
-            Assert.Equal(6, CInt(g.Peek("ct._Ammo")))
+            Assert.Equal(6, CInt(g.Peek("curWeapon._Ammo")))
             g.Run("weapon WEAPON_BAT 1", "spawn prop WEAPON_BAT 0 0 0", "attach 4", "spawn ped a_m_y_business_01 0.5 1 0", "wait 50")
             Assert.Equal(200, M.Num(g.Line("ped handle=5"), "health"))
             g.Run("tap ATTACK", "wait 20")

@@ -17,13 +17,13 @@ Public Class MovementTests
             g.SelectMode("MOVE_DOWN_ONLY")
             Cmds(g, "spawn vehicle adder 0.3 0 0|spawn ped a_m_y_business_01 2.5 0 0|tap JUMP|wait 100")
             Assert.Contains("inair=True", g.Line("player"))
-            Assert.InRange(g.Num("cv.energyAmount"), 64.9, 65.1)
+            Assert.InRange(g.Num("playerSuit.energyAmount"), 64.9, 65.1)
             g.Run("wait 1000")
             Dim car = g.Line("vehicle")
             Assert.Contains("windows=4", car)
             Assert.Contains("ragdoll=True", g.Line("ped"))
             ' armor lost on landing waits 2 s before it regenerates
-            Assert.InRange(g.Num("cv.armorAmount"), 89.9, 90.1)
+            Assert.InRange(g.Num("playerSuit.armorAmount"), 89.9, 90.1)
         End Using
     End Sub
 
@@ -33,10 +33,10 @@ Public Class MovementTests
             g.Run("tap JUMP", "wait 150")
             Assert.Contains("inair=False", g.Line("player"))
             g.SelectMode("MOVE_DOWN_ONLY")
-            g.Poke("cv.energyAmount", 34)
+            g.Poke("playerSuit.energyAmount", 34)
             g.Run("tap JUMP", "wait 150")
             Assert.Contains("inair=False", g.Line("player"))
-            Assert.True(g.Num("cv.energyAmount") >= 34)
+            Assert.True(g.Num("playerSuit.energyAmount") >= 34)
         End Using
     End Sub
 
@@ -48,13 +48,13 @@ Public Class MovementTests
             Dim p = g.Line("player")
             Assert.Contains("inair=True", p)
             Assert.InRange(Num(p, "vel", 1), 6.5, 7.5)
-            Assert.InRange(g.Num("cv.energyAmount"), 79.9, 80.1)
+            Assert.InRange(g.Num("playerSuit.energyAmount"), 79.9, 80.1)
             Cmds(g, "release JUMP|release MOVE_UP_ONLY|wait 1200")
             Assert.Contains("inair=False", g.Line("player"))
-            g.Poke("cv.energyAmount", 15)
+            g.Poke("playerSuit.energyAmount", 15)
             g.Run("hold JUMP", "wait 150", "release JUMP")
             Assert.Contains("inair=True", g.Line("player"))
-            Assert.True(g.Num("cv.energyAmount") >= 15)
+            Assert.True(g.Num("playerSuit.energyAmount") >= 15)
         End Using
     End Sub
 
@@ -68,7 +68,7 @@ Public Class MovementTests
             Assert.InRange(Num(near, "health"), 0, 100)
             Assert.InRange(Num(far, "health"), 0, 100)
             Assert.True(Num(near, "pos") - 3 > 3 * (Num(far, "pos", 1) - 12))
-            Assert.Equal(0, CInt(g.Peek("cv.airStompPhase")))
+            Assert.Equal(0, CInt(g.Peek("playerSuit.airStompPhase")))
         End Using
     End Sub
 
@@ -76,10 +76,10 @@ Public Class MovementTests
     Public Sub V2AirStompWithoutGroundWithin2sEndsWithoutImpact()
         Using g = Game.Suited(Game.V2Suit)
             g.Run("hold JUMP", "wait 100", "release JUMP", "wait 200")
-            g.Poke("cv.airStompPhase", 3)
-            g.Poke("cv.airStompTime", Date.Now.AddSeconds(-3))
+            g.Poke("playerSuit.airStompPhase", 3)
+            g.Poke("playerSuit.airStompTime", Date.Now.AddSeconds(-3))
             Dim out = g.Run("wait 30")
-            Assert.Equal(0, CInt(g.Peek("cv.airStompPhase")))
+            Assert.Equal(0, CInt(g.Peek("playerSuit.airStompPhase")))
             Assert.DoesNotContain("explosion", out & g.Run("wait 1200"))
         End Using
     End Sub
@@ -90,14 +90,14 @@ Public Class MovementTests
             Dim out = Cmds(g, "hold MOVE_UP_ONLY|wait 50|hold SPRINT|wait 60")
             Assert.Contains("effect on SwitchHUDMichaelOut", out)
             Assert.True(Num(g.Line("player"), "vel", 1) > 4)
-            Assert.InRange(g.Num("cv.energyAmount"), 95, 99.9)
-            g.Poke("cv.energyAmount", 0)
+            Assert.InRange(g.Num("playerSuit.energyAmount"), 95, 99.9)
+            g.Poke("playerSuit.energyAmount", 0)
             g.Run("wait 30")
-            g.Poke("cv.energyAmount", 60)
+            g.Poke("playerSuit.energyAmount", 60)
             Assert.DoesNotContain("effect on", g.Run("wait 600"))
-            Assert.True(CBool(g.Peek("cv.gj")))
+            Assert.True(CBool(g.Peek("playerSuit.gj")))
             g.Run("release SPRINT", "wait 250")
-            Assert.False(CBool(g.Peek("cv.gj")))
+            Assert.False(CBool(g.Peek("playerSuit.gj")))
             Assert.Contains("effect on", g.Run("hold SPRINT", "wait 600"))
         End Using
     End Sub
@@ -123,9 +123,9 @@ Public Class MovementTests
             Assert.True(Double.Parse(m.Groups(1).Value, Globalization.CultureInfo.InvariantCulture) < t1)
             g.Run("release MOVE_DOWN_ONLY", "hold AIM", "wait 50")
             Assert.DoesNotContain("move_crouch_proto", g.Line("player"))
-            Assert.False(CBool(g.Peek("cv.crouchEnabled")))
+            Assert.False(CBool(g.Peek("playerSuit.crouchEnabled")))
             g.Run("release AIM", "tap DUCK", "wait 50", "tap DUCK", "wait 50")
-            Assert.False(CBool(g.Peek("cv.crouchEnabled")))
+            Assert.False(CBool(g.Peek("playerSuit.crouchEnabled")))
         End Using
     End Sub
 

@@ -38,7 +38,7 @@ Public Class VisorTests
             Assert.Equal(1, Count(closed, "camera: gameplay"))
             Assert.Contains("visible=True", closed)
             Assert.Contains("binocular_deselect.wav", g.Sounds())
-            Assert.Null(g.Peek("di"))
+            Assert.Null(g.Peek("VAR_enterNanoPose_GameplayCam"))
             Assert.DoesNotContain("bin_bg.png", g.Run("hud"))
         End Using
     End Sub
@@ -48,7 +48,7 @@ Public Class VisorTests
         Using g = Suited()
             g.Run("hold 305", "wait 50", "tap 15", "wait 30", "tap 15", "wait 30")
             Assert.Contains("bin_zoom04x.png", g.Run("hud"))
-            Assert.Equal(5.0F, CSng(g.Peek("di._FieldOfView")))
+            Assert.Equal(5.0F, CSng(g.Peek("VAR_enterNanoPose_GameplayCam._FieldOfView")))
             g.Run("wait 200", "tap 15", "wait 250", "tap 15", "wait 30")
             Assert.Contains("bin_zoom06x.png", g.Run("hud"))
             g.Run("wait 200", "tap 14", "wait 30")
