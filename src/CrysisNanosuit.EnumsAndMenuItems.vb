@@ -36,35 +36,35 @@ Partial Public Class CrysisNanosuit
         Public Sub tick(pMousePos As Vector2)
             Dim txtPos As Vector2
             ' The spin angle wraps into 0 to 360, so 360.1 becomes 0.1.
-            lc += 0.1
-            If lc > 360 Then
-                lc = lc Mod 360
+            spinAngle += 0.1
+            If spinAngle > 360 Then
+                spinAngle = spinAngle Mod 360
             End If
 
 
-            Dim itmSize As New Vector2(lb.X * 2.13, lb.Y * 0.25)
+            Dim itmSize As New Vector2(size.X * 2.13, size.Y * 0.25)
             Dim sTitleNamImg As String = "weapon_comp"
             If playerSuitData.version > 1 Then
                 sTitleNamImg = "v2\wc"
 
                 ' titulo imagem
-                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(195, 82, 101, 82), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & "_title.png", pos + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(195, 82, 101, 82), 100, menuLayer, 0, 1, txtPos)
 
-                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & sTitleImg & "_title.png", BBAAA + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\" & sTitleNamImg & sTitleImg & "_title.png", pos + New Vector2(0.072, 0.005), itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
 
                 'icone
-                THelper.drawTextureAux(soundsPath + "hud\v2\wc_n" & id & ".png", BBAAA + New Vector2(0.154, 0.01 * itens.Count * 0.5), itmSize + New Vector2(0.05399, 0.03), 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath + "hud\v2\wc_n" & id & ".png", pos + New Vector2(0.154, 0.01 * itens.Count * 0.5), itmSize + New Vector2(0.05399, 0.03), 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
 
                 menuLayer += 1
 
             Else 'ver 1
                 'fundo
-                THelper.drawTextureAux(soundsPath & "hud\" & sTitleNamImg & "_backg.png", BBAAA, lb, 0, Color.FromArgb(150, 182, 242, 230), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAux(soundsPath & "hud\" & sTitleNamImg & "_backg.png", pos, size, 0, Color.FromArgb(150, 182, 242, 230), 100, menuLayer, 0, 1, txtPos)
 
                 menuLayer += 1
 
                 'Spin loading
-                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_spin.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), lc, Color.FromArgb(200, 151, 198, 204), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_spin.png", pos - spinOffset, New Vector2(0.054, 0.054), spinAngle, Color.FromArgb(200, 151, 198, 204), 100, menuLayer, 0, 1, txtPos)
                 menuLayer += 1
 
 
@@ -72,13 +72,13 @@ Partial Public Class CrysisNanosuit
 
 
             ' The divisor is clamped to at least 2, so an empty or one-item list cannot divide by
-            ' zero. With lb.Y = 0.4 and 5 items this gives 0.04; with 1 item it gives 0.1.
-            Dim fy As Double = lb.Y / Max(2, itens.Count) * 0.5
+            ' zero. With size.Y = 0.4 and 5 items this gives 0.04; with 1 item it gives 0.1.
+            Dim fy As Double = size.Y / Max(2, itens.Count) * 0.5
             Dim fHead As Double = 0
             ' Reset every tick so itemIndex reflects only this frame's hover.
             itemIndex = -1
             For iItem As Short = 0 To itens.Count - 1
-                Dim itemPos As Vector2 = BBAAA
+                Dim itemPos As Vector2 = pos
 
                 If playerSuitData.version = 1 Then
                     itemPos += New Vector2(0.072, iItem * 0.037 + fy)
@@ -90,9 +90,9 @@ Partial Public Class CrysisNanosuit
                 ' Strict bounds mean a pointer exactly on a row edge does not count.
                 If mouseDelta.X > 0 AndAlso mouseDelta.X < itmSize.X AndAlso mouseDelta.Y > 0 AndAlso mouseDelta.Y < itmSize.Y Then
                     ' Restart the white flash only when the hover moves to a different row.
-                    If ld <> iItem Then
-                        ld = iItem
-                        lf = 1
+                    If hoverIndex <> iItem Then
+                        hoverIndex = iItem
+                        hoverFlash = 1
                     End If
 
                     itemIndex = iItem
@@ -110,11 +110,11 @@ Partial Public Class CrysisNanosuit
                 Dim cA As System.Drawing.Color = Color.FromArgb(100, 99, 130, 133)
                 If itemIndex = iItem Then
                     cA = Color.FromArgb(100, 145, 141, 116)
-                    If lf > 0 Then
+                    If hoverFlash > 0 Then
                         ' The flash fades by 0.045 per tick, so it lasts about 23 ticks. It can
                         ' end slightly below zero for one frame.
-                        lf -= 0.045
-                        cA = Color.FromArgb(100, cA.R + (255 - cA.R) * lf, cA.G + (255 - cA.G) * lf, cA.B + (255 - cA.B) * lf)
+                        hoverFlash -= 0.045
+                        cA = Color.FromArgb(100, cA.R + (255 - cA.R) * hoverFlash, cA.G + (255 - cA.G) * hoverFlash, cA.B + (255 - cA.B) * hoverFlash)
                     End If
                 End If
 
@@ -133,7 +133,7 @@ Partial Public Class CrysisNanosuit
                         menuLayer += 1
 
                         Dim v3 As New Vector3(itemPos.X, itemPos.Y, 0)
-                        Dim v4 As New Vector3(BBAAA.X, BBAAA.Y, 0)
+                        Dim v4 As New Vector3(pos.X, pos.Y, 0)
                         ' Heading from the menu origin to the selected row, offset by 52 and
                         ' divided by 3. It stays 0 when nothing is selected, and it sets the
                         ' indicator's rotation.
@@ -164,20 +164,20 @@ Partial Public Class CrysisNanosuit
             Next
 
             If playerSuitData.version = 1 Then
-                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_indicator.png", BBAAA - CBAA1, New Vector2(0.054, 0.054), fHead, Color.FromArgb(200, 202, 253, 246), 100, menuLayer, 0, 1, txtPos)
+                THelper.drawTextureAuxSpin(soundsPath & "hud\weapon_comp_indicator.png", pos - spinOffset, New Vector2(0.054, 0.054), fHead, Color.FromArgb(200, 202, 253, 246), 100, menuLayer, 0, 1, txtPos)
                 menuLayer += 1
-                TMenu.drawText(id, BBAAA.X + lb.X * 0.5 - 0.004, BBAAA.Y + lb.Y * 0.5 - 0.02, Color.White, False, True, 0.6, 4)
+                TMenu.drawText(id, pos.X + size.X * 0.5 - 0.004, pos.Y + size.Y * 0.5 - 0.02, Color.White, False, True, 0.6, 4)
             End If
 
         End Sub
 
-        Private BBAAA, CBAA1, lb As Vector2
+        Private pos, spinOffset, size As Vector2
 
 
-        Private lc As Double
+        Private spinAngle As Double
 
-        Private ld, le As Short
-        Private lf As Double
+        Private hoverIndex As Short
+        Private hoverFlash As Double
 
 
     End Class

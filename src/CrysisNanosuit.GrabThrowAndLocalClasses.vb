@@ -14,10 +14,10 @@ Partial Public Class CrysisNanosuit
         Private sro As Vector2
         Private sph As Vector2
         Public Sub New(ByVal pPos As Vector2, ByVal pSize As Vector2, ByVal pSpinOffset As Vector2)
-            BBAAA = pPos
-            lb = pSize
-            CBAA1 = pSpinOffset
-            lc = spinMode
+            pos = pPos
+            size = pSize
+            spinOffset = pSpinOffset
+            spinAngle = startSpin
         End Sub
         Public itens As New List(Of String)
         Public itemIndex As Short = 0
@@ -25,7 +25,7 @@ Partial Public Class CrysisNanosuit
         ''' <summary>
         ''' Random starting angle from 0 to 360 inclusive.
         ''' </summary>
-        Private spinMode As Double = rnd.Next(0, 361)
+        Private startSpin As Double = rnd.Next(0, 361)
         Public id As Short = 1
         Private changeSpinDir As Short = -1
         Private rotoItemIndex As Short = -1
@@ -49,17 +49,17 @@ Partial Public Class CrysisNanosuit
             ' armour. Leaving stealth mode itself empties the energy and restarts recovery.
             If mode = TNanosuitMode.stealth OrElse bStealthMode Then
                 mode = TNanosuitMode.armor
-                hd()
+                stopStealthFx()
                 If (bStealthMode) Then
                     tempToggleStealthMode()
                 Else
                     energyAmount = 0
                     timerRecoverEnergy = Now
-                    If B6AAA Then
+                    If bEnergyWarningArmed Then
                         If isPlayer() AndAlso suitVersion = 1 Then
                             play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
                         End If
-                        he()
+                        startLowEnergyEffect()
                     End If
                 End If
             End If
@@ -77,11 +77,11 @@ Partial Public Class CrysisNanosuit
             End If
             ' Any switch from stealth mode to armour made here is flagged through bModeChanged.
             If (bStealthMode = False AndAlso mode = TNanosuitMode.stealth) Then
-                If B6AAA AndAlso isPlayer() AndAlso suitVersion = 1 Then
+                If bEnergyWarningArmed AndAlso isPlayer() AndAlso suitVersion = 1 Then
                     play3DSound(CrysisNanosuit.soundsPath & "armorOn.wav", user, False, 1, 150, False)
                 End If
                 mode = TNanosuitMode.armor
-                hd()
+                stopStealthFx()
                 If (bStealthMode) Then
                     toggleStealth()
                 End If
@@ -100,7 +100,7 @@ Partial Public Class CrysisNanosuit
             End If
         End Sub
 
-        Private gm As Weapon
+        Private weaponBeforeGrab As Weapon
         Private Sub doGrab()
             ' The hidden anchor vehicle is only kept while it is attached to the user. A detached
             ' one is deleted so step 1 creates a fresh one.
@@ -121,10 +121,10 @@ Partial Public Class CrysisNanosuit
                     End If
                 End If
 
-                ' While a grab runs, the current weapon is stored in gm and the user is forced
+                ' While a grab runs, the current weapon is stored in weaponBeforeGrab and the user is forced
                 ' unarmed. The Else branch selects it again once the grab has ended.
                 If user.Weapons.Current.Hash <> WeaponHash.Unarmed Then
-                    gm = user.Weapons.Current
+                    weaponBeforeGrab = user.Weapons.Current
                     user.Weapons.Select(WeaponHash.Unarmed)
                 End If
             Else
@@ -144,9 +144,9 @@ Partial Public Class CrysisNanosuit
                     If suitVersion = 1 Then drawTextureAux(CrysisNanosuit.soundsPath & "HUD\grabEnemy.png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0.0, Color.FromArgb(225, 211, 254, 175), 100, 0, 0, 1.0, Nothing)
                 End If
 
-                If gm IsNot Nothing AndAlso user.Weapons.Current.Hash <> gm.Hash Then
-                    user.Weapons.Select(gm.Hash)
-                    gm = Nothing
+                If weaponBeforeGrab IsNot Nothing AndAlso user.Weapons.Current.Hash <> weaponBeforeGrab.Hash Then
+                    user.Weapons.Select(weaponBeforeGrab.Hash)
+                    weaponBeforeGrab = Nothing
                 End If
             End If
 
@@ -289,9 +289,8 @@ Partial Public Class CrysisNanosuit
 
 
 #Region "Throw"
-        Private gn As Entity
         Public Sub throwEnt()
-            ' A throw only starts from idle, and it first ends the grab's animations and step. gn
+            ' A throw only starts from idle, and it first ends the grab's animations and step. thrownEnt
             ' keeps the entity visible after grabbedEnt is cleared on release.
             If throwEntStep = 0 Then
                 stopGrabUser()
@@ -300,7 +299,7 @@ Partial Public Class CrysisNanosuit
                     user.Heading = directionToHeading(attackDir)
                     throwEntStep = 1
                     grabbedEnt.IsVisible = True
-                    gn = grabbedEnt
+                    thrownEnt = grabbedEnt
                 End If
                 ' Suit versions above 1 toggle temporary stealth on every throw attempt, even when
                 ' nothing is held.
@@ -311,8 +310,8 @@ Partial Public Class CrysisNanosuit
         End Sub
 
         Private Sub doThrowEntity()
-            If Exists(gn) Then
-                gn.IsVisible = True
+            If Exists(thrownEnt) Then
+                thrownEnt.IsVisible = True
             End If
             If throwEntStep = 1 Then
                 If Not anim_isPlayingPedAnim(user, "weapons@first_person@aim_rng@generic@projectile@grenade_str", "throw_m_fb_forward", 1) Then

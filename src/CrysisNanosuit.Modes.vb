@@ -6,32 +6,29 @@ Partial Public Class CrysisNanosuit
     Inherits Script
 
     Partial Private Class TNanosuit
-        Private B6AAA As Boolean
-        Private B9AAA, C9AA1 As Double
-        Private fg As THelper.T3DSoundPlayer
-        Private fh As System.Media.SoundPlayer
+        Private bEnergyWarningArmed As Boolean
+        Private steerLeft, steerRight As Double
+        Private speedLoopSound As THelper.T3DSoundPlayer
+        Private sprintLoopSound As System.Media.SoundPlayer
         Private fx As Short
-        Private gb As Vector3
-        Private gc As Boolean
-        Private gd As Prop
-        Private ge As Date
-        Private gf As New List(Of Ped), gg As List(Of Ped)
-        Private gh As Date
-        Private gi As Boolean
-        Private gj As Boolean
-        Private gk As Date
-        Private gl As Boolean
+        Private thrownWeaponDir As Vector3
+        Private bStealthFxOn As Boolean
+        Private stealthWeaponProp As Prop
+        Private timerStealthDrain As Date
+        Private blindedPeds As New List(Of Ped)
+        Private bSprinting As Boolean
+        Private bSprintExhausted As Boolean
 
-        Private Sub ha()
+        Private Sub tickStrengthMode()
             If curWeapon.Group = WeaponGroup.Thrown OrElse curWeapon.Group = WeaponGroup.Melee Then
                 If Exists(latestWeaponProp) Then
                     If curWeapon.Group = WeaponGroup.Thrown Then ' thrown weapons
                         If latestWeaponProp.IsAttached = False Then
 
-                            ' This raises the speed cap so the repeated push along gb is not
+                            ' This raises the speed cap so the repeated push along thrownWeaponDir is not
                             ' clipped.
                             Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, latestWeaponProp, 1000.0)
-                            latestWeaponProp.ApplyForce(gb * 5)
+                            latestWeaponProp.ApplyForce(thrownWeaponDir * 5)
                             ' A capsule with equal ends is a sphere of radius 0.5 around the prop,
                             ' and it ignores the player.
                             Dim hit As RaycastResult = World.RaycastCapsule(latestWeaponProp.Position, latestWeaponProp.Position, 0.5, IntersectOptions.Everything, Game.Player.Character)
@@ -131,7 +128,7 @@ Partial Public Class CrysisNanosuit
                                 latestWeaponProp = thisProp
                                 ' The aim direction is captured once here and reused for every
                                 ' push on this prop.
-                                gb = GameplayCamera.Direction
+                                thrownWeaponDir = GameplayCamera.Direction
                                 Exit For
                             End If
                         Catch
@@ -141,7 +138,7 @@ Partial Public Class CrysisNanosuit
             End If
         End Sub
 
-        Private Sub hb()
+        Private Sub tickStealthMode()
             Dim ds As Double = 1
             If suitVersion > 1 Then ds = 0.55
 
@@ -160,17 +157,17 @@ Partial Public Class CrysisNanosuit
                 energyAmount -= 0.2 * ds
                 timerRecoverEnergy = Now
             Else
-                If Now.Subtract(ge).TotalMilliseconds > 2000 Then
-                    ge = Now
+                If Now.Subtract(timerStealthDrain).TotalMilliseconds > 2000 Then
+                    timerStealthDrain = Now
                     energyAmount -= 1
                     timerRecoverEnergy = Now
                 End If
             End If
 
-            ' At 10 energy or less, stealth breaks: the mode falls back to armor, hd restores
+            ' At 10 energy or less, stealth breaks: the mode falls back to armor, stopStealthFx restores
             ' visibility and nearby peds, and the stealth flag is cleared.
             If energyAmount > 10 Then ' ok
-                gc = True
+                bStealthFxOn = True
                 user.Alpha = 75
 
                 If isPlayer() Then
@@ -181,10 +178,10 @@ Partial Public Class CrysisNanosuit
 
                 If user.Weapons.Current.Hash <> WeaponHash.Unarmed Then
                     Dim invisWeapon As Boolean = True
-                    ' The held weapon prop is cached in gd. A search is made only when the cached
+                    ' The held weapon prop is cached in stealthWeaponProp. A search is made only when the cached
                     ' model does not match the current weapon.
-                    If Exists(gd) Then
-                        If gd.Model.Hash = user.Weapons.Current.Hash Then invisWeapon = False
+                    If Exists(stealthWeaponProp) Then
+                        If stealthWeaponProp.Model.Hash = user.Weapons.Current.Hash Then invisWeapon = False
                     End If
                     If invisWeapon Then
                         Dim props As Prop() = World.GetNearbyProps(user.Position, 1.5, user.Weapons.Current.Model)
@@ -193,7 +190,7 @@ Partial Public Class CrysisNanosuit
                             Dim thisProp As Prop = props(i)
                             Try
                                 If Exists(thisProp) AndAlso thisProp.IsAttachedTo(user) Then
-                                    gd = thisProp
+                                    stealthWeaponProp = thisProp
                                     Exit For
                                 End If
                             Catch
@@ -201,14 +198,14 @@ Partial Public Class CrysisNanosuit
                         Next
                     End If
                 End If
-                If Exists(gd) Then gd.Alpha = 75
+                If Exists(stealthWeaponProp) Then stealthWeaponProp.Alpha = 75
 
                 ' Ped handling runs only when auxTimePassed is a multiple of 100. The list refresh is also
                 ' limited to once per 200 ms.
                 If auxTimePassed Mod 100 = 0 Then
-                    hc(200)
+                    refreshNearbyPeds(200)
 
-                    For Each t As Ped In gf
+                    For Each t As Ped In blindedPeds
                         Try
                             ' Peds more than 1 m away lose sight and hearing and drop combat with
                             ' the user. Walking within 1 m restores their full ranges, so bumping
@@ -234,11 +231,11 @@ Partial Public Class CrysisNanosuit
                 End If
 
             Else ' break
-                ' B6AAA is set by hf above 70 energy and cleared by he. The version 1 armor sound
+                ' bEnergyWarningArmed is set by stopLowEnergyEffect above 70 energy and cleared by startLowEnergyEffect. The version 1 armor sound
                 ' therefore plays at most once per recharge.
-                If suitVersion = 1 AndAlso B6AAA AndAlso isPlayer() Then play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
+                If suitVersion = 1 AndAlso bEnergyWarningArmed AndAlso isPlayer() Then play3DSound(soundsPath & "armorOn.wav", user, False, 1, 150, False)
                 mode = TNanosuitMode.armor
-                hd()
+                stopStealthFx()
 
                 If bStealthMode Then toggleStealth()
 
@@ -246,12 +243,12 @@ Partial Public Class CrysisNanosuit
             End If
         End Sub
 
-        Private Sub hc(ByVal interval As Short)
+        Private Sub refreshNearbyPeds(ByVal interval As Short)
             If Now.Subtract(timerNearbyPeds).TotalMilliseconds > interval Then
                 timerNearbyPeds = Now
                 nearbyPeds.Clear()
-                ' nearbyPeds is rebuilt from living peds within 50 m each time. gf only grows, with no
-                ' duplicate handles, until hd clears it. That way peds who walked out of range are
+                ' nearbyPeds is rebuilt from living peds within 50 m each time. blindedPeds only grows, with no
+                ' duplicate handles, until stopStealthFx clears it. That way peds who walked out of range are
                 ' still restored.
                 Dim i As Integer, thisPeds As Ped() = World.GetNearbyPeds(user.Position, 50)
                 For i = 0 To thisPeds.Length - 1
@@ -259,8 +256,8 @@ Partial Public Class CrysisNanosuit
                     Try
                         If Exists(thisPed) AndAlso thisPed.Handle <> user.Handle AndAlso thisPed.IsAlive Then
                             nearbyPeds.Add(thisPed)
-                            If pedListContains(gf, thisPed.Handle) = False Then
-                                gf.Add(thisPed)
+                            If pedListContains(blindedPeds, thisPed.Handle) = False Then
+                                blindedPeds.Add(thisPed)
                             End If
                         End If
                     Catch
@@ -269,22 +266,22 @@ Partial Public Class CrysisNanosuit
             End If
         End Sub
 
-        Private Sub hd()
-            ' gc makes the player and weapon restore run once per stealth session.
-            If gc Then
-                gc = False
+        Private Sub stopStealthFx()
+            ' bStealthFxOn makes the player and weapon restore run once per stealth session.
+            If bStealthFxOn Then
+                bStealthFxOn = False
 
                 If isPlayer() Then
                     Native.Function.Call(CType(15819438297272679657UL, Hash), Game.Player, 1.0)
                     Native.Function.Call(CType(12880755172382995580UL, Hash), Game.Player, 1.0)
                     Native.Function.Call(CType(5661061848659480698UL, Hash), Game.Player, 1.0)
                 End If
-                If Exists(gd) Then gd.ResetAlpha()
+                If Exists(stealthWeaponProp) Then stealthWeaponProp.ResetAlpha()
                 user.ResetAlpha()
             End If
 
-            If gf.Count > 0 Then
-                For Each t As Ped In gf
+            If blindedPeds.Count > 0 Then
+                For Each t As Ped In blindedPeds
                     Try
                         If Exists(t) Then
                             Native.Function.Call(Hash.SET_PED_SEEING_RANGE, t, 100.0)
@@ -296,29 +293,29 @@ Partial Public Class CrysisNanosuit
                     Catch
                     End Try
                 Next
-                gf.Clear()
+                blindedPeds.Clear()
             End If
         End Sub
 
-        Private Sub he()
-            ' The critical-energy warning plays once for version 1, until hf rearms it above 70
+        Private Sub startLowEnergyEffect()
+            ' The critical-energy warning plays once for version 1, until stopLowEnergyEffect rearms it above 70
             ' energy.
-            If suitVersion = 1 AndAlso B6AAA Then
-                B6AAA = False
+            If suitVersion = 1 AndAlso bEnergyWarningArmed Then
+                bEnergyWarningArmed = False
                 If isPlayer() Then
                     play3DSound(soundsPath & "criticalEnergy.wav", Game.Player.Character, False, 1, 150, False)
-                    B30AA = Now
+                    timerCriticalEnergy = Now
                 End If
             End If
         End Sub
 
-        Private Sub hf()
-            If energyAmount > 70 AndAlso Not B6AAA Then B6AAA = True
+        Private Sub stopLowEnergyEffect()
+            If energyAmount > 70 AndAlso Not bEnergyWarningArmed Then bEnergyWarningArmed = True
         End Sub
 
-        Private Sub hg()
-            If gi Then
-                gi = False
+        Private Sub stopSprint()
+            If bSprinting Then
+                bSprinting = False
                 If isPlayer() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._STOP_SCREEN_EFFECT, "SwitchHUDMichaelOut")
                 anim_stopPedAnim(user, "move_m@generic", "sprint", 2)
                 ' This keeps the direction but limits speed to 7 so the sprint boost does not
@@ -326,25 +323,25 @@ Partial Public Class CrysisNanosuit
                 user.Velocity = Vector3.Normalize(user.Velocity) * System.Math.Min(7, user.Velocity.Length)
             End If
             ' Sounds are stopped even when no sprint was active.
-            hi()
+            stopSpeedSounds()
         End Sub
 
-        Private Sub hh()
+        Private Sub tickSpeedMode()
             ' Sprint runs only if sprint and forward input were both seen in the last 200 ms, fx
             ' is 0, the player is not jumping and there is no vehicle. Any other case falls to the
             ' stop branch at the bottom.
             If Now.Subtract(timerSprinting).TotalMilliseconds < 200 AndAlso Now.Subtract(timerMoveFwd).TotalMilliseconds < 200 AndAlso fx = 0 AndAlso Not bWasJumping AndAlso Not Exists(user.CurrentVehicle) Then
-                ' For later versions gj latches after energy runs out. Sprint stays blocked until
-                ' the sprint conditions lapse, which clears gj.
-                If gj Then Exit Sub
+                ' For later versions bSprintExhausted latches after energy runs out. Sprint stays blocked until
+                ' the sprint conditions lapse, which clears bSprintExhausted.
+                If bSprintExhausted Then Exit Sub
 
                 Dim e As Byte = 20
                 If suitVersion > 1 Then e = 0
 
                 If energyAmount > e Then
                     If user.IsRagdoll = False AndAlso user.IsGettingUp = False AndAlso Not user.IsInAir Then
-                        If gi = False Then
-                            gi = True
+                        If bSprinting = False Then
+                            bSprinting = True
                             If isPlayer() AndAlso suitVersion > 1 Then Native.Function.Call(Hash._START_SCREEN_EFFECT, "SwitchHUDMichaelOut", 500, False)
                         End If
                         Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.5)
@@ -390,18 +387,18 @@ Partial Public Class CrysisNanosuit
                             If bUsingSpeed Then
                                 If isPlayer() Then
                                     If suitVersion = 1 Then
-                                        ' Each sound is made once and reused while sprinting. hi
+                                        ' Each sound is made once and reused while sprinting. stopSpeedSounds
                                         ' stops it and sets it to Nothing. Version 2 picks its
                                         ' loop by armor state only when the loop starts.
-                                        If fg Is Nothing Then fg = THelper.play3DSound(soundsPath & "speedLoop.wav", user, True, 0.5, 150, False)
+                                        If speedLoopSound Is Nothing Then speedLoopSound = THelper.play3DSound(soundsPath & "speedLoop.wav", user, True, 0.5, 150, False)
                                     Else
-                                        If fh Is Nothing Then
+                                        If sprintLoopSound Is Nothing Then
                                             If v2ArmorEnabled Then
-                                                fh = playWaveFile(soundsPath & "v2RunArmor.wav", False)
+                                                sprintLoopSound = playWaveFile(soundsPath & "v2RunArmor.wav", False)
                                             Else
-                                                fh = playWaveFile(soundsPath & "v2sprintSound.wav", False)
+                                                sprintLoopSound = playWaveFile(soundsPath & "v2sprintSound.wav", False)
                                             End If
-                                            fh.PlayLooping()
+                                            sprintLoopSound.PlayLooping()
                                         End If
                                     End If
                                 End If
@@ -418,65 +415,65 @@ Partial Public Class CrysisNanosuit
                                         ' piling up. Holding a side key also refreshes
                                         ' timerMoveFwd, so steering alone keeps the sprint
                                         ' condition true.
-                                        user.Heading += 25 * B9AAA
-                                        B9AAA += 0.05
-                                        If B9AAA > 1 Then B9AAA = 1
+                                        user.Heading += 25 * steerLeft
+                                        steerLeft += 0.05
+                                        If steerLeft > 1 Then steerLeft = 1
                                         timerMoveFwd = Now
                                     Else
                                         ' When the key is released the offset decays by 0.05 per
                                         ' call, so the turn eases back instead of snapping.
-                                        B9AAA -= 0.05
-                                        If B9AAA < 0 Then
-                                            B9AAA = 0
+                                        steerLeft -= 0.05
+                                        If steerLeft < 0 Then
+                                            steerLeft = 0
                                         Else
-                                            user.Heading += 25 * B9AAA
+                                            user.Heading += 25 * steerLeft
                                         End If
                                     End If
 
                                     If isButtonPressed(controls.INPUT_MOVE_RIGHT_ONLY) Then
-                                        user.Heading -= 25 * C9AA1
-                                        C9AA1 += 0.05
-                                        If C9AA1 > 1 Then C9AA1 = 1
+                                        user.Heading -= 25 * steerRight
+                                        steerRight += 0.05
+                                        If steerRight > 1 Then steerRight = 1
                                         timerMoveFwd = Now
                                     Else
-                                        C9AA1 -= 0.05
-                                        If C9AA1 < 0 Then
-                                            C9AA1 = 0
+                                        steerRight -= 0.05
+                                        If steerRight < 0 Then
+                                            steerRight = 0
                                         Else
-                                            user.Heading -= 25 * C9AA1
+                                            user.Heading -= 25 * steerRight
                                         End If
                                     End If
                                 End If
                             End If
                         End If
                     Else ' break in speed
-                        hg()
+                        stopSprint()
                     End If
                 Else ' break in speed
-                    hg()
+                    stopSprint()
 
                     Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.25)
-                    If suitVersion > 1 Then gj = True
+                    If suitVersion > 1 Then bSprintExhausted = True
                 End If
                 ' Any call that meets the sprint conditions resets the recovery timer, even with
                 ' no drain.
                 timerRecoverEnergy = Now
             Else ' break in speed
-                hg()
+                stopSprint()
 
                 ' The move rate is 1.5 while sprinting, 1.25 once energy runs out and 1.1
                 ' otherwise.
                 Native.Function.Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.1)
-                gj = False
+                bSprintExhausted = False
             End If
         End Sub
 
-        Private Sub hi()
-            If fg IsNot Nothing OrElse fh IsNot Nothing Then
-                If fg IsNot Nothing Then fg.stopPlay(False)
-                If fh IsNot Nothing Then fh.Stop()
-                fg = Nothing
-                fh = Nothing
+        Private Sub stopSpeedSounds()
+            If speedLoopSound IsNot Nothing OrElse sprintLoopSound IsNot Nothing Then
+                If speedLoopSound IsNot Nothing Then speedLoopSound.stopPlay(False)
+                If sprintLoopSound IsNot Nothing Then sprintLoopSound.Stop()
+                speedLoopSound = Nothing
+                sprintLoopSound = Nothing
 
                 If isPlayer() AndAlso suitVersion = 1 Then play3DSound(soundsPath & "speedStop.wav", user, False, 0.5, 150, False)
             End If

@@ -368,7 +368,7 @@ Partial Public Class CrysisNanosuit
         ''' </summary>
         Private Sub resetEffects()
             Try
-                If Not bStealthMode Then hd()
+                If Not bStealthMode Then stopStealthFx()
                 [Function].Call(Hash.SET_PED_MOVE_RATE_OVERRIDE, user, 1.25)
                 user.ResetAlpha()
                 THelper.setEntityProofs(user, False, False, False, False, False, False, False, False)
@@ -487,7 +487,7 @@ Partial Public Class CrysisNanosuit
             If [Function].Call(Of Boolean)(Hash.GET_PED_LAST_DAMAGE_BONE, user, boneArg) Then
                 hitBone = CType(boneArg.GetResult(Of Integer)(), Bone)
                 wasHit = True
-                hc(500)
+                refreshNearbyPeds(500)
                 For Each curPed In nearbyPeds
                     Try
                         ' Each ped is checked inside its own Try, so a ped that vanishes during
@@ -577,13 +577,13 @@ Partial Public Class CrysisNanosuit
                 End If
             End If
             If mode = TNanosuitMode.speed OrElse isV2 Then
-                hh()
+                tickSpeedMode()
             End If
             If mode = TNanosuitMode.strength Then
-                ha()
+                tickStrengthMode()
             End If
             If mode = TNanosuitMode.stealth OrElse bStealthMode Then
-                hb()
+                tickStealthMode()
             End If
             user.Armor = CInt(armorAmount)
             ' Empty energy forces the suit out of stealth and back to armor mode, and sets
@@ -603,9 +603,9 @@ Partial Public Class CrysisNanosuit
                     bModeChanged = True
                 End If
             ElseIf energyAmount <= 20 Then
-                he()
+                startLowEnergyEffect()
             Else
-                hf()
+                stopLowEnergyEffect()
             End If
             ' Energy recovers 0.45 per tick, or 0.7 on version 2, never while stealthed, and only
             ' after 1000 ms (2000 ms on version 2) since timerRecoverEnergy. Example: version 2

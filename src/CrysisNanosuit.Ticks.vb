@@ -200,7 +200,7 @@ Partial Public Class CrysisNanosuit
     Partial Private Class TNanosuit
         Private suit As TSuitClass.TSuit
         Private lastJumpTime As Date
-        Private B30AA As Date
+        Private timerCriticalEnergy As Date
 
         ''' <summary>
         ''' Puts the suit's parts on the user at their bones and sets its component variations.
@@ -298,7 +298,7 @@ Partial Public Class CrysisNanosuit
         End Sub
 
         Private Sub stopModeEffects()
-            hg()
+            stopSprint()
         End Sub
 
         ''' <summary>

@@ -95,9 +95,9 @@ Public Class MovementTests
             g.Run("wait 30")
             g.Poke("playerSuit.energyAmount", 60)
             Assert.DoesNotContain("effect on", g.Run("wait 600"))
-            Assert.True(CBool(g.Peek("playerSuit.gj")))
+            Assert.True(CBool(g.Peek("playerSuit.bSprintExhausted")))
             g.Run("release SPRINT", "wait 250")
-            Assert.False(CBool(g.Peek("playerSuit.gj")))
+            Assert.False(CBool(g.Peek("playerSuit.bSprintExhausted")))
             Assert.Contains("effect on", g.Run("hold SPRINT", "wait 600"))
         End Using
     End Sub
