@@ -73,7 +73,7 @@ Partial Public Class CrysisNanosuit
 
             ' The divisor is clamped to at least 2, so an empty or one-item list cannot divide by
             ' zero. With size.Y = 0.4 and 5 items this gives 0.04; with 1 item it gives 0.1.
-            Dim fy As Double = size.Y / Max(2, itens.Count) * 0.5
+            Dim firstRowY As Double = size.Y / Max(2, itens.Count) * 0.5
             Dim fHead As Double = 0
             ' Reset every tick so itemIndex reflects only this frame's hover.
             itemIndex = -1
@@ -81,9 +81,9 @@ Partial Public Class CrysisNanosuit
                 Dim itemPos As Vector2 = pos
 
                 If playerSuitData.version = 1 Then
-                    itemPos += New Vector2(0.072, iItem * 0.037 + fy)
+                    itemPos += New Vector2(0.072, iItem * 0.037 + firstRowY)
                 Else
-                    itemPos += New Vector2(0.072, iItem * 0.03 + fy)
+                    itemPos += New Vector2(0.072, iItem * 0.03 + firstRowY)
                 End If
 
                 Dim mouseDelta As Vector2 = pMousePos - itemPos
@@ -107,21 +107,21 @@ Partial Public Class CrysisNanosuit
                     End If
                 End If
 
-                Dim cA As System.Drawing.Color = Color.FromArgb(100, 99, 130, 133)
+                Dim rowColor As System.Drawing.Color = Color.FromArgb(100, 99, 130, 133)
                 If itemIndex = iItem Then
-                    cA = Color.FromArgb(100, 145, 141, 116)
+                    rowColor = Color.FromArgb(100, 145, 141, 116)
                     If hoverFlash > 0 Then
                         ' The flash fades by 0.045 per tick, so it lasts about 23 ticks. It can
                         ' end slightly below zero for one frame.
                         hoverFlash -= 0.045
-                        cA = Color.FromArgb(100, cA.R + (255 - cA.R) * hoverFlash, cA.G + (255 - cA.G) * hoverFlash, cA.B + (255 - cA.B) * hoverFlash)
+                        rowColor = Color.FromArgb(100, rowColor.R + (255 - rowColor.R) * hoverFlash, rowColor.G + (255 - rowColor.G) * hoverFlash, rowColor.B + (255 - rowColor.B) * hoverFlash)
                     End If
                 End If
 
                 'barra + bg
 
                 If playerSuitData.version = 1 Then
-                    THelper.drawTextureAux(soundsPath & "hud\weapon_comp_item.png", itemPos, itmSize, 0, cA, 100, menuLayer, 0, 1, txtPos)
+                    THelper.drawTextureAux(soundsPath & "hud\weapon_comp_item.png", itemPos, itmSize, 0, rowColor, 100, menuLayer, 0, 1, txtPos)
                     menuLayer += 1
                 End If
 
@@ -132,12 +132,12 @@ Partial Public Class CrysisNanosuit
                         THelper.drawTextureAux(soundsPath & "hud\weapon_comp_itemSelBar.png", itemPos, itmSize, 0, Color.FromArgb(150, 252, 254, 144), 100, menuLayer, 0, 1, txtPos)
                         menuLayer += 1
 
-                        Dim v3 As New Vector3(itemPos.X, itemPos.Y, 0)
-                        Dim v4 As New Vector3(pos.X, pos.Y, 0)
+                        Dim rowPoint As New Vector3(itemPos.X, itemPos.Y, 0)
+                        Dim originPoint As New Vector3(pos.X, pos.Y, 0)
                         ' Heading from the menu origin to the selected row, offset by 52 and
                         ' divided by 3. It stays 0 when nothing is selected, and it sets the
                         ' indicator's rotation.
-                        fHead = (THelper.directionToHeading(Vector3.Normalize(v3 - v4)) + 52) / 3
+                        fHead = (THelper.directionToHeading(Vector3.Normalize(rowPoint - originPoint)) + 52) / 3
 
                     End If
 
@@ -147,14 +147,14 @@ Partial Public Class CrysisNanosuit
                 Else
 
                     If itemIndexSelected = iItem Then
-                        cA = Color.FromArgb(190, 118, 164, 138)
+                        rowColor = Color.FromArgb(190, 118, 164, 138)
                     ElseIf itemIndex = iItem Then
-                        cA = Color.FromArgb(190, 69, 112, 92)
+                        rowColor = Color.FromArgb(190, 69, 112, 92)
                     Else
-                        cA = Color.FromArgb(190, 20, 35, 28)
+                        rowColor = Color.FromArgb(190, 20, 35, 28)
                     End If
 
-                    THelper.drawTextureAux(soundsPath + "hud\v2\wc_item.png", itemPos, itmSize, 0, cA, 100, menuLayer, 0, 1, txtPos)
+                    THelper.drawTextureAux(soundsPath + "hud\v2\wc_item.png", itemPos, itmSize, 0, rowColor, 100, menuLayer, 0, 1, txtPos)
                     menuLayer += 1
                     THelper.drawTextureAux(soundsPath + "hud\v2\" & itens(iItem) & ".png", itemPos, itmSize, 0, Color.FromArgb(255, 180, 240, 209), 100, menuLayer, 0, 1, txtPos)
                 End If

@@ -157,13 +157,13 @@ Partial Public Class CrysisNanosuit
                 If Not Exists(grabPedEntAux) Then
                     ' An invisible bike attached to bone 28252 is the carrier the grabbed ped is
                     ' physically attached to.
-                    Dim v As New Model("bmx")
-                    v.Request()
+                    Dim carrierModel As New Model("bmx")
+                    carrierModel.Request()
                     ' Yields a frame after the model request and again after creation. If the
                     ' vehicle still does not exist, the whole grab is cancelled rather than left
                     ' at step 1.
                     Script.Wait(0)
-                    grabPedEntAux = World.CreateVehicle(v, getCreationPos(15, 15))
+                    grabPedEntAux = World.CreateVehicle(carrierModel, getCreationPos(15, 15))
                     Script.Wait(0)
                     If Exists(grabPedEntAux) Then
                         grabPedEntAux.IsVisible = False
@@ -196,19 +196,19 @@ Partial Public Class CrysisNanosuit
                     grabbedEnt.Velocity = Vector3.Zero
 
                     If isPed(grabbedEnt) Then
-                        Dim p0 As Ped = grabbedEnt
-                        p0.Task.ClearAllImmediately()
-                        p0.Heading = user.Heading + 180.0F
-                        p0.BlockPermanentEvents = True
-                        [Function].Call(CType(&HA53ED5520C07654AUL, Hash), p0, user, False)
-                        setPedToRagdoll(p0, -1, -1, 1, True, True, False)
+                        Dim grabbedPed As Ped = grabbedEnt
+                        grabbedPed.Task.ClearAllImmediately()
+                        grabbedPed.Heading = user.Heading + 180.0F
+                        grabbedPed.BlockPermanentEvents = True
+                        [Function].Call(CType(&HA53ED5520C07654AUL, Hash), grabbedPed, user, False)
+                        setPedToRagdoll(grabbedPed, -1, -1, 1, True, True, False)
                         ' Short yield after ragdolling, before the ped is physically attached to
                         ' the anchor.
                         Script.Wait(10)
-                        attachEntToEntPhysically(p0, grabPedEntAux, getPedBoneIndex(p0, 39317), 0, New Vector3(0.035F, 0.01F, -0.05F), New Vector3(0.0F, 0.0F, 90.0F), Vector3.Zero, True, 0, False, False, False, 0)
-                        p0.Velocity = Vector3.Zero
-                        playSoundFromEntity(-1, "Architect_Fall", p0, "FBI_HEIST_SOUNDSET")
-                        playPainSound(p0, TPainType.pain_small_fall)
+                        attachEntToEntPhysically(grabbedPed, grabPedEntAux, getPedBoneIndex(grabbedPed, 39317), 0, New Vector3(0.035F, 0.01F, -0.05F), New Vector3(0.0F, 0.0F, 90.0F), Vector3.Zero, True, 0, False, False, False, 0)
+                        grabbedPed.Velocity = Vector3.Zero
+                        playSoundFromEntity(-1, "Architect_Fall", grabbedPed, "FBI_HEIST_SOUNDSET")
+                        playPainSound(grabbedPed, TPainType.pain_small_fall)
                     End If
                     grabPedStep = 3
                 End If
@@ -272,10 +272,10 @@ Partial Public Class CrysisNanosuit
             If Exists(grabbedEnt) Then
                 grabbedEnt.Detach()
                 If isPed(grabbedEnt) Then
-                    Dim p0 As Ped = grabbedEnt
-                    p0.Task.ClearAllImmediately()
-                    playPainSound(p0, TPainType.pain_punch_1)
-                    setPedToRagdoll(p0, 1500, 1500, 0, True, True, False)
+                    Dim grabbedPed As Ped = grabbedEnt
+                    grabbedPed.Task.ClearAllImmediately()
+                    playPainSound(grabbedPed, TPainType.pain_punch_1)
+                    setPedToRagdoll(grabbedPed, 1500, 1500, 0, True, True, False)
                 End If
                 [Function].Call(CType(&HA53ED5520C07654AUL, Hash), grabbedEnt, user, True)
             End If
@@ -331,35 +331,35 @@ Partial Public Class CrysisNanosuit
                 If anim_getAnimTime(user, "weapons@first_person@aim_rng@generic@projectile@grenade_str", "throw_m_fb_forward") > 0.169 Then
                     grabbedEnt.Detach()
                     grabbedEnt.IsVisible = True
-                    ' ff is 3 only in strength mode with more than 20 energy, otherwise 1. For
+                    ' throwCoef is 3 only in strength mode with more than 20 energy, otherwise 1. For
                     ' example, a ped gets 10 × 3 = 30 along attackDir and other entities get 20 ×
                     ' 3 = 60.
-                    Dim ff As Double = 1.0
+                    Dim throwCoef As Double = 1.0
                     If energyAmount > 20 AndAlso mode = TNanosuitMode.strength Then
-                        ff = 3.0
+                        throwCoef = 3.0
                     End If
                     fakeBulletHit(grabbedEnt, user, False)
                     If isPed(grabbedEnt) Then
-                        Dim p0 As Ped = grabbedEnt
-                        p0.Task.ClearAllImmediately()
-                        playPainSound(p0, TPainType.pain_long)
-                        setPedToRagdoll(p0, 1000, 1000, 0, True, True, False)
+                        Dim grabbedPed As Ped = grabbedEnt
+                        grabbedPed.Task.ClearAllImmediately()
+                        playPainSound(grabbedPed, TPainType.pain_long)
+                        setPedToRagdoll(grabbedPed, 1000, 1000, 0, True, True, False)
                         ' Damage depends on mode alone. It is 110 in strength mode even at 20
                         ' energy or less, otherwise 35.
                         If mode = TNanosuitMode.strength Then
-                            damagePed(p0, 110, 1)
+                            damagePed(grabbedPed, 110, 1)
                         Else
-                            damagePed(p0, 35, 1)
+                            damagePed(grabbedPed, 35, 1)
                         End If
                     End If
                     If isPed(grabbedEnt) Then
-                        grabbedEnt.Velocity = attackDir * 10.0F * CSng(ff)
-                        grabbedEnt.ApplyForce(attackDir * 10.0F * CSng(ff))
+                        grabbedEnt.Velocity = attackDir * 10.0F * CSng(throwCoef)
+                        grabbedEnt.ApplyForce(attackDir * 10.0F * CSng(throwCoef))
                     Else
-                        grabbedEnt.Velocity = attackDir * 20.0F * CSng(ff)
+                        grabbedEnt.Velocity = attackDir * 20.0F * CSng(throwCoef)
                         ' The second vector goes to the rotation argument, so thrown objects
                         ' tumble.
-                        grabbedEnt.ApplyForce(attackDir * 20.0F * CSng(ff), Vector3.WorldEast * 15.0! + Vector3.WorldUp * 10.0!)
+                        grabbedEnt.ApplyForce(attackDir * 20.0F * CSng(throwCoef), Vector3.WorldEast * 15.0! + Vector3.WorldUp * 10.0!)
                     End If
                     grabbedEnt = Nothing
                     throwEntStep = 3
@@ -397,13 +397,13 @@ Partial Public Class CrysisNanosuit
         Private Class TEffect
             Private lastTimeDisplayed As Date
             Private opacity As Double = 1.0
-            Private rotOscPtt As Double = 255.0
+            Private peakAlpha As Double = 255.0
             Private iId As Short = 3
             Private timerDisp As Short = 0
             Public Sub New(ByVal pId As Short)
                 iId = pId
                 ' Peak alpha is 100 to 200, because the random factor is floored at 0.5.
-                rotOscPtt = 200 * System.Math.Max(0.5, rnd.NextDouble())
+                peakAlpha = 200 * System.Math.Max(0.5, rnd.NextDouble())
                 lastTimeDisplayed = Now
                 ' Stays fully visible for 3750 to 5000 ms, because the random factor is floored at
                 ' 0.75.
@@ -423,7 +423,7 @@ Partial Public Class CrysisNanosuit
                         End If
                     End If
                 End If
-                drawTextureAux(soundsPath & "hud\" & "b" & iId & ".png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0, Color.FromArgb(CInt(rotOscPtt * opacity), 200, 200, 200), 100, 0, 0, 1, Nothing)
+                drawTextureAux(soundsPath & "hud\" & "b" & iId & ".png", New Vector2(0.0!, 0.0!), New Vector2(1.0!, 1.0!), 0, Color.FromArgb(CInt(peakAlpha * opacity), 200, 200, 200), 100, 0, 0, 1, Nothing)
             End Sub
         End Class
     End Class
@@ -444,16 +444,16 @@ Partial Public Class CrysisNanosuit
         Private attacker As Ped = Nothing
         Private tickCreated As DateTime
         Private opacity As Double = 1.0
-        Private life As Short = 0
-        Private rotOscPtt As Double = 1.0
+        Private damageImage As Short = 0
+        Private alphaScale As Double = 1.0
 
         Public Sub New(ByVal pAttacker As Ped)
             attacker = pAttacker
             tickCreated = Now
-            ' life picks one of the armorFX_dam1 to 3 images. rotOscPtt, from 0.5 to 1, scales
+            ' damageImage picks one of the armorFX_dam1 to 3 images. alphaScale, from 0.5 to 1, scales
             ' that image's alpha.
-            life = CShort(rnd.Next(1, 4))
-            rotOscPtt = System.Math.Max(0.5, rnd.NextDouble())
+            damageImage = CShort(rnd.Next(1, 4))
+            alphaScale = System.Math.Max(0.5, rnd.NextDouble())
 
             damageMarkers.Add(Me)
         End Sub
@@ -472,15 +472,15 @@ Partial Public Class CrysisNanosuit
                     ElseIf dir < -180 Then
                         dir += 360
                     End If
-                    ' Rotation is damped near the front. With dir 0, rot is 0. With dir 90, ptt2
+                    ' Rotation is damped near the front. With dir 0, rot is 0. With dir 90, damping
                     ' is 0.75 and rot is 90 / 270 × -60 = -20. With dir 180, rot is -30.
-                    Dim ptt2 As Double = System.Math.Min(1, (System.Math.Abs(dir) + 45) / 180)
-                    Dim rot As Double = dir / (360 * ptt2) * -60
+                    Dim damping As Double = System.Math.Min(1, (System.Math.Abs(dir) + 45) / 180)
+                    Dim rot As Double = dir / (360 * damping) * -60
                     Dim size As Double = 0.8
 
                     drawTextureAuxSpin(soundsPath & "hud\v2\" & "damageIndicator.png", New Vector2(0.335!, 0.31!), New Vector2(0.801!, 0.378!) * CSng(size), rot, Color.FromArgb(CInt(225 * opacity), 200, 200, 200), 100, CShort(damageMarkers.Count), 0, 1, Nothing)
                     If playerSuit.v2ArmorEnabled Then
-                        drawTextureAux(soundsPath & "hud\v2\" & "armorFX_dam" & life & ".png", New Vector2(0.0!, 0.0!) + v2HudOffset * 0.75F - armorFxGrowth * 0.5F + New Vector2(-0.075!, -0.075!), New Vector2(1.15!, 1.15!) + armorFxGrowth, 0, Color.FromArgb(CInt(255 * rotOscPtt * opacity), 255, 255, 255), 100, 0, 0, 1, Nothing)
+                        drawTextureAux(soundsPath & "hud\v2\" & "armorFX_dam" & damageImage & ".png", New Vector2(0.0!, 0.0!) + v2HudOffset * 0.75F - armorFxGrowth * 0.5F + New Vector2(-0.075!, -0.075!), New Vector2(1.15!, 1.15!) + armorFxGrowth, 0, Color.FromArgb(CInt(255 * alphaScale * opacity), 255, 255, 255), 100, 0, 0, 1, Nothing)
                     End If
                 Else
                     ' Throwing here reaches the Catch. Any failure during drawing also removes the

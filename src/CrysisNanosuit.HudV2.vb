@@ -33,7 +33,7 @@ Partial Public Class CrysisNanosuit
     Private Shared ammoCounters As New List(Of counterFire)
 #End Region
 
-    Private Function toString(value As Double, precision As Short) As String
+    Private Function zeroPad(value As Double, precision As Short) As String
         ' Math.Round rounds halves to even, so 2.5 with precision 3 gives "002". Numbers longer
         ' than precision are left unpadded.
         value = System.Math.Round(value, 0)
@@ -51,30 +51,30 @@ Partial Public Class CrysisNanosuit
     ''' </summary>
     Private Sub initializeItemsValues()
         Dim actorToCheck As Weapon = curWeapon
-        If gyros.Count = 0 Then
-            gyros.Add(3271853210)
-            gyros.Add(1709866683)
-            gyros.Add(2205435306)
-            gyros.Add(2805810788)
-            gyros.Add(3859329886)
-            gyrosAux.Add(2076495324)
-            gyrosAux.Add(899381934)
-            gyrosAux.Add(3719772431)
-            gyrosAux.Add(3315797997)
-            gyrosAux2.Add(3527687644)
-            gyrosAux2.Add(471997210)
-            gyrosAux2.Add(2637152041)
-            gyrosAux2.Add(1019656791)
-            gyrosAux2.Add(3159677559)
-            gyrosAux2.Add(2698550338)
-            gyrosAux2.Add(2855028148)
-            gyrosAux2.Add(1006677997)
+        If silencerComponents.Count = 0 Then
+            silencerComponents.Add(3271853210)
+            silencerComponents.Add(1709866683)
+            silencerComponents.Add(2205435306)
+            silencerComponents.Add(2805810788)
+            silencerComponents.Add(3859329886)
+            flashComponents.Add(2076495324)
+            flashComponents.Add(899381934)
+            flashComponents.Add(3719772431)
+            flashComponents.Add(3315797997)
+            sightsComponents.Add(3527687644)
+            sightsComponents.Add(471997210)
+            sightsComponents.Add(2637152041)
+            sightsComponents.Add(1019656791)
+            sightsComponents.Add(3159677559)
+            sightsComponents.Add(2698550338)
+            sightsComponents.Add(2855028148)
+            sightsComponents.Add(1006677997)
         End If
         For Each currentItem In attachmentItems
             currentItem.itemIndexSelected = 0
             currentItem.itemIndex = 0
             If (currentItem.iType = TWeaponCompTtype.silencer) Then
-                For Each itemTypeComp In gyros
+                For Each itemTypeComp In silencerComponents
                     ' Hashes are stored as Double and go through CUInt, so each must fit the
                     ' UInteger range or the conversion throws.
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
@@ -84,7 +84,7 @@ Partial Public Class CrysisNanosuit
                     End If
                 Next
             ElseIf (currentItem.iType = TWeaponCompTtype.flash) Then
-                For Each itemTypeComp In gyrosAux
+                For Each itemTypeComp In flashComponents
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
                         currentItem.itemIndexSelected = 1
                         currentItem.itemIndex = 1
@@ -97,7 +97,7 @@ Partial Public Class CrysisNanosuit
                     currentItem.itemIndex = 1
                 End If
             ElseIf (currentItem.iType = TWeaponCompTtype.sights) Then
-                For Each itemTypeComp In gyrosAux2
+                For Each itemTypeComp In sightsComponents
                     If (actorToCheck.IsComponentActive(CType(CUInt(itemTypeComp), WeaponComponent))) Then
                         currentItem.itemIndexSelected = 1
                         currentItem.itemIndex = 1
@@ -155,19 +155,19 @@ Partial Public Class CrysisNanosuit
 
     Private Sub refreshReadyTargetCounters()
         Dim gameResolution As Vector2
-        Dim shootingAtHeavyWeapon As Boolean
+        Dim aimingFirearm As Boolean
 
         ' Zoom input is tracked only while aiming with a weapon outside these four groups. With
         ' any of them, or when not aiming, zoom presses are ignored.
         If ((curWeapon.Group = -728555052) OrElse (curWeapon.Group = -1609580060) OrElse
                 (curWeapon.Group = 1548507267) OrElse (curWeapon.Group = 1595662460) OrElse
                 (Not THelper.isButtonPressed(THelper.controls.INPUT_AIM))) Then
-            shootingAtHeavyWeapon = False
+            aimingFirearm = False
         Else
-            shootingAtHeavyWeapon = True
+            aimingFirearm = True
         End If
 
-        If (shootingAtHeavyWeapon) Then
+        If (aimingFirearm) Then
             If (THelper.isButtonJustPressed(THelper.controls.INPUT_SNIPER_ZOOM_IN_ONLY, False)) Then
                 bSniperZoomIn = True
             ElseIf (THelper.isButtonJustPressed(THelper.controls.INPUT_SNIPER_ZOOM_OUT_ONLY, False)) Then
@@ -177,7 +177,7 @@ Partial Public Class CrysisNanosuit
 
         ' The crosshair is drawn only while bBinocularsClosed is set and VAR_curNanoPoseCamMode is 4, and it is
         ' hidden while zoomed in under the tracked-weapon case.
-        If ((bBinocularsClosed) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (shootingAtHeavyWeapon AndAlso bSniperZoomIn))) Then
+        If ((bBinocularsClosed) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (aimingFirearm AndAlso bSniperZoomIn))) Then
             ' This takes effect for the current frame only, so it has to run every frame the
             ' custom crosshair is shown.
             Native.Function.Call(Hash.HIDE_HUD_COMPONENT_THIS_FRAME, New InputArgument() {14})
@@ -400,7 +400,7 @@ Partial Public Class CrysisNanosuit
         ' How the "000" backgrounds look is therefore set only by the transparency argument.
         myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
         drawText("000", (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), myColor, True, True, 0.4, 4, -68, 100)
-        drawText(toString(energyPerc * 100, 3), (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), basicColor, True, True, 0.4, 4, -68, 100)
+        drawText(zeroPad(energyPerc * 100, 3), (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), basicColor, True, True, 0.4, 4, -68, 100)
 
         ' Weapons in these four groups show placeholder zeros instead of ammo counts.
         If ((curWeapon.Group = -1609580060) OrElse (curWeapon.Group = -728555052) OrElse (curWeapon.Group = 1595662460) OrElse (curWeapon.Group = 1548507267)) Then
@@ -419,28 +419,28 @@ Partial Public Class CrysisNanosuit
                 drawText("0000", (0.833 + v2HudOffset.X), (0.8157 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
                 ' Drawn with transparency 0, so its leading zeros vanish and the dim "000"
                 ' underneath shows through.
-                drawText(toString(curWeapon.AmmoInClip, 4), (0.833 + v2HudOffset.X), (0.8157 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText(zeroPad(curWeapon.AmmoInClip, 4), (0.833 + v2HudOffset.X), (0.8157 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             Else
                 If (curWeapon.AmmoInClip <= 0) Then
                     basicColor = Color.FromArgb(255, 252, 40, 26)
                     myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
                 End If
                 drawText("000", (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(curWeapon.AmmoInClip, 3), (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText(zeroPad(curWeapon.AmmoInClip, 3), (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             End If
 
             basicColor = Color.FromArgb(255, 198, 254, 229)
             myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
             If ((curWeapon.Ammo - curWeapon.AmmoInClip) > 999) Then
                 drawText("0000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(curWeapon.Ammo - curWeapon.AmmoInClip, 4), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText(zeroPad(curWeapon.Ammo - curWeapon.AmmoInClip, 4), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             Else
                 If ((curWeapon.Ammo - curWeapon.AmmoInClip) <= 0) Then
                     basicColor = Color.FromArgb(255, 252, 40, 26)
                     myColor = Color.FromArgb(myColor.A, basicColor.R, basicColor.G, basicColor.B)
                 End If
                 drawText("000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), myColor, True, True, 0.6, 4, -68, 100)
-                drawText(toString(curWeapon.Ammo - curWeapon.AmmoInClip, 3), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
+                drawText(zeroPad(curWeapon.Ammo - curWeapon.AmmoInClip, 3), (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 0)
             End If
         End If
 

@@ -91,24 +91,24 @@ Partial Public Class CrysisNanosuit
         Private Sub drawSuitLights()
             ' This is the ped's right-hand direction scaled to 0.1. Right-side bones are pushed
             ' outward to the right and left-side bones to the left.
-            Dim fwd As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeRight) - user.GetOffsetInWorldCoords(Vector3.Zero)) * 0.1
+            Dim sideOffset As Vector3 = Vector3.Normalize(user.GetOffsetInWorldCoords(Vector3.RelativeRight) - user.GetOffsetInWorldCoords(Vector3.Zero)) * 0.1
 
             drawSuitLight(Bone.SKEL_Spine0)
             drawSuitLight(Bone.SKEL_Spine3)
             drawSuitLight(Bone.SKEL_Neck_1)
-            drawSuitLight(Bone.SKEL_R_UpperArm, fwd)
-            drawSuitLight(Bone.SKEL_L_UpperArm, fwd * -1)
-            drawSuitLight(Bone.SKEL_R_Forearm, fwd)
-            drawSuitLight(Bone.SKEL_L_Forearm, fwd * -1)
+            drawSuitLight(Bone.SKEL_R_UpperArm, sideOffset)
+            drawSuitLight(Bone.SKEL_L_UpperArm, sideOffset * -1)
+            drawSuitLight(Bone.SKEL_R_Forearm, sideOffset)
+            drawSuitLight(Bone.SKEL_L_Forearm, sideOffset * -1)
             drawSuitLight(Bone.SKEL_R_Hand)
             drawSuitLight(Bone.SKEL_L_Hand)
 
-            drawSuitLight(Bone.MH_R_Knee, fwd)
-            drawSuitLight(Bone.MH_L_Knee, fwd * -1)
-            drawSuitLight(Bone.MH_R_Knee, Vector3.WorldUp * 0.2 + fwd)
-            drawSuitLight(Bone.MH_L_Knee, Vector3.WorldUp * 0.2 + fwd * -1)
-            drawSuitLight(Bone.SKEL_R_Foot, Vector3.WorldUp * 0.2 + fwd, 0.2)
-            drawSuitLight(Bone.SKEL_L_Foot, Vector3.WorldUp * 0.2 + fwd * -1, 0.2)
+            drawSuitLight(Bone.MH_R_Knee, sideOffset)
+            drawSuitLight(Bone.MH_L_Knee, sideOffset * -1)
+            drawSuitLight(Bone.MH_R_Knee, Vector3.WorldUp * 0.2 + sideOffset)
+            drawSuitLight(Bone.MH_L_Knee, Vector3.WorldUp * 0.2 + sideOffset * -1)
+            drawSuitLight(Bone.SKEL_R_Foot, Vector3.WorldUp * 0.2 + sideOffset, 0.2)
+            drawSuitLight(Bone.SKEL_L_Foot, Vector3.WorldUp * 0.2 + sideOffset * -1, 0.2)
 
         End Sub
 

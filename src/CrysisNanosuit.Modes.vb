@@ -139,8 +139,8 @@ Partial Public Class CrysisNanosuit
         End Sub
 
         Private Sub tickStealthMode()
-            Dim ds As Double = 1
-            If suitVersion > 1 Then ds = 0.55
+            Dim drainScale As Double = 1
+            If suitVersion > 1 Then drainScale = 0.55
 
             ' Velocity is treated as 0 while airborne, jumping or while fx is nonzero. Those
             ' states then fall into the slow idle drain.
@@ -148,13 +148,13 @@ Partial Public Class CrysisNanosuit
             If inMidAir OrElse bWasJumping OrElse fx > 0 Then vel = 0
 
             If vel > 6 Then
-                ' Drain per call is 0.3 above 6 m/s and 0.2 above 1 m/s, scaled by ds (0.55 for
+                ' Drain per call is 0.3 above 6 m/s and 0.2 above 1 m/s, scaled by drainScale (0.55 for
                 ' later versions, so 0.165 and 0.11). When standing still the drain is a flat 1
                 ' every 2 s.
-                energyAmount -= 0.3 * ds
+                energyAmount -= 0.3 * drainScale
                 timerRecoverEnergy = Now
             ElseIf vel > 1 Then
-                energyAmount -= 0.2 * ds
+                energyAmount -= 0.2 * drainScale
                 timerRecoverEnergy = Now
             Else
                 If Now.Subtract(timerStealthDrain).TotalMilliseconds > 2000 Then
@@ -335,10 +335,10 @@ Partial Public Class CrysisNanosuit
                 ' the sprint conditions lapse, which clears bSprintExhausted.
                 If bSprintExhausted Then Exit Sub
 
-                Dim e As Byte = 20
-                If suitVersion > 1 Then e = 0
+                Dim minEnergy As Byte = 20
+                If suitVersion > 1 Then minEnergy = 0
 
-                If energyAmount > e Then
+                If energyAmount > minEnergy Then
                     If user.IsRagdoll = False AndAlso user.IsGettingUp = False AndAlso Not user.IsInAir Then
                         If bSprinting = False Then
                             bSprinting = True

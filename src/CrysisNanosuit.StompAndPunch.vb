@@ -19,11 +19,11 @@ Public Partial Class CrysisNanosuit
         'V2 Airborn stomp vars:
         Private airStompPhase As Int16 'airborn stomp phase; 0 = is not landing
         Private airStompTime As DateTime 'airborn stomp timer
-        Private airStompVictim As Entity 'melee attack victim
-        Private airStompGrabValue As Int16 'melee attack phase; 0 = not attacking
-        Private airStompPowerCharge As Double
-        Private airStompVictimInToss As Boolean
-        Private airStompHittedObjets As New List(Of Entity)
+        Private meleeVictim As Entity 'melee attack victim
+        Private meleePhase As Int16 'melee attack phase; 0 = not attacking
+        Private meleePowerCharge As Double
+        Private meleeVictimInToss As Boolean
+        Private meleeHitObjects As New List(Of Entity)
         Private footStepRight As Boolean
         Private footStepLeft As Boolean
         Private footStepsMuted As Boolean
@@ -161,43 +161,43 @@ Public Partial Class CrysisNanosuit
                         Me.createRoundDecals(3)
 
                         'nearby entities
-                        For Each vehX In World.GetNearbyEntities(Me.user.Position, 15.0F)
+                        For Each nearbyEnt In World.GetNearbyEntities(Me.user.Position, 15.0F)
 
                             ' An error on one entity is swallowed, so the remaining entities are
                             ' still processed.
                             Try
                                 ' Skips the user and anything attached to the user, so the stomp
                                 ' never throws the user's own attachments.
-                                If THelper.Exists(vehX) AndAlso vehX.Handle <> Me.user.Handle AndAlso Not (vehX.IsAttachedTo(Me.user)) Then
+                                If THelper.Exists(nearbyEnt) AndAlso nearbyEnt.Handle <> Me.user.Handle AndAlso Not (nearbyEnt.IsAttachedTo(Me.user)) Then
 
                                     ' Falloff with distance, floored at 0.2. At 3 m powerF is 1 -
                                     ' 3/15 = 0.8; at 12 m or more it stays 0.2. It scales both the
                                     ' vehicle damage and the throw speed.
-                                    Dim powerF = 1.0 - System.Math.Min(0.8, vehX.Position.DistanceTo(Me.user.Position) / 15.0F)
+                                    Dim powerF = 1.0 - System.Math.Min(0.8, nearbyEnt.Position.DistanceTo(Me.user.Position) / 15.0F)
 
 
-                                    THelper.fakeBulletHit(vehX, Me.user, False)
+                                    THelper.fakeBulletHit(nearbyEnt, Me.user, False)
 
-                                    If THelper.isPed(vehX) Then
-                                        THelper.setPedToRagdoll(vehX, 1000, 1000, 0, True, True, False)
+                                    If THelper.isPed(nearbyEnt) Then
+                                        THelper.setPedToRagdoll(nearbyEnt, 1000, 1000, 0, True, True, False)
                                         ' Deals between 100 and 200 damage.
-                                        THelper.damagePed(vehX, 100 + (100 * rnd.NextDouble()), 1)
-                                    ElseIf THelper.isVehicle(vehX) Then
+                                        THelper.damagePed(nearbyEnt, 100 + (100 * rnd.NextDouble()), 1)
+                                    ElseIf THelper.isVehicle(nearbyEnt) Then
 
-                                        Dim r As RaycastResult = World.Raycast(Me.user.Position, vehX.Position, IntersectOptions.Everything, Me.user)
+                                        Dim r As RaycastResult = World.Raycast(Me.user.Position, nearbyEnt.Position, IntersectOptions.Everything, Me.user)
                                         Dim hitPos As Vector3 = Me.user.Position
 
 
                                         ' AndAlso binds tighter than OrElse, so a vehicle closer
                                         ' than 2.5 m enters this block even when the ray did not
                                         ' hit it.
-                                        If r.DitHitEntity AndAlso r.HitEntity.Handle = vehX.Handle OrElse ((vehX.Position.DistanceTo(Me.user.Position) < 2.5)) Then
+                                        If r.DitHitEntity AndAlso r.HitEntity.Handle = nearbyEnt.Handle OrElse ((nearbyEnt.Position.DistanceTo(Me.user.Position) < 2.5)) Then
                                             ' Runs 5 times (-0.5, -0.25, 0, 0.25, 0.5), so the
                                             ' dent is spread over heights. Each pass deals 200 *
                                             ' powerF * 1.5, which is 300 at point blank and 60 at
                                             ' the edge.
                                             For plusZ As Double = -0.5 To 0.5 Step 0.25
-                                                If r.DitHitEntity AndAlso r.HitEntity.Handle = vehX.Handle Then
+                                                If r.DitHitEntity AndAlso r.HitEntity.Handle = nearbyEnt.Handle Then
                                                     hitPos = r.HitEntity.Position
                                                 End If
 
@@ -207,10 +207,10 @@ Public Partial Class CrysisNanosuit
                                                 ' coordinates relative to the entity.
                                                 Dim newPos As Vector3 = hitPos + Vector3.Normalize(Me.user.Position - hitPos) * 2.0
 
-                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(vehX, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
+                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(nearbyEnt, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
                                                     CType(newPos.Z + plusZ, InputArgument))
 
-                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(vehX, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
+                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(nearbyEnt, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
                                                         CType(200 * powerF * 1.5, InputArgument), CType(200 * powerF * 1.5, InputArgument), CType(1, InputArgument))
 
                                             Next
@@ -220,8 +220,8 @@ Public Partial Class CrysisNanosuit
 
                                     ' Direction from the user to a point 1 m above the entity, so
                                     ' victims are thrown outward and upward at up to 15 m/s.
-                                    vehX.Velocity = Vector3.Normalize(vehX.Position + Vector3.WorldUp - Me.user.Position) * 15.0 * powerF
-                                    vehX.ApplyForce(Vector3.Normalize(vehX.Position + Vector3.WorldUp - Me.user.Position) * 15.0 * powerF, Vector3.WorldNorth + Vector3.WorldEast)
+                                    nearbyEnt.Velocity = Vector3.Normalize(nearbyEnt.Position + Vector3.WorldUp - Me.user.Position) * 15.0 * powerF
+                                    nearbyEnt.ApplyForce(Vector3.Normalize(nearbyEnt.Position + Vector3.WorldUp - Me.user.Position) * 15.0 * powerF, Vector3.WorldNorth + Vector3.WorldEast)
                                 End If
                             Catch
 
@@ -316,7 +316,7 @@ Public Partial Class CrysisNanosuit
         Public Sub meleeAttack(ByVal victim As Entity, ByVal pPower As Double)
 
             If Not THelper.Exists(Me.user.CurrentVehicle) Then
-                If Me.airStompGrabValue = 0 Then  'don't break a grabbing...
+                If Me.meleePhase = 0 Then  'don't break a grabbing...
 
 
 
@@ -324,25 +324,25 @@ Public Partial Class CrysisNanosuit
 
                     If hasEnergyForMeleeAttack() Then
 
-                        Me.airStompGrabValue = 1
-                        Me.airStompVictim = victim
+                        Me.meleePhase = 1
+                        Me.meleeVictim = victim
                         ' A weak press is raised to 0.5, and any press of 1.0 or more jumps to the
                         ' full 2.0. Values in between stay as they are. A full charge with less
                         ' than 10 energy falls back to 0.5 below.
-                        Me.airStompPowerCharge = System.Math.Max(0.5, pPower)
+                        Me.meleePowerCharge = System.Math.Max(0.5, pPower)
 
 
-                        If Me.airStompPowerCharge >= 1.0 Then
-                            Me.airStompPowerCharge = 2.0
+                        If Me.meleePowerCharge >= 1.0 Then
+                            Me.meleePowerCharge = 2.0
                         End If
 
-                        Me.airStompVictimInToss = False
+                        Me.meleeVictimInToss = False
 
                         Me.user.Task.ClearAllImmediately()
 
 
-                        If (Me.energyAmount < 10 AndAlso Me.airStompPowerCharge > 1.0) Then
-                            Me.airStompPowerCharge = 0.5
+                        If (Me.energyAmount < 10 AndAlso Me.meleePowerCharge > 1.0) Then
+                            Me.meleePowerCharge = 0.5
                         End If
 
                         If IsPlayer() AndAlso (Me.suitVersion > 1) Then
@@ -369,15 +369,15 @@ Public Partial Class CrysisNanosuit
             ' Things already punched that still move faster than 4 m/s pass the blow on to
             ' whatever they touch within 1 m. This chains until the list is cleared when the punch
             ' ends.
-            For Each thing As Entity In Me.airStompHittedObjets
+            For Each thing As Entity In Me.meleeHitObjects
                 Try
                     If THelper.Exists(thing) AndAlso (thing.Velocity.Length > 4) Then
                         For Each thing2 As Entity In World.GetNearbyEntities(thing.Position, 1.0F)
                             Try
                                 If THelper.Exists(thing2) AndAlso thing2.Handle <> thing.Handle AndAlso thing2.Handle <> Me.user.Handle AndAlso (thing2.IsTouching(thing) OrElse thing.IsTouching(thing2)) Then
 
-                                    thing2.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 7.0
-                                    thing2.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 7.0, Vector3.WorldNorth)
+                                    thing2.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 7.0
+                                    thing2.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 7.0, Vector3.WorldNorth)
 
                                 End If
                             Catch
@@ -390,39 +390,39 @@ Public Partial Class CrysisNanosuit
                 End Try
             Next
 
-            If Me.airStompGrabValue > 0 Then
+            If Me.meleePhase > 0 Then
 
-                If Me.airStompGrabValue > 1 Then
+                If Me.meleePhase > 1 Then
                     ' The first operand is always false inside this branch. So after the wind-up,
                     ' the punch ends as soon as heavy_punch_a stops playing.
-                    If Not (Me.airStompGrabValue > 1) OrElse Not THelper.anim_isPlayingPedAnim(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.0) Then
+                    If Not (Me.meleePhase > 1) OrElse Not THelper.anim_isPlayingPedAnim(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.0) Then
 
                         v2ProcessPunch()
                         Return
                     End If
                 End If
 
-                If Me.airStompGrabValue = 1 Then
+                If Me.meleePhase = 1 Then
 
                     If Not THelper.anim_isPlayingPedAnim(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.0) Then
 
                         THelper.anim_playPedAnim(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 8.0, THelper.animFlags.unk2_air, False, 1.0, 0.0)
                     Else
-                        Me.airStompGrabValue = 2
+                        Me.meleePhase = 2
                         THelper.anim_setAnimSpeed(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 1.1)
                         THelper.anim_setAnimTime(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 0.223)
                     End If
-                ElseIf Me.airStompGrabValue = 2 Then
+                ElseIf Me.meleePhase = 2 Then
 
                     ' Until the victim is hit, it is slowed by 10% each tick. The user is pulled
                     ' toward a ped victim at 10 times the gap (1 m away gives 10 m/s), or forward
                     ' at 10 m/s for any other entity.
-                    If THelper.Exists(Me.airStompVictim) AndAlso Not Me.airStompVictimInToss Then
-                        Me.airStompVictim.Velocity *= 0.9
+                    If THelper.Exists(Me.meleeVictim) AndAlso Not Me.meleeVictimInToss Then
+                        Me.meleeVictim.Velocity *= 0.9
 
-                        If THelper.isPed(Me.airStompVictim) Then
-                            Me.user.Velocity = (Me.airStompVictim.Position - Me.user.Position) * 10.0
-                            Me.user.Heading = THelper.directionToHeading(Vector3.Normalize(Me.airStompVictim.Position - Me.user.Position))
+                        If THelper.isPed(Me.meleeVictim) Then
+                            Me.user.Velocity = (Me.meleeVictim.Position - Me.user.Position) * 10.0
+                            Me.user.Heading = THelper.directionToHeading(Vector3.Normalize(Me.meleeVictim.Position - Me.user.Position))
                         Else
                             Me.user.Velocity = THelper.RotationToDirection(Me.user.Rotation) * 10.0
                         End If
@@ -431,15 +431,15 @@ Public Partial Class CrysisNanosuit
 
                     ' The hit lands once heavy_punch_a passes 0.343.
                     If (THelper.anim_getAnimTime(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a") > 0.343) Then
-                        Me.airStompGrabValue = 3
+                        Me.meleePhase = 3
 
-                        If Me.airStompPowerCharge < 1.0 Then
+                        If Me.meleePowerCharge < 1.0 Then
                             THelper.play3DSound(soundsPath & "v2Melee" & rnd.Next(1, 4) & ".wav", Me.user, False, 0.45, 150.0, False)
                         Else
                             ' A charged punch (charge 2.0) is scaled by the remaining energy and
                             ' then spends all of it. With 60 energy the charge becomes 1.2; with
                             ' 40 it drops to 0.8, which skips the door breaking below.
-                            Me.airStompPowerCharge = Me.airStompPowerCharge * (Me.energyAmount / 100)
+                            Me.meleePowerCharge = Me.meleePowerCharge * (Me.energyAmount / 100)
                             Me.energyAmount = 0.0
 
                             Me.timerRecoverEnergy = Now
@@ -455,10 +455,10 @@ Public Partial Class CrysisNanosuit
 
                         If r.DitHitEntity Then
 
-                            Me.airStompHittedObjets.Add(r.HitEntity)
+                            Me.meleeHitObjects.Add(r.HitEntity)
 
                             ' Once the intended victim is hit, the pull toward it stops.
-                            If THelper.Exists(Me.airStompVictim) AndAlso r.HitEntity.Handle = Me.airStompVictim.Handle Then Me.airStompVictimInToss = True
+                            If THelper.Exists(Me.meleeVictim) AndAlso r.HitEntity.Handle = Me.meleeVictim.Handle Then Me.meleeVictimInToss = True
 
                             THelper.fakeBulletHit(r.HitEntity, Me.user, False)
 
@@ -466,12 +466,12 @@ Public Partial Class CrysisNanosuit
                                 THelper.setPedToRagdoll(r.HitEntity, 1000, 1000, 0, True, True, False)
                                 THelper.playPainSound(r.HitEntity, THelper.TPainType.pain_punch_1)
                                 ' Deals 75 to 300 damage; the charge counts as at least 0.5 here.
-                                THelper.damagePed(r.HitEntity, 150 * System.Math.Max(0.5, Me.airStompPowerCharge), 1)
+                                THelper.damagePed(r.HitEntity, 150 * System.Math.Max(0.5, Me.meleePowerCharge), 1)
                                 THelper.playSoundFromEntity(-1, "Architect_Fall", r.HitEntity, "FBI_HEIST_SOUNDSET")
 
 
-                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 7.0
-                                r.HitEntity.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 7.0, Vector3.WorldNorth)
+                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 7.0
+                                r.HitEntity.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 7.0, Vector3.WorldNorth)
 
                             ElseIf THelper.isVehicle(r.HitEntity) Then
                                 For plusZ As Double = -0.5 To 0.5 Step 0.25
@@ -482,13 +482,13 @@ Public Partial Class CrysisNanosuit
                                         CType(newPos.Z + plusZ, InputArgument))
 
                                     Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
-                                            CType(200 * System.Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(200 * System.Math.Min(1.0, Me.airStompPowerCharge), InputArgument), CType(1, InputArgument))
+                                            CType(200 * System.Math.Min(1.0, Me.meleePowerCharge), InputArgument), CType(200 * System.Math.Min(1.0, Me.meleePowerCharge), InputArgument), CType(1, InputArgument))
 
                                 Next
 
                                 ' Only a charge above 1.0 breaks doors, which takes more than 50
                                 ' energy at the moment of the hit.
-                                If Me.airStompPowerCharge > 1.0 Then
+                                If Me.meleePowerCharge > 1.0 Then
                                     'will break vehicle's doors
                                     Dim veh As Vehicle = r.HitEntity
                                     For door As Int16 = 0 To 7 'On GTA V they are 8
@@ -497,28 +497,28 @@ Public Partial Class CrysisNanosuit
                                     Next
                                 End If
 
-                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 7.0
-                                r.HitEntity.ApplyForce((THelper.RotationToDirection(Me.user.Rotation) + Vector3.WorldUp * 0.25) * Me.airStompPowerCharge * 7.0, Vector3.WorldNorth)
+                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 7.0
+                                r.HitEntity.ApplyForce((THelper.RotationToDirection(Me.user.Rotation) + Vector3.WorldUp * 0.25) * Me.meleePowerCharge * 7.0, Vector3.WorldNorth)
 
                             Else
                                 ' Anything that is neither ped nor vehicle gets a small explosion
                                 ' with no owner and is thrown faster, at 12 instead of 7 times the
                                 ' charge.
                                 THelper.addExplosion(r.HitEntity.Position, THelper.TExplosionType.Car, 0.1, 0.0, False, False, Nothing)
-                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 12.0
-                                r.HitEntity.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.airStompPowerCharge * 12.0, Vector3.WorldNorth)
+                                r.HitEntity.Velocity = THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 12.0
+                                r.HitEntity.ApplyForce(THelper.RotationToDirection(Me.user.Rotation) * Me.meleePowerCharge * 12.0, Vector3.WorldNorth)
                             End If
                         End If
 
 
                     End If
-                ElseIf Me.airStompGrabValue = 3 Then
-                    If THelper.Exists(Me.airStompVictim) AndAlso Not Me.airStompVictimInToss Then
-                        Me.airStompVictim.Velocity *= 0.9
+                ElseIf Me.meleePhase = 3 Then
+                    If THelper.Exists(Me.meleeVictim) AndAlso Not Me.meleeVictimInToss Then
+                        Me.meleeVictim.Velocity *= 0.9
 
-                        If THelper.isPed(Me.airStompVictim) Then
-                            Me.user.Velocity = (Me.airStompVictim.Position - Me.user.Position) * 10.0
-                            Me.user.Heading = THelper.directionToHeading(Vector3.Normalize(Me.airStompVictim.Position - Me.user.Position))
+                        If THelper.isPed(Me.meleeVictim) Then
+                            Me.user.Velocity = (Me.meleeVictim.Position - Me.user.Position) * 10.0
+                            Me.user.Heading = THelper.directionToHeading(Vector3.Normalize(Me.meleeVictim.Position - Me.user.Position))
                         Else
                             Me.user.Velocity = THelper.RotationToDirection(Me.user.Rotation) * 10.0
                         End If
@@ -540,10 +540,10 @@ Public Partial Class CrysisNanosuit
         ''' pushing things around.
         ''' </summary>
         Private Sub v2ProcessPunch()
-            If Me.airStompGrabValue > 0 Then
+            If Me.meleePhase > 0 Then
 
-                Me.airStompGrabValue = 0
-                Me.airStompHittedObjets.Clear()
+                Me.meleePhase = 0
+                Me.meleeHitObjects.Clear()
 
                 THelper.anim_stopPedAnim(Me.user, "melee@unarmed@streamed_core", "heavy_punch_a", 2)
             End If

@@ -21,7 +21,7 @@ Partial Public Class CrysisNanosuit
     Dim VAR_enterNanoPose_CamPitch As Double
     Dim VAR_nanopose_timerEnterExit As Date
     Private Shared timerLastModeSound As Date
-    Dim VAR_playerAimTarget As THelper.T3DSoundPlayer
+    Dim VAR_armorModeSound As THelper.T3DSoundPlayer
     Private Shared soundsPath As String
     Private Shared usingGamepad As Boolean
     Private Shared playerSuit As TNanosuit
@@ -228,8 +228,8 @@ Partial Public Class CrysisNanosuit
         timerLastModeSound = Now
         If playerSuit.mode = TNanosuitMode.armor Then
             ' The previous armor sound is stopped first, so repeated armor switches do not stack.
-            If VAR_playerAimTarget IsNot Nothing Then VAR_playerAimTarget.stopPlay(False)
-            VAR_playerAimTarget = THelper.play3DSound(soundsPath & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
+            If VAR_armorModeSound IsNot Nothing Then VAR_armorModeSound.stopPlay(False)
+            VAR_armorModeSound = THelper.play3DSound(soundsPath & "maxiArmor.wav", Game.Player.Character, False, 1, 150, False)
         ElseIf playerSuit.mode = TNanosuitMode.speed Then
             THelper.play3DSound(soundsPath & "maxiSpeed.wav", Game.Player.Character, False, 1, 150, False)
         ElseIf playerSuit.mode = TNanosuitMode.stealth Then
@@ -340,7 +340,7 @@ Partial Public Class CrysisNanosuit
             maxArmor = CInt(armorAmount)
             energyAmount = 100
             THelper.setPedMovementClipset(user, "move_action@generic@core", 1)
-            NanoBeams.Add(Me)
+            suitList.Add(Me)
             user.FreezePosition = False
             wearSuit(pSuitData.suit)
         End Sub
@@ -359,7 +359,7 @@ Partial Public Class CrysisNanosuit
             End If
             resetEffects()
             If suit IsNot Nothing Then suit.removeSuitParts()
-            NanoBeams.Remove(Me)
+            suitList.Remove(Me)
         End Sub
 
         ''' <summary>

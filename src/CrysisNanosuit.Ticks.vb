@@ -163,10 +163,10 @@ Partial Public Class CrysisNanosuit
                             tacticalWeapons.Remove(curWeapon.Hash)
                         End If
                     ElseIf item.iType = TWeaponCompTtype.silencer Then
-                        If Not toggleWeaponComponent(gyros) Then item.rollbackChange()
+                        If Not toggleWeaponComponent(silencerComponents) Then item.rollbackChange()
                     ElseIf item.iType = TWeaponCompTtype.flash Then
-                        If Not toggleWeaponComponent(gyrosAux) Then item.rollbackChange()
-                    ElseIf Not toggleWeaponComponent(gyrosAux2) Then
+                        If Not toggleWeaponComponent(flashComponents) Then item.rollbackChange()
+                    ElseIf Not toggleWeaponComponent(sightsComponents) Then
                         item.rollbackChange()
                     End If
                 End If

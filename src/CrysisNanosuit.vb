@@ -29,9 +29,9 @@ Partial Public Class CrysisNanosuit
     Shared previousModel As Model
     Shared myMultiPlayerModel As Model
     Dim mSuits As TSuitClass = Nothing
-    Dim gyros As New List(Of Double)
-    Dim gyrosAux As New List(Of Double)
-    Dim gyrosAux2 As New List(Of Double)
+    Dim silencerComponents As New List(Of Double)
+    Dim flashComponents As New List(Of Double)
+    Dim sightsComponents As New List(Of Double)
     Dim suitObjs As New List(Of Ped)
     Dim lastTimeChecked2 As DateTime
     Dim targetPed As Ped = Nothing
@@ -119,7 +119,7 @@ Partial Public Class CrysisNanosuit
     Shared bEnabled As Boolean = True
     Shared mNanosuits As New List(Of TSuitData)
     Shared auxTimePassed As Short = 0
-    Shared NanoBeams As New List(Of TNanosuit)
+    Shared suitList As New List(Of TNanosuit)
     Shared stpos As Double = 0
     Shared stop_ As Double = 0
     Shared DULockx As Double = 0.256
@@ -510,20 +510,20 @@ Partial Public Class CrysisNanosuit
     Private Function toggleWeaponComponent(compList As List(Of Double)) As Boolean
         Dim p As Ped = GTA.Game.Player.Character
 
-        Dim s As Boolean = False
-        For Each crp As Double In compList
+        Dim changed As Boolean = False
+        For Each compHash As Double In compList
             ' The state is read before the flip so the check below can tell whether SetComponent
             ' actually changed anything.
-            Dim r1 As Boolean = p.Weapons.Current.IsComponentActive(CType(CUInt(crp), WeaponComponent))
-            p.Weapons.Current.SetComponent(CType(CUInt(crp), WeaponComponent), Not p.Weapons.Current.IsComponentActive(CType(CUInt(crp), WeaponComponent)))
+            Dim wasActive As Boolean = p.Weapons.Current.IsComponentActive(CType(CUInt(compHash), WeaponComponent))
+            p.Weapons.Current.SetComponent(CType(CUInt(compHash), WeaponComponent), Not p.Weapons.Current.IsComponentActive(CType(CUInt(compHash), WeaponComponent)))
 
-            If (r1 <> p.Weapons.Current.IsComponentActive(CType(CUInt(crp), WeaponComponent))) Then
-                s = True
+            If (wasActive <> p.Weapons.Current.IsComponentActive(CType(CUInt(compHash), WeaponComponent))) Then
+                changed = True
                 Exit For
             End If
         Next
 
-        If Not s Then
+        If Not changed Then
             UI.ShowSubtitle("This weapon don't have this component")
             Return False
         End If
@@ -645,12 +645,12 @@ Partial Public Class CrysisNanosuit
 
         ' Walks backwards so that RemoveAt never shifts an entry that has not been ticked yet. A
         ' beam whose tick throws is dropped for good.
-        Dim c As Integer = NanoBeams.Count - 1
+        Dim c As Integer = suitList.Count - 1
         While (c >= 0)
             Try
-                NanoBeams(c).tick()
+                suitList(c).tick()
             Catch ex As Exception
-                NanoBeams.RemoveAt(c)
+                suitList.RemoveAt(c)
             End Try
             c = c - 1
         End While
