@@ -155,7 +155,7 @@ Partial Public Class CrysisNanosuit
             ' near-frozen poses. cancelGrab returns it to 0.
             If grabPedStep = 1 Then
                 If Not Exists(grabPedEntAux) Then
-                    ' An invisible bike attached to bone 28252 is the carrier the grabbed ped is
+                    ' An invisible bike attached to the right forearm is the carrier the grabbed ped is
                     ' physically attached to.
                     Dim carrierModel As New Model("bmx")
                     carrierModel.Request()
@@ -167,7 +167,7 @@ Partial Public Class CrysisNanosuit
                     Script.Wait(0)
                     If Exists(grabPedEntAux) Then
                         grabPedEntAux.IsVisible = False
-                        grabPedEntAux.AttachTo(user, getPedBoneIndex(user, 28252), New Vector3(0.325F, 0.0F, 0.075F), Vector3.Zero)
+                        grabPedEntAux.AttachTo(user, getPedBoneIndex(user, Bone.SKEL_R_Forearm), New Vector3(0.325F, 0.0F, 0.075F), Vector3.Zero)
                         grabPedEntAux.IsVisible = False
                     Else
                         cancelGrab()
@@ -205,7 +205,7 @@ Partial Public Class CrysisNanosuit
                         ' Short yield after ragdolling, before the ped is physically attached to
                         ' the anchor.
                         Script.Wait(10)
-                        attachEntToEntPhysically(grabbedPed, grabPedEntAux, getPedBoneIndex(grabbedPed, 39317), 0, New Vector3(0.035F, 0.01F, -0.05F), New Vector3(0.0F, 0.0F, 90.0F), Vector3.Zero, True, 0, False, False, False, 0)
+                        attachEntToEntPhysically(grabbedPed, grabPedEntAux, getPedBoneIndex(grabbedPed, Bone.SKEL_Neck_1), 0, New Vector3(0.035F, 0.01F, -0.05F), New Vector3(0.0F, 0.0F, 90.0F), Vector3.Zero, True, 0, False, False, False, 0)
                         grabbedPed.Velocity = Vector3.Zero
                         playSoundFromEntity(-1, "Architect_Fall", grabbedPed, "FBI_HEIST_SOUNDSET")
                         playPainSound(grabbedPed, TPainType.pain_small_fall)

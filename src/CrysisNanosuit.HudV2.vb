@@ -159,8 +159,8 @@ Partial Public Class CrysisNanosuit
 
         ' Zoom input is tracked only while aiming with a weapon outside these four groups. With
         ' any of them, or when not aiming, zoom presses are ignored.
-        If ((curWeapon.Group = -728555052) OrElse (curWeapon.Group = -1609580060) OrElse
-                (curWeapon.Group = 1548507267) OrElse (curWeapon.Group = 1595662460) OrElse
+        If ((curWeapon.Group = WeaponGroup.Melee) OrElse (curWeapon.Group = WeaponGroup.Unarmed) OrElse
+                (curWeapon.Group = WeaponGroup.Thrown) OrElse (curWeapon.Group = WeaponGroup.PetrolCan) OrElse
                 (Not THelper.isButtonPressed(THelper.controls.INPUT_AIM))) Then
             aimingFirearm = False
         Else
@@ -180,7 +180,7 @@ Partial Public Class CrysisNanosuit
         If ((bBinocularsClosed) AndAlso (VAR_curNanoPoseCamMode = 4) AndAlso (Not (aimingFirearm AndAlso bSniperZoomIn))) Then
             ' This takes effect for the current frame only, so it has to run every frame the
             ' custom crosshair is shown.
-            Native.Function.Call(Hash.HIDE_HUD_COMPONENT_THIS_FRAME, New InputArgument() {14})
+            Native.Function.Call(Hash.HIDE_HUD_COMPONENT_THIS_FRAME, 14)
             ' Each frame closes 10% of the gap to the target spread. From 0 toward 10 it goes 1,
             ' 1.9, 2.71. crosshairSpreadTarget is then reset, so the spread decays unless movement or firing below
             ' sets it again.
@@ -403,7 +403,7 @@ Partial Public Class CrysisNanosuit
         drawText(zeroPad(energyPerc * 100, 3), (0.79125 + v2HudOffset.X), (0.8475 + v2HudOffset.Y), basicColor, True, True, 0.4, 4, -68, 100)
 
         ' Weapons in these four groups show placeholder zeros instead of ammo counts.
-        If ((curWeapon.Group = -1609580060) OrElse (curWeapon.Group = -728555052) OrElse (curWeapon.Group = 1595662460) OrElse (curWeapon.Group = 1548507267)) Then
+        If ((curWeapon.Group = WeaponGroup.Unarmed) OrElse (curWeapon.Group = WeaponGroup.Melee) OrElse (curWeapon.Group = WeaponGroup.PetrolCan) OrElse (curWeapon.Group = WeaponGroup.Thrown)) Then
             drawText("000", (0.84025 + v2HudOffset.X), (0.818 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 100)
             drawText("000", (0.8765 + v2HudOffset.X), (0.83425 + v2HudOffset.Y), basicColor, True, True, 0.6, 4, -68, 100)
         Else
@@ -493,7 +493,6 @@ Partial Public Class CrysisNanosuit
         ' method.
         If (auxTimePassed Mod 200 = 0) Then
             For Each currentWeapon As WeaponHash In THelper.getWeaponsList()
-                Dim currentCode As UInteger = currentWeapon
                 Dim tempWeapon As Weapon = Game.Player.Character.Weapons(currentWeapon)
                 If (tempWeapon IsNot Nothing) AndAlso (tempWeapon.Ammo > 0) Then
                     Dim nCounter As counterFire

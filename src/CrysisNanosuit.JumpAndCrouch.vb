@@ -471,7 +471,7 @@ Partial Public Class CrysisNanosuit
                             rc.HitEntity.Velocity = (rc.HitEntity.Position - user.Position + Vector3.WorldDown) * dmgMultiplier * 10
                             rc.HitEntity.ApplyForce((rc.HitEntity.Position - user.Position + Vector3.WorldDown) * dmgMultiplier * 10)
 
-                            ptfx_triggerOnPedBone(rc.HitEntity, 31086, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
+                            ptfx_triggerOnPedBone(rc.HitEntity, Bone.SKEL_Head, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
 
                         ElseIf isVehicle(rc.HitEntity) Then
                             rc.HitEntity.Velocity = Vector3.WorldDown * dmgMultiplier * 20
@@ -500,8 +500,8 @@ Partial Public Class CrysisNanosuit
                                     End If
                                 Next
 
-                                ptfx_triggerOnPedBone(user, 52301, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
-                                ptfx_triggerOnPedBone(user, 14201, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
+                                ptfx_triggerOnPedBone(user, Bone.SKEL_R_Foot, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
+                                ptfx_triggerOnPedBone(user, Bone.SKEL_L_Foot, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
                             End If
 
                             If dmgMultiplier > 0.5 Then
@@ -513,8 +513,8 @@ Partial Public Class CrysisNanosuit
 
                         Else
                             If dmgMultiplier > 0.5 Then
-                                ptfx_triggerOnPedBone(user, 52301, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
-                                ptfx_triggerOnPedBone(user, 14201, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
+                                ptfx_triggerOnPedBone(user, Bone.SKEL_R_Foot, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
+                                ptfx_triggerOnPedBone(user, Bone.SKEL_L_Foot, "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5, 1)
                                 addExplosion(rc.HitEntity.Position, TExplosionType.Bike, 0.1, 0, False, False, Nothing)
                                 user.Velocity = Vector3.Zero
                             End If

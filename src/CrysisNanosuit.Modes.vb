@@ -66,7 +66,7 @@ Partial Public Class CrysisNanosuit
                                     hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 15
                                     hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 15)
 
-                                    ptfx_triggerOnPedBone(hit.HitEntity, 31086, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
+                                    ptfx_triggerOnPedBone(hit.HitEntity, Bone.SKEL_Head, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
                                 Else
                                     hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
                                     hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 10)
@@ -105,7 +105,7 @@ Partial Public Class CrysisNanosuit
                                     hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
                                     hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 5)
 
-                                    ptfx_triggerOnPedBone(hit.HitEntity, 31086, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
+                                    ptfx_triggerOnPedBone(hit.HitEntity, Bone.SKEL_Head, "scr_fam1_blood_headshot", "scr_family1", Vector3.Zero, Vector3.Zero, 1, 1)
                                 Else
                                     hit.HitEntity.Velocity = (hit.HitEntity.Position - latestWeaponProp.Position) * 5
                                     hit.HitEntity.ApplyForce((hit.HitEntity.Position - latestWeaponProp.Position) * 10)

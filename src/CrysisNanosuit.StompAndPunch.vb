@@ -207,11 +207,11 @@ Public Partial Class CrysisNanosuit
                                                 ' coordinates relative to the entity.
                                                 Dim newPos As Vector3 = hitPos + Vector3.Normalize(Me.user.Position - hitPos) * 2.0
 
-                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(nearbyEnt, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
-                                                    CType(newPos.Z + plusZ, InputArgument))
+                                                newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, nearbyEnt, newPos.X, newPos.Y, _
+                                                    newPos.Z + plusZ)
 
-                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(nearbyEnt, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
-                                                        CType(200 * powerF * 1.5, InputArgument), CType(200 * powerF * 1.5, InputArgument), CType(1, InputArgument))
+                                                Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, nearbyEnt, newPos.X, newPos.Y, newPos.Z, _
+                                                        200 * powerF * 1.5, 200 * powerF * 1.5, 1)
 
                                             Next
                                         End If
@@ -478,11 +478,11 @@ Public Partial Class CrysisNanosuit
                                     Dim newPos = r.HitEntity.Position
                                     newPos = newPos + Vector3.Normalize(Me.user.Position - r.HitEntity.Position) * 2.0
 
-                                    newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), _
-                                        CType(newPos.Z + plusZ, InputArgument))
+                                    newPos = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, r.HitEntity, newPos.X, newPos.Y, _
+                                        newPos.Z + plusZ)
 
-                                    Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, CType(r.HitEntity, InputArgument), CType(newPos.X, InputArgument), CType(newPos.Y, InputArgument), CType(newPos.Z, InputArgument), _
-                                            CType(200 * System.Math.Min(1.0, Me.meleePowerCharge), InputArgument), CType(200 * System.Math.Min(1.0, Me.meleePowerCharge), InputArgument), CType(1, InputArgument))
+                                    Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, r.HitEntity, newPos.X, newPos.Y, newPos.Z, _
+                                            200 * System.Math.Min(1.0, Me.meleePowerCharge), 200 * System.Math.Min(1.0, Me.meleePowerCharge), 1)
 
                                 Next
 

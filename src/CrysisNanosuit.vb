@@ -429,10 +429,10 @@ Partial Public Class CrysisNanosuit
 
                 ' The model is only changed when it differs. The restores after the wait are keyed
                 ' by the hash of the model the player has at that point.
-                If (GTA.Game.Player.Character).Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
+                If GTA.Game.Player.Character.Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
                 Wait(500)
-                THelper.restorePedWeapons((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
-                THelper.restoreUserClothes((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
+                THelper.restorePedWeapons(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
+                THelper.restoreUserClothes(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
             End If
 
             If (playerSuit Is Nothing) Then
@@ -462,9 +462,9 @@ Partial Public Class CrysisNanosuit
                 ' The model, clothes and weapons saved here are what removal restores. They are
                 ' stored under the current model's hash, so this must run before ChangeModel
                 ' below.
-                myMultiPlayerModel = (GTA.Game.Player.Character).Model
-                THelper.saveUserClothes((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
-                THelper.saveUserWeapons((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
+                myMultiPlayerModel = GTA.Game.Player.Character.Model
+                THelper.saveUserClothes(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
+                THelper.saveUserWeapons(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
 
                 ' An empty or blank model name keeps the player's current model.
                 If (Not newSuit Is Nothing) AndAlso newSuit.sModel.Trim() <> "" Then
@@ -476,16 +476,16 @@ Partial Public Class CrysisNanosuit
 
                 ' Weapons are looked up under the pre-suit model's hash, so the suited model gets
                 ' the player's own loadout.
-                THelper.restorePedWeapons((GTA.Game.Player.Character), myMultiPlayerModel.Hash)
+                THelper.restorePedWeapons(GTA.Game.Player.Character, myMultiPlayerModel.Hash)
             Else
                 playerSuit.remove()
                 playerSuit = Nothing
 
 
-                If (GTA.Game.Player.Character).Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
+                If GTA.Game.Player.Character.Model.Hash <> myMultiPlayerModel.Hash Then GTA.Game.Player.ChangeModel(myMultiPlayerModel)
                 Wait(500)
-                THelper.restorePedWeapons((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
-                THelper.restoreUserClothes((GTA.Game.Player.Character), (GTA.Game.Player.Character).Model.Hash)
+                THelper.restorePedWeapons(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
+                THelper.restoreUserClothes(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
             End If
         Catch e As Exception
             GTA.UI.ShowSubtitle("Error changing suit: " + e.Message, 10000)
@@ -661,14 +661,14 @@ Partial Public Class CrysisNanosuit
         ' Respawn check: the player was dead last tick and is alive now. The suit is removed
         ' through the plain removal path, which restores the saved model, weapons and clothes.
         ' hasPlayerDied is only updated afterwards so this edge is seen once.
-        If hasPlayerDied AndAlso Not (GTA.Game.Player.Character).IsDead Then
+        If hasPlayerDied AndAlso Not GTA.Game.Player.Character.IsDead Then
             If Not playerSuit Is Nothing Then
                 changeSuit(Nothing, False)
 
                 THelper.toggleCameraControls(True)
             End If
         End If
-        hasPlayerDied = (GTA.Game.Player.Character).IsDead
+        hasPlayerDied = GTA.Game.Player.Character.IsDead
 
     End Sub
 

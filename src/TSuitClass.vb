@@ -266,7 +266,7 @@ Partial Public Class TSuitClass
 
         Public Function isModelLoaded() As Boolean
             ' This is true when the suit needs no model of its own, or when its model is loaded.
-            Return CBool(Not (sModel <> "" AndAlso Not mModel.IsLoaded))
+            Return Not (sModel <> "" AndAlso Not mModel.IsLoaded)
         End Function
 
         Public Function MustChangeModel() As Boolean
